@@ -1,0 +1,3 @@
+Public Interface CIWindowManager
+    Sub CreateWindow()
+End Interface

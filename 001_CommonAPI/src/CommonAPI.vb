@@ -1,0 +1,33 @@
+Imports System.Net.Mime.MediaTypeNames
+Imports System.ServiceProcess
+Imports System.Configuration.Install
+Imports System.Reflection
+Imports Newtonsoft.Json
+Imports System.Web.Script
+
+Public Module Enums
+
+    Public Enum JaltavelServiceType
+        WebSite
+        WebApp
+        Service
+        ServiceApp
+        DesktopApp
+    End Enum
+
+End Module
+
+Public Enum JaltavelServiceStatus
+    [Default]
+    Running
+    Stopped
+End Enum
+
+Public Enum JaltavelServiceInstallStatus
+    [Default]
+    Installed
+    Incomplete
+    Updated
+    Reinstalled
+    Removed
+End Enum

@@ -1,0 +1,66 @@
+Imports System.IO
+
+Namespace Configuration
+    Public Class NLogConfig
+        Public Function getNLogConfigXML(path As String) As System.Xml.Linq.XDocument
+            Dim XMLData As String = ""
+            Dim doc As New System.Xml.XmlDocument
+            ' A missing file returns Nothing. Malformed XML throws from LoadXml.
+            If File.Exists(path) Then
+                doc.LoadXml(File.ReadAllText(path))
+                ' The file is read a second time. The XmlDocument loaded above is never returned,
+                ' and the result comes from this parse.
+                Dim d2 = System.Xml.Linq.XDocument.Parse(File.ReadAllText(path))
+                If d2 IsNot Nothing Then Return d2
+
+            End If
+            Return Nothing
+        End Function
+        Public Function getNLogConfig(path As String) As Object
+            Dim XMLData As String = ""
+            Dim doc As New System.Xml.XmlDocument
+            If File.Exists(path) Then
+                doc.LoadXml(File.ReadAllText(path))
+                Return doc
+            End If
+            Return Nothing
+        End Function
+        ''' <summary>
+        ''' Same as getNLogConfig. Nothing checks that the file really holds log4net settings.
+        ''' </summary>
+        Public Function getLog4NetConfig(path As String) As Object
+            Dim XMLData As String = ""
+            Dim doc As New System.Xml.XmlDocument
+            If File.Exists(path) Then
+                doc.LoadXml(File.ReadAllText(path))
+                Return doc
+            End If
+            Return Nothing
+        End Function
+        Public Function GetLatestLog(name As String) As Object
+            Dim tmp As String = getNLogConfig(name)
+            ' The untouched template file name means no log path was set, so no log file is read.
+            If tmp = "c:/Logs/ChangeThisLogName-${shortdate}.log" Then
+                Debugger.Log("Your NLOG settings is wrong. @ " & name)
+                Debugger.Log("- Line: @ c:/Logs/ChangeThisLogName-${shortdate}.log")
+
+                Return ""
+            End If
+            ' ${shortdate} becomes today's date as yyyy-M-dd, with no leading zero on the month
+            ' but one on the day, so March 5 gives -3-05.
+            tmp = tmp.Replace("${shortdate}", Now.ToString("yyyy-M-dd"))
+            If File.Exists(tmp) Then
+
+                Debugger.Log("Found NLOG file @ " & tmp)
+                Dim tmpdata = File.ReadAllText(tmp)
+                If tmpdata IsNot Nothing Then Return tmpdata
+
+            End If
+
+            ' A missing log file for today also gives an empty string.
+            Return ""
+
+        End Function
+    End Class
+
+End Namespace

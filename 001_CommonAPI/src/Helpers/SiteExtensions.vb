@@ -1,0 +1,38 @@
+Imports CommonAPI.Core
+Imports CommonAPI.Management
+Imports CommonAPI.Helpers
+Imports System.Runtime.CompilerServices
+
+Namespace Helpers
+Public Module SiteExtensions
+
+    <Extension()>
+    Public Sub Install(data As RclSite)
+
+        Dim webm As New WebManager
+
+        ' An existing site is kept as found; its physical path and ports are not changed.
+        If webm.doesSiteExists(data.Name) = False Then
+            webm.AddSite(data.Name, data.PhysicalPath, data.HttpPort, data.HttpsPort)
+        End If
+
+    End Sub
+
+    <Extension()>
+    Public Function FromLocalSite(c As RclPayload, siteName As String) As RclPayload
+        Dim wm As New WebManager
+        Dim siteData As RclSite = wm.GetSite(siteName)
+
+        If Not siteData Is Nothing Then
+            siteData.Applications = wm.GetWebApps(siteData, Nothing)
+            For Each app As RclWebApp In siteData.Applications
+                app.getConfig()
+            Next
+            c.Sites.Add(siteData)
+        End If
+
+        Return c
+    End Function
+  
+End Module
+End Namespace

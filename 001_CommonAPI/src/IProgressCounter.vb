@@ -1,0 +1,6 @@
+Public Interface IProgressCounter
+    Property Total As Integer
+    Property Progress As Integer
+
+    Delegate Sub ProgressChangedEventHandler(current As IProgressCounter)
+End Interface

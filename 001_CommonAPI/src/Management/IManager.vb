@@ -1,0 +1,9 @@
+Namespace Management
+
+Public Interface IManager
+
+    ReadOnly Property AppState As AppState
+
+End Interface
+
+End Namespace

@@ -1,0 +1,66 @@
+Imports System.Web.Script
+Imports Newtonsoft.Json
+Imports System.IO
+Imports System.IO.Pipes
+
+Class PipeServer
+
+    Class PipeData
+        Property ID As Integer
+        Property Data As String
+        Property Status As Integer
+        Sub New(ID As Integer, data As String, status As Integer)
+            Me.ID = ID
+            Me.Data = data
+            Me.Status = status
+        End Sub
+    End Class
+
+    Public Shared server As NamedPipeServerStream
+    Public Shared dataToSend As New List(Of PipeData)
+    Public Shared sentData As New List(Of PipeData)
+
+    Shared Sub AddDataToSend()
+
+    End Sub
+
+    Sub flushSentData()
+
+    End Sub
+
+    Public Shared Sub Main()
+        If server Is Nothing Then
+            server = New NamedPipeServerStream("Test")
+        End If
+
+        Try
+            server.WaitForConnection()
+
+            Dim sr As New StreamReader(server)
+            Dim sw As New StreamWriter(server)
+            ' Send the current time and the sync command to the client process.
+            sw.WriteLine(Now.ToString)
+            sw.WriteLine("SYNC")
+            ' Send line to client
+            sw.Flush()
+            server.Close()
+            Try
+                server.Dispose()
+            Catch ex As Exception
+
+            End Try
+            server = Nothing
+            Main()
+        Catch e As IOException
+            Console.WriteLine("[SERVER] Error: {0}", e.Message)
+        End Try
+
+        Console.WriteLine("[SERVER] Client quit. Server terminating.")
+    End Sub
+
+
+    Shared Sub close()
+    End Sub
+
+
+End Class

@@ -1,0 +1,6 @@
+''' <summary>
+''' Has no members and adds no behaviour.
+''' </summary>
+Public Class UpdateHelper
+
+End Class

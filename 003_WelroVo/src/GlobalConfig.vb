@@ -1,0 +1,3 @@
+Module GlobalConfig
+    Public Property WebCoreHost As String = "WebCoreHost"
+End Module

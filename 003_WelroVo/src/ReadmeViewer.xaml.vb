@@ -1,0 +1,3 @@
+Public Class ReadmeViewer
+
+End Class
