@@ -17,6 +17,15 @@ Public Module Enums
 
 End Module
 
+''' <summary>
+''' The service type a CloudService record reports (com, windows, web).
+''' </summary>
+Public Enum AppTypes
+    Com
+    Windows
+    Web
+End Enum
+
 Public Enum JaltavelServiceStatus
     [Default]
     Running

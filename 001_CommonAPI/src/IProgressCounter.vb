@@ -3,4 +3,5 @@ Public Interface IProgressCounter
     Property Progress As Integer
 
     Delegate Sub ProgressChangedEventHandler(current As IProgressCounter)
+    Event ProgressChanged As ProgressChangedEventHandler
 End Interface

@@ -7,15 +7,15 @@ Public Class InstalledService
     Public Property GUID As String
     Public Property UpdateTime As Date
     Public Property PayloadPath As String
-    Public Property Payload As RclPayload
+    Public Property Payload As JaltavelPayload
     ''' <summary>
     ''' Starts as an empty list, so Configs is not null after construction.
     ''' </summary>
     Public Property Configs As New List(Of PayloadConfig)
-    Public Property Globals As RclGlobals
-    Public Property Status As RclServiceInstallStatus
+    Public Property Globals As JaltavelGlobals
+    Public Property Status As JaltavelServiceInstallStatus
 
-    Public Sub New(name As String, dataPath As String, guid As String, status As RclServiceInstallStatus)
+    Public Sub New(name As String, dataPath As String, guid As String, status As JaltavelServiceInstallStatus)
         Me.Name = name
         PayloadPath = dataPath
         Me.Status = status
@@ -24,7 +24,7 @@ Public Class InstalledService
         Me.GUID = guid
     End Sub
 
-    Public Sub New(payload As RclPayload, globals As RclGlobals, status As RclServiceInstallStatus)
+    Public Sub New(payload As JaltavelPayload, globals As JaltavelGlobals, status As JaltavelServiceInstallStatus)
         Name = Name
         PayloadPath = payload.getProjectPath
         Me.Status = status

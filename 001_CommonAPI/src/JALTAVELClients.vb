@@ -8,6 +8,7 @@ Public Class JALTAVELClients
   ''' number returns only one name for each of these values.
   ''' </summary>
   Enum ClientCodes
+    ALL = -1
     JALTAVEL = 0
     JALTAVELSyst = 1
     Caldatec = 19

@@ -16,6 +16,13 @@ Class PipeServer
         End Sub
     End Class
 
+    Class Deployment
+        Enum CommandsEnum
+            SYNC = 1
+            STATUS
+        End Enum
+    End Class
+
     Public Shared server As NamedPipeServerStream
     Public Shared dataToSend As New List(Of PipeData)
     Public Shared sentData As New List(Of PipeData)

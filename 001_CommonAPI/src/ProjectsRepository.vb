@@ -58,15 +58,15 @@ Partial Public Class GlobalConfiguration
                     Dim pt = fl
                     Dim p = payloadUtils.Load(pt, False, True)
                     If p IsNot Nothing Then
-                        If args.ContainsKey(RCLClients.GetClientCode(p.Client)) Then
-                            If Not args(RCLClients.GetClientCode(p.Client)).ContainsKey(p.Name.ToLower) Then
+                        If args.ContainsKey(JALTAVELClients.GetClientCode(p.Client)) Then
+                            If Not args(JALTAVELClients.GetClientCode(p.Client)).ContainsKey(p.Name.ToLower) Then
                                 ' Removes the scanned root from the file path. For example, root
                                 ' C:\p and file C:\p\A\data.json give \A\data.json.
-                                args(RCLClients.GetClientCode(p.Client)).Add(p.Name.ToLower, pt.Replace(path, ""))
+                                args(JALTAVELClients.GetClientCode(p.Client)).Add(p.Name.ToLower, pt.Replace(path, ""))
                             End If
                         Else
-                            args.Add(RCLClients.GetClientCode(p.Client), New Dictionary(Of String, String))
-                            args(RCLClients.GetClientCode(p.Client)).Add((p.Name.ToLower), p.Version)
+                            args.Add(JALTAVELClients.GetClientCode(p.Client), New Dictionary(Of String, String))
+                            args(JALTAVELClients.GetClientCode(p.Client)).Add((p.Name.ToLower), p.Version)
                         End If
                     End If
                 Next
@@ -78,8 +78,8 @@ Partial Public Class GlobalConfiguration
         ''' <summary>
         ''' Shared by all repository instances for the life of the process. Save does not write it.
         ''' </summary>
-        Public Shared Property Items As New Dictionary(Of String, Dictionary(Of String, RclPayload))
-        Public Shared Sub AddPayload(ClientCode As String, ProjectName As String, Payload As RclPayload)
+        Public Shared Property Items As New Dictionary(Of String, Dictionary(Of String, JaltavelPayload))
+        Public Shared Sub AddPayload(ClientCode As String, ProjectName As String, Payload As JaltavelPayload)
 
             If Items.ContainsKey(ClientCode) Then
                 If Not Items(ClientCode).ContainsKey(ProjectName.ToLower) Then
@@ -89,7 +89,7 @@ Partial Public Class GlobalConfiguration
                     'exception already exists
                 End If
             Else
-                Items.Add(ClientCode, New Dictionary(Of String, RclPayload))
+                Items.Add(ClientCode, New Dictionary(Of String, JaltavelPayload))
                 Items(ClientCode).Add(ProjectName, Payload)
             End If
         End Sub

@@ -9,6 +9,7 @@ Public Module StringExtensions
     ''' The pattern is used as an unescaped regex. A Nothing string gives False and a Nothing
     ''' pattern gives True. An exact, case-sensitive match returns before any regex runs.
     ''' </summary>
+    <System.Runtime.CompilerServices.Extension>
     Public Function [Like](ByVal str As String, ByVal pattern As String) As Boolean
         If str Is Nothing Then Return False
         If pattern Is Nothing Then Return True

@@ -31,7 +31,7 @@ Public Class UpdatePage_3
             ' repackaged as a tray app plus a plain application entry.
             If Not AppConfiguration.GetInstance.LaunchAsAdmin Then
                 If DownloadLogic.currentPayload.Services.Count > 0 Then
-                    Dim cmd As New RclDesktopApp
+                    Dim cmd As New JaltavelDesktopApp
                     ' Only the first application of the first service is carried over. This throws
                     ' if that service has no applications.
                     cmd.PhysicalPath = DownloadLogic.currentPayload.Services(0).Applications(0).PhysicalPath
@@ -39,9 +39,9 @@ Public Class UpdatePage_3
                     cmd.Source = DownloadLogic.currentPayload.Services(0).Applications(0).Source
                     cmd.Config = DownloadLogic.currentPayload.Services(0).Applications(0).Config
                     cmd.Version = DownloadLogic.currentPayload.Services(0).Applications(0).Version
-                    Dim dte As New RclDesktopInstallation
+                    Dim dte As New JaltavelDesktopInstallation
                     dte.Applications.Add(cmd)
-                    Dim wsa As New RclDesktopInstallation
+                    Dim wsa As New JaltavelDesktopInstallation
                     wsa.Applications.Add(cmd)
                     wsa.PhysicalPath = cmd.PhysicalPath
                     wsa.Name = "ZaldeVio"

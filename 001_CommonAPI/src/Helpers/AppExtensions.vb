@@ -9,10 +9,10 @@ Public Module AppExtensions
     ''' <summary>
     ''' Raised again from the WebManager event that Install subscribes to.
     ''' </summary>
-    Public Event OnInstallComplete(status As RclServiceInstallStatus, payload As RclPayload)
+    Public Event OnInstallComplete(status As JaltavelServiceInstallStatus, payload As JaltavelPayload)
 
     <Extension()>
-    Public Sub Install(app As RclWebApp, siteName As String)
+    Public Sub Install(app As JaltavelWebApp, siteName As String)
         If Not app Is Nothing Then
             If Not String.IsNullOrEmpty(app.Name) And Not String.IsNullOrEmpty(siteName) Then
                 Dim wm As New WebManager
@@ -26,12 +26,12 @@ Public Module AppExtensions
         End If
     End Sub
 
-    Public Sub OnInstallCompleteHandler(status As RclServiceInstallStatus, payload As RclPayload)
+    Public Sub OnInstallCompleteHandler(status As JaltavelServiceInstallStatus, payload As JaltavelPayload)
         RaiseEvent OnInstallComplete(status, payload)
     End Sub
 
     <Extension()>
-    Public Sub Update(payload As RclPayload, Optional targetVersion As String = "*")
+    Public Sub Update(payload As JaltavelPayload, Optional targetVersion As String = "*")
 
         If Not payload Is Nothing Then
 
@@ -54,7 +54,7 @@ Public Module AppExtensions
     End Sub
 
     <Extension()>
-    Public Sub Uninstall(app As RclWebApp, siteName As String)
+    Public Sub Uninstall(app As JaltavelWebApp, siteName As String)
         If Not app Is Nothing Then
             Dim wm As New WebManager
             If wm.doesSiteExists(siteName) And wm.DoesWebAppExists(siteName, app.Name) Then
@@ -64,10 +64,10 @@ Public Module AppExtensions
     End Sub
 
     <Extension()>
-    Public Sub Install(data As RclServiceApp, path As String)
+    Public Sub Install(data As JaltavelServiceApp, path As String)
 
-        ' The exact type is checked, so subclasses of RclServiceApp are not installed.
-        If data.GetType() Is GetType(RclServiceApp) Then
+        ' The exact type is checked, so subclasses of JaltavelServiceApp are not installed.
+        If data.GetType() Is GetType(JaltavelServiceApp) Then
 
             Dim wm As New WindowsManager
             Dim si As New ServiceInstaller
@@ -80,14 +80,14 @@ Public Module AppExtensions
     End Sub
 
     <Extension()>
-    Function IsInstalled(data As RclApp, Site As String) As Boolean
+    Function IsInstalled(data As JaltavelApp, Site As String) As Boolean
 
-        If data.GetType() Is GetType(RclServiceApp) Then
+        If data.GetType() Is GetType(JaltavelServiceApp) Then
 
             Dim wm As New WindowsManager
             Return wm.CheckIsInstalled(data.Name)
 
-        ElseIf data.GetType() Is GetType(RclWebApp) Then
+        ElseIf data.GetType() Is GetType(JaltavelWebApp) Then
 
             Dim wm As New WebManager
             Return wm.DoesWebAppExists(Site, data.Name)

@@ -5,7 +5,7 @@ Namespace Helpers
 Public Module PayloadExtensions
 
     <Extension()>
-    Public Sub Install(c As RclPayload, Optional copyfiles As Boolean = False, Optional onlyNewFiles As Boolean = False, Optional configOnly As Boolean = False, Optional CleanDestinationFolder As Boolean = True)
+    Public Sub Install(c As JaltavelPayload, Optional copyfiles As Boolean = False, Optional onlyNewFiles As Boolean = False, Optional configOnly As Boolean = False, Optional CleanDestinationFolder As Boolean = True)
 
         ' Only the first non-empty collection is installed, in the order sites, services, windows
         ' apps, applications, so a payload holding both sites and services installs only the
@@ -30,7 +30,7 @@ Public Module PayloadExtensions
     ''' Only sites and services are handled; a payload with only desktop apps is left untouched.
     ''' </summary>
     <Extension()>
-    Public Sub Uninstall(c As RclPayload, Optional RemoveSite As Boolean = False)
+    Public Sub Uninstall(c As JaltavelPayload, Optional RemoveSite As Boolean = False)
 
         If c.Sites.Count > 0 Then
             Dim wm As New WebManager
@@ -46,7 +46,7 @@ Public Module PayloadExtensions
     ''' Only writes log lines and changes nothing. When sites are present, services are not checked.
     ''' </summary>
     <Extension()>
-    Public Sub Validate(c As RclPayload)
+    Public Sub Validate(c As JaltavelPayload)
         Debugger.Log("Project: {0}", c.Name)
         Debugger.Log("Version: {0}", c.Version)
         Debugger.Log("Modified: {0}", c.UpdatedAt)
@@ -82,18 +82,18 @@ Public Module PayloadExtensions
     ''' is copied instead and Source is left as is. An empty appName covers every app.
     ''' </summary>
     <Extension()>
-    Public Sub UpdateSources(src As RclPayload, dst As RclPayload, Optional appendToPath As String = "", Optional appName As String = "", Optional CopyData As Boolean = False)
+    Public Sub UpdateSources(src As JaltavelPayload, dst As JaltavelPayload, Optional appendToPath As String = "", Optional appName As String = "", Optional CopyData As Boolean = False)
         ' Keyed by lowercased name; when names repeat, the first app seen wins.
-        Dim srcDict As New Dictionary(Of String, RclApp)
+        Dim srcDict As New Dictionary(Of String, JaltavelApp)
         ' Keyed by lowercased path for web apps and lowercased executable for services; when keys
         ' repeat, the first app wins.
-        Dim srcDict2 As New Dictionary(Of String, RclApp)
+        Dim srcDict2 As New Dictionary(Of String, JaltavelApp)
         ' The version is copied only when both payloads are given.
         If Not (src Is Nothing) And Not (dst Is Nothing) Then
             dst.Version = src.Version
 
-            For Each s As RclSite In src.Sites
-                For Each a As RclApp In s.Applications
+            For Each s As JaltavelSite In src.Sites
+                For Each a As JaltavelWebApp In s.Applications
 
 
                     ' Web apps with no name or path are left out of the lookups rather than added
@@ -114,7 +114,7 @@ Public Module PayloadExtensions
             Next
 
             For Each s In src.Services
-                For Each a As RclApp In s.Applications
+                For Each a As JaltavelApp In s.Applications
                     If Not srcDict.ContainsKey(a.Name.ToLower) Then
                         srcDict.Add(a.Name.ToLower, a)
                     End If
@@ -172,7 +172,7 @@ Public Module PayloadExtensions
             Next
 
             For Each s In dst.Services
-                For Each a As RclServiceApp In s.Applications
+                For Each a As JaltavelServiceApp In s.Applications
                     Dim c = (String.IsNullOrEmpty(appName) OrElse appName.ToLower = a.Name.ToLower)
                     If c Then
                         If srcDict.ContainsKey(a.Name.ToLower) Then
@@ -220,15 +220,15 @@ Public Module PayloadExtensions
     ''' Path "C:\src" with app "Api" gives "C:\src\Api"; a separator is always added.
     ''' </summary>
     <Extension()>
-    Sub MapSourcePath(c As RclSite, path As String)
-        For Each app As RclWebApp In c.Applications
+    Sub MapSourcePath(c As JaltavelSite, path As String)
+        For Each app As JaltavelWebApp In c.Applications
             app.Source = path & "\" & app.Name
         Next
     End Sub
 
     <Extension()>
-    Sub MapSourcePath(c As RclService, path As String)
-        For Each app As RclServiceApp In c.Applications
+    Sub MapSourcePath(c As JaltavelService, path As String)
+        For Each app As JaltavelServiceApp In c.Applications
             app.Source = path & "\" & app.Name
         Next
     End Sub
@@ -238,15 +238,15 @@ Public Module PayloadExtensions
     ''' source mapping.
     ''' </summary>
     <Extension()>
-    Sub MapPhysicalPath(c As RclService, path As String)
-        For Each app As RclServiceApp In c.Applications
+    Sub MapPhysicalPath(c As JaltavelService, path As String)
+        For Each app As JaltavelServiceApp In c.Applications
             app.PhysicalPath = path & "\" & app.Name
         Next
     End Sub
 
     <Extension()>
-    Sub MapPhysicalPath(c As RclSite, path As String)
-        For Each app As RclWebApp In c.Applications
+    Sub MapPhysicalPath(c As JaltavelSite, path As String)
+        For Each app As JaltavelWebApp In c.Applications
             app.PhysicalPath = path & "\" & app.Name
         Next
     End Sub

@@ -7,7 +7,7 @@ Namespace Helpers
 Public Module SiteExtensions
 
     <Extension()>
-    Public Sub Install(data As RclSite)
+    Public Sub Install(data As JaltavelSite)
 
         Dim webm As New WebManager
 
@@ -19,13 +19,13 @@ Public Module SiteExtensions
     End Sub
 
     <Extension()>
-    Public Function FromLocalSite(c As RclPayload, siteName As String) As RclPayload
+    Public Function FromLocalSite(c As JaltavelPayload, siteName As String) As JaltavelPayload
         Dim wm As New WebManager
-        Dim siteData As RclSite = wm.GetSite(siteName)
+        Dim siteData As JaltavelSite = wm.GetSite(siteName)
 
         If Not siteData Is Nothing Then
             siteData.Applications = wm.GetWebApps(siteData, Nothing)
-            For Each app As RclWebApp In siteData.Applications
+            For Each app As JaltavelWebApp In siteData.Applications
                 app.getConfig()
             Next
             c.Sites.Add(siteData)

@@ -18,6 +18,7 @@ Public Class CloudManager
     Public Event OnError(ByVal err As String, ByVal source As String)
     Public Enum CloudTransactionStatus
         OK = 200
+        NoData = 204
         Failed = 500
     End Enum
     Public Sub SetAuthorizationHeader(UserName As String, Password As String, Client As String)
@@ -223,7 +224,7 @@ Public Class CloudManager
             End Sub)
 
     End Sub
-    Public Sub updateGlobalsEx(ByVal CurrentGlobals As RclGlobals)
+    Public Sub updateGlobalsEx(ByVal CurrentGlobals As JaltavelGlobals)
 
 
         Dim serialized = CurrentGlobals.Serialize
@@ -249,7 +250,7 @@ Public Class CloudManager
         parser.createTEmp()
 
     End Sub
-    Public Sub updateGlobals(ByVal CurrentGlobals As RclGlobals)
+    Public Sub updateGlobals(ByVal CurrentGlobals As JaltavelGlobals)
 
         Dim serialized = CurrentGlobals.Serialize
 
@@ -325,7 +326,7 @@ Public Class CloudManager
         Client.GetStringAsync(UpdaterGlobals.URL_WEB + gURL).ContinueWith(Sub(g As Task(Of String))
                 If g.Status = TaskStatus.RanToCompletion Then
                     Dim response = g.Result
-                    Dim result = RclGlobals.Deserialize(response)
+                    Dim result = JaltavelGlobals.Deserialize(response)
                     If result IsNot Nothing Then
                         result.Globals.ForEach(Sub(a)
                                 Debugger.Log(a.Name & " = " & a.Value)
@@ -356,7 +357,7 @@ Public Class CloudManager
         Dim parser2 As New PayloadParser
         parser2.createTEmp()
     End Sub
-    Public Sub deleteGlobals(ByVal CurrentGlobals As RclGlobals)
+    Public Sub deleteGlobals(ByVal CurrentGlobals As JaltavelGlobals)
 
         Dim serialized = CurrentGlobals.Serialize
 
@@ -618,8 +619,8 @@ Public Class CloudManager
             Return System.Web.HttpUtility.UrlDecode(e)
         End Function
     End Class
-    Public Event downloadGlobalsComplete(ByVal status As CloudTransactionStatus, ByVal e As RclGlobals)
-    Public Event updateComplete(ByVal method As String, ByVal status As CloudTransactionStatus, ByVal e As RclGlobals)
+    Public Event downloadGlobalsComplete(ByVal status As CloudTransactionStatus, ByVal e As JaltavelGlobals)
+    Public Event updateComplete(ByVal method As String, ByVal status As CloudTransactionStatus, ByVal e As JaltavelGlobals)
     Public Event downloadFileComplete(ByVal status As CloudTransactionStatus, ByVal e As CloudFile)
     Public Event checkComplete(ByVal method As String, ByVal status As CloudTransactionStatus, ByVal e As List(Of CloudFile))
 

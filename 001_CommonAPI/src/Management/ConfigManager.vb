@@ -54,7 +54,7 @@ Namespace Management
 
             Dim exeMap As New ExeConfigurationFileMap
             exeMap.ExeConfigFilename = sourcePath
-            Dim config As Configuration = ConfigurationManager.OpenMappedExeConfiguration(exeMap, ConfigurationUserLevel.None)
+            Dim config As System.Configuration.Configuration = ConfigurationManager.OpenMappedExeConfiguration(exeMap, ConfigurationUserLevel.None)
 
             Dim appSettings = config.AppSettings.Settings
 
@@ -95,7 +95,7 @@ Namespace Management
         Private Function updateConfig(sourcePath As String, mappingFile As String, outputPath As String) As Boolean
             Dim exeMap As New ExeConfigurationFileMap
             exeMap.ExeConfigFilename = sourcePath
-            Dim config As Configuration = ConfigurationManager.OpenMappedExeConfiguration(exeMap, ConfigurationUserLevel.None)
+            Dim config As System.Configuration.Configuration = ConfigurationManager.OpenMappedExeConfiguration(exeMap, ConfigurationUserLevel.None)
 
             If IO.File.Exists(mappingFile) Then
                 Dim payParser As New PayloadParser
@@ -254,7 +254,7 @@ Namespace Management
 
             Dim exeMap As New ExeConfigurationFileMap
             exeMap.ExeConfigFilename = sourcePath
-            Dim config As Configuration = ConfigurationManager.OpenMappedExeConfiguration(exeMap, ConfigurationUserLevel.None)
+            Dim config As System.Configuration.Configuration = ConfigurationManager.OpenMappedExeConfiguration(exeMap, ConfigurationUserLevel.None)
 
             If cfgx IsNot Nothing Then
                 If cfgx.CustomMappings IsNot Nothing Then
@@ -442,7 +442,7 @@ Namespace Management
 
             Dim exeMap As New ExeConfigurationFileMap
             exeMap.ExeConfigFilename = sourcePath
-            Dim config As Configuration = ConfigurationManager.OpenMappedExeConfiguration(exeMap, ConfigurationUserLevel.None)
+            Dim config As System.Configuration.Configuration = ConfigurationManager.OpenMappedExeConfiguration(exeMap, ConfigurationUserLevel.None)
 
 
             Try

@@ -6,9 +6,9 @@ Public Class Converter
     ''' Folder arguments are joined to the name without a separator, so they need a trailing
     ''' backslash. For example, "C:\out\" and "Shop" give "C:\out\Shop".
     ''' </summary>
-    Public Function ConvertToWebApp(ByVal Service As CommonAPI.CloudService, Optional ByVal OutputFolder As String = "", Optional ByVal InputFolder As String = "") As CommonAPI.RclWebApp
+    Public Function ConvertToWebApp(ByVal Service As CommonAPI.CloudService, Optional ByVal OutputFolder As String = "", Optional ByVal InputFolder As String = "") As CommonAPI.JaltavelWebApp
 
-        Dim App As New CommonAPI.RclWebApp
+        Dim App As New CommonAPI.JaltavelWebApp
 
         App.AppPool = Service.AppPool
         App.Name = Service.Name
@@ -37,16 +37,16 @@ Public Class Converter
     ''' A non-empty folder argument acts only as a switch. For example, name "Worker" always maps to
     ''' "data\Worker".
     ''' </summary>
-    Public Function ConvertToServiceApp(ByVal Service As CloudService, Optional ByVal OutputFolder As String = "", Optional ByVal InputFolder As String = "") As RclServiceApp
+    Public Function ConvertToServiceApp(ByVal Service As CloudService, Optional ByVal OutputFolder As String = "", Optional ByVal InputFolder As String = "") As JaltavelServiceApp
 
-        Dim App As New RclServiceApp
+        Dim App As New JaltavelServiceApp
 
         App.Executable = Service.Executable
         App.Name = Service.Name
         App.ServiceName = Service.Name
         App.ServiceDescription = Service.Name
         ' Only AutoStart = True gives Automatic; Nothing or False give Manual.
-        App.ServiceStartMode = If(Service.AutoStart.HasValue, If(Service.AutoStart.Value = True, RclServiceApp.StartMode.Automatic, RclServiceApp.StartMode.Manual), RclServiceApp.StartMode.Manual)
+        App.ServiceStartMode = If(Service.AutoStart.HasValue, If(Service.AutoStart.Value = True, JaltavelServiceApp.StartMode.Automatic, JaltavelServiceApp.StartMode.Manual), JaltavelServiceApp.StartMode.Manual)
 
         If String.IsNullOrEmpty(OutputFolder) Then
             App.PhysicalPath = Service.Destination
@@ -148,8 +148,8 @@ Public Class Converter
 
     Public Function ConvertToSite(Service As CloudService)
 
-        Dim Payload As New RclPayload
-        Dim Site As New RclSite With {.HttpPort = Service.Port.Value, .Name = Service.Site}
+        Dim Payload As New JaltavelPayload
+        Dim Site As New JaltavelSite With {.HttpPort = Service.Port.Value, .Name = Service.Site}
 
         Site.Applications.Add(Me.ConvertToWebApp(Service))
 
@@ -170,22 +170,22 @@ Public Class Converter
         End If
 
         Dim FirstService As CloudService = Services(0)
-        Dim Payload As New RclPayload
+        Dim Payload As New JaltavelPayload
 
         ' Client, project, port, site name, UpdatedAt and Version all come from the first service.
         Payload.Client = FirstService.Client.Value
         Payload.Name = FirstService.Project
 
-        ' All web apps share this single site, and all other services share one RclService named
+        ' All web apps share this single site, and all other services share one JaltavelService named
         ' after the first service's site.
-        Dim Site As New RclSite With {.HttpPort = FirstService.Port.Value, .Name = FirstService.Site}
-        Dim Services_ As New RclService With {.Name = FirstService.Site}
+        Dim Site As New JaltavelSite With {.HttpPort = FirstService.Port.Value, .Name = FirstService.Site}
+        Dim Services_ As New JaltavelService With {.Name = FirstService.Site}
 
         For Each srv In Services
 
             If srv.Site IsNot Nothing Then
 
-                Dim t As CommonAPI.RclWebApp = Me.ConvertToWebApp(srv, OutputFolder, InputFolder)
+                Dim t As CommonAPI.JaltavelWebApp = Me.ConvertToWebApp(srv, OutputFolder, InputFolder)
 
                 t.setConfig(Me.ConvertConfig(srv.Configuration))
 
@@ -195,7 +195,7 @@ Public Class Converter
 
             Else
 
-                Dim tmp_ As RclServiceApp = Me.ConvertToServiceApp(srv, OutputFolder, InputFolder)
+                Dim tmp_ As JaltavelServiceApp = Me.ConvertToServiceApp(srv, OutputFolder, InputFolder)
 
                 tmp_.setConfig(Me.ConvertConfig(srv.Configuration))
 

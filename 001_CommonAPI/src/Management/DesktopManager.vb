@@ -18,17 +18,17 @@ Partial Public Class DesktopManager
     ''' <param name="copyFiles">Whether to copy over the source files to the target directory from the source code area on the build.</param>
     ''' <param name="configOnly">Only update config files.</param>
     ''' <param name="CleanDestinationFolder">Whether to delete all files in the destination folder before copying over (only valid if copyFiles is true)</param>
-    Public Sub InstallPackage(pld As RclPayload, Optional copyFiles As Boolean = True, Optional configOnly As Boolean = False, Optional CleanDestinationFolder As Boolean = False)
+    Public Sub InstallPackage(pld As JaltavelPayload, Optional copyFiles As Boolean = True, Optional configOnly As Boolean = False, Optional CleanDestinationFolder As Boolean = False)
         InstallService(GlobalConfiguration.ProjectPath, pld, Nothing, copyFiles, configOnly, CleanDestinationFolder)
     End Sub
-    Public Function CheckIsInstalled(app As RclApp)
+    Public Function CheckIsInstalled(app As JaltavelApp)
         Return False
     End Function
 
     ''' <summary>
     ''' Collects the files under the application's folder whose creation time differs from the folder's.
     ''' </summary>
-    Public Sub RemoveDesktopApp(app As RclApp, Optional cleanFiles As Boolean = False, Optional keepModified As Boolean = False)
+    Public Sub RemoveDesktopApp(app As JaltavelApp, Optional cleanFiles As Boolean = False, Optional keepModified As Boolean = False)
         Dim modifiedFiles As New List(Of String)
         Dim d As DateTime = DateAndTime.Now
         If Directory.Exists(app.PhysicalPath) Then

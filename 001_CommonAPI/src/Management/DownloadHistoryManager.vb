@@ -26,7 +26,7 @@ Public Class DownloadHistoryManager
         Dim dbs = IO.Directory.GetDirectories(AppDomain.CurrentDomain.BaseDirectory & "\files\downloads")
 
 
-        For Each dir In dbs
+        For Each dir As String In dbs
 
             Dim pkgs = IO.Directory.GetFiles(dir, "*.zip", IO.SearchOption.AllDirectories)
 

@@ -13,17 +13,17 @@ Public Class GlobalsManager
         Public Class ExportableGlobalsProjects
 
             Public Property Client As String
-            Public Property Projects As New List(Of RclGlobals)
+            Public Property Projects As New List(Of JaltavelGlobals)
 
         End Class
 
         Public Property Projects As List(Of ExportableGlobalsProjects)
 
         ''' <summary>
-        ''' Each repository entry becomes its own group holding one RclGlobals. A client with three
+        ''' Each repository entry becomes its own group holding one JaltavelGlobals. A client with three
         ''' projects therefore appears three times, not once.
         ''' </summary>
-        Public Sub New(list As Dictionary(Of KeyValuePair(Of String, String), RclGlobals))
+        Public Sub New(list As Dictionary(Of KeyValuePair(Of String, String), JaltavelGlobals))
 
             Projects = New List(Of ExportableGlobalsProjects)
 
@@ -43,7 +43,7 @@ Public Class GlobalsManager
 
     End Class
 
-    Private Property LocalRepository As New Dictionary(Of KeyValuePair(Of String, String), RclGlobals)
+    Private Property LocalRepository As New Dictionary(Of KeyValuePair(Of String, String), JaltavelGlobals)
 
     Public Property UseEncryption As Boolean = False
 
@@ -61,9 +61,9 @@ Public Class GlobalsManager
 
         If Not HasGlobals(ClientCode, Project) Then
 
-            ' Only the dictionary key is lower-cased; RclGlobals.Project keeps the caller's
+            ' Only the dictionary key is lower-cased; JaltavelGlobals.Project keeps the caller's
             ' casing.
-            Me.Add(ClientCode, Project.ToLower, New RclGlobals With {.Client = ClientCode, .Project = Project, .Name = ""})
+            Me.Add(ClientCode, Project.ToLower, New JaltavelGlobals With {.Client = ClientCode, .Project = Project, .Name = ""})
 
         End If
 
@@ -85,7 +85,7 @@ Public Class GlobalsManager
 
                 Else
 
-                    LocalRepository(obj).Globals.Add(New RclConfig With {.Name = Key, .Value = Value})
+                    LocalRepository(obj).Globals.Add(New JaltavelConfig With {.Name = Key, .Value = Value})
 
                 End If
 
@@ -130,7 +130,7 @@ Public Class GlobalsManager
     ''' <summary>
     ''' A second Add for the same client and project replaces the earlier entry.
     ''' </summary>
-    Public Sub Add(clientCode As String, projectName As String, globals As RclGlobals)
+    Public Sub Add(clientCode As String, projectName As String, globals As JaltavelGlobals)
 
         Dim obj As New KeyValuePair(Of String, String)(clientCode, projectName.ToLower)
 
@@ -174,7 +174,7 @@ Public Class GlobalsManager
         If IO.File.Exists(AppDomain.CurrentDomain.BaseDirectory & "\data\globals_repository.json") Then
 
             Dim content As String = IO.File.ReadAllText("data\globals_repository.json")
-            Dim repos = JsonConvert.DeserializeObject(Of List(Of RclGlobals))(DecryptData(content))
+            Dim repos = JsonConvert.DeserializeObject(Of List(Of JaltavelGlobals))(DecryptData(content))
 
             If Not repos Is Nothing Then
 
@@ -202,7 +202,7 @@ Public Class GlobalsManager
 
     Public Sub Export()
 
-        Dim tmp As New List(Of RclGlobals)
+        Dim tmp As New List(Of JaltavelGlobals)
 
         For Each item In LocalRepository.Values
 

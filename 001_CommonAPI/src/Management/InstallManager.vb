@@ -10,12 +10,12 @@ Public Class InstallManager
     Public Class InstallHistory
 
         Public Property ClientCode As String
-        Public Property Items As New List(Of RclApp)
+        Public Property Items As New List(Of JaltavelApp)
 
     End Class
 
 
-    Public Shared Property InstalledItems As New Dictionary(Of String, List(Of RclApp))
+    Public Shared Property InstalledItems As New Dictionary(Of String, List(Of JaltavelApp))
 
     Public Shared Sub Rebuild()
 
@@ -26,9 +26,9 @@ Public Class InstallManager
     ''' Appends a copy of the listed fields and never checks for duplicates. The status argument is
     ''' not stored.
     ''' </summary>
-    Public Shared Sub addItem(ClientCode As String, message As RclApp, status As CloudManager.CloudTransactionStatus)
+    Public Shared Sub addItem(ClientCode As String, message As JaltavelApp, status As CloudManager.CloudTransactionStatus)
 
-        Dim app As New RclApp
+        Dim app As New JaltavelApp
 
         app.Config = message.Config
         app.Executable = message.Executable
@@ -42,7 +42,7 @@ Public Class InstallManager
         If InstalledItems.ContainsKey(ClientCode) = True Then
             InstalledItems(ClientCode).Add(app)
         Else
-            InstalledItems.Add(ClientCode, New List(Of RclApp))
+            InstalledItems.Add(ClientCode, New List(Of JaltavelApp))
             InstalledItems(ClientCode).Add(app)
         End If
 

@@ -8,7 +8,7 @@ Public Class ProjectManager
     Inherits Manager
     Property CurrentUpdate As New UpdatePayload
     Property Updates As New List(Of UpdatePayload)
-    Property Current As RclPayload = Nothing
+    Property Current As JaltavelPayload = Nothing
     Private Property CurrentCloudFile As CloudFile = Nothing
     Private Property UseNetwork As Boolean = False
     Dim WithEvents Cloud As New CloudManager
@@ -327,7 +327,7 @@ Public Class ProjectManager
         SyncGlobals(e.ClientCode, e.Project)
     End Sub
 
-    Private Sub downloadGlobalsComplete(ByVal status As CloudManager.CloudTransactionStatus, ByVal e As RclGlobals)
+    Private Sub downloadGlobalsComplete(ByVal status As CloudManager.CloudTransactionStatus, ByVal e As JaltavelGlobals)
     End Sub
 
     ''' <summary>

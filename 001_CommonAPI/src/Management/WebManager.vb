@@ -825,6 +825,46 @@ Namespace Management
         End Sub
 
         ''' <summary>
+        ''' Installs the payload's sites: each site is added when missing, then each web app (all
+        ''' of them, or those named in WebApps, lowercased) gets its files copied from Source to
+        ''' PhysicalPath, its config mapped with ConfigManager and, unless configOnly, its pool and
+        ''' application created when the site lacks it.
+        ''' </summary>
+        Public Sub InstallPackage(pld As JaltavelPayload, Optional WebApps As String() = Nothing, Optional copyFiles As Boolean = False, Optional onlyNewFiles As Boolean = False, Optional configOnly As Boolean = False, Optional CleanDestinationFolder As Boolean = True)
+            If pld Is Nothing Then Return
+            Dim cm As New ConfigManager
+            resetProgress()
+            For Each site In pld.Sites
+                IncreaseMax(100 * site.Applications.Count)
+                If Not configOnly Then Helpers.SiteExtensions.Install(site)
+                For Each app In site.Applications
+                    If WebApps IsNot Nothing AndAlso Not WebApps.Contains(app.Name.ToLower) Then Continue For
+                    If app.getConfig Is Nothing Then app.loadConfig(GlobalConfiguration.ProjectPath)
+
+                    If copyFiles And Not configOnly Then
+                        Dim fs As New FileSystem.FileServices(app.Source, "webFilters.json", False, False)
+                        fs.copyFolder(app.Source, app.PhysicalPath, onlyNewFiles, CleanDestinationFolder)
+                    End If
+                    IncreaseProgress(40)
+
+                    Dim cfg = app.getConfig
+                    If cfg IsNot Nothing Then
+                        Dim cfgFile = app.PhysicalPath & "\" & If(String.IsNullOrEmpty(cfg.FileName), "Web.config", cfg.FileName)
+                        cm.updateConfig(cfgFile, cfg, cfgFile)
+                    End If
+                    IncreaseProgress(30)
+
+                    If Not configOnly AndAlso Not DoesWebAppExists(site.Name, app.Path) Then
+                        InstallWebApp(app.Path, app.AppPool, app.PhysicalPath, site.Name)
+                    End If
+                    CloudServiceManager.updateWebApplicationStatusAsync(pld, site, app, JaltavelServiceInstallStatus.Installed)
+                    IncreaseProgress(30)
+                Next
+            Next
+            RaiseEvent OnInstallComplete(JaltavelServiceInstallStatus.Installed, pld)
+        End Sub
+
+        ''' <summary>
         ''' Progress counts down here. It is set to 100 of 100, then lowered by 25 three times, so a
         ''' found site ends at 25 of 100 and a missing site stays at 100.
         ''' </summary>

@@ -114,7 +114,7 @@ Partial Public Class WindowsManager
         End If
         Return False
     End Function
-    Sub InstallPackage(pld As RclPayload, Optional copyFiles As Boolean = True, Optional configOnly As Boolean = False, Optional serviceStartMode As Integer = 2)
+    Sub InstallPackage(pld As JaltavelPayload, Optional copyFiles As Boolean = True, Optional configOnly As Boolean = False, Optional serviceStartMode As Integer = 2)
         InstallService(GlobalConfiguration.ProjectPath, pld, Nothing, copyFiles, configOnly, serviceStartMode)
 
     End Sub
@@ -143,7 +143,7 @@ Partial Public Class WindowsManager
         Return False
 
     End Function
-    Sub UninstallPackage(pld As RclPayload)
+    Sub UninstallPackage(pld As JaltavelPayload)
 
 
         If pld Is Nothing Then Return
@@ -198,7 +198,7 @@ Partial Public Class WindowsManager
         Progress = 100
         Total = 100
         RaiseEvent ProgressChanged(Me)
-        Dim pld = New RclPayload
+        Dim pld = New JaltavelPayload
         If IO.File.Exists(projectPath & "\" & data) Then
             Dim psp As New PayloadParser
             pld = psp.Load(projectPath & "\" & data, True, False)
