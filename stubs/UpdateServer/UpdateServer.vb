@@ -23,6 +23,8 @@ Public Class Server
     Public ReadOnly Property Globals As New List(Of JObject)
     Public ReadOnly Property Services As New List(Of JObject)
     Public ReadOnly Property Configs As New List(Of JObject)
+    Public ReadOnly Property QrCodes As New List(Of JObject)
+    Public ReadOnly Property Backups As New List(Of JObject)
 
     ''' <summary>prefix like http://127.0.0.1:5080/ ; without one, a free port on 127.0.0.1.</summary>
     Public Sub New(Optional prefix As String = Nothing)
@@ -90,7 +92,8 @@ Public Class Server
         Dim p = route.ToLowerInvariant()
         Dim q = req.QueryString
         Dim body = New StreamReader(req.InputStream, Encoding.UTF8).ReadToEnd()
-        Dim open = p = "/api/login" OrElse p = "/api/loginex" OrElse p.StartsWith("/files/")
+        ' ZaldeVio's post-scripts send no session: /api/qr/generate and /api/invoices/backup are open.
+        Dim open = p = "/api/login" OrElse p = "/api/loginex" OrElse p.StartsWith("/files/") OrElse p = "/api/qr/generate" OrElse p = "/api/invoices/backup"
         If Not open AndAlso SessionUser(req) Is Nothing Then
             Answer(ctx, 401, "Unauthorized")
             Return
@@ -159,6 +162,12 @@ Public Class Server
                     Configs.Add(c)
                 Next
                 AnswerJson(ctx, list.Count)
+            Case p = "/api/qr/generate", p = "/api/invoices/backup"
+                ' a QrCodeRequest (FiscalId, UID, VerificationUrl), or an invoice with its audit package
+                Dim posted = JObject.Parse(body)
+                posted("id") = NewId()
+                If p = "/api/qr/generate" Then QrCodes.Add(posted) Else Backups.Add(posted)
+                AnswerJson(ctx, posted)
             Case p.StartsWith("/files/")
                 Dim target = Path.GetFullPath(Path.Combine(FilesRoot, Uri.UnescapeDataString(route.Substring(7))))
                 If Not target.StartsWith(Path.GetFullPath(FilesRoot)) OrElse Not File.Exists(target) Then
