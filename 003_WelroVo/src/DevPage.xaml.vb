@@ -38,7 +38,7 @@ Public Class DevPage
 
     Sub UpdateStatusTest()
         Try
-            Dim vs = CommonAPIGlobals.OwinManager.GetVersion
+            Dim vs As Object = CommonAPIGlobals.OwinManager.GetVersion
             Dim useNewPaging As Boolean = False
             If vs IsNot Nothing Then
                 Dim vers As String = vs.softwareVersion
@@ -53,7 +53,7 @@ Public Class DevPage
             sdcStatus.status = CommonAPIGlobals.OwinManager.Status
             sdcStatus.uid = AppConfiguration.GetInstance().UID
             If useNewPaging Then
-                Dim stats = CommonAPIGlobals.OwinManager.GetInvoiceStats()
+                Dim stats As Object = CommonAPIGlobals.OwinManager.GetInvoiceStats()
                 If stats Is Nothing Then
                     Return
                 End If
@@ -127,7 +127,7 @@ Public Class DevPage
         CommonAPIGlobals.UseConfigEncryption = encryptFIles.IsChecked
         AppConfiguration.GetInstance().SmartCardClass = If(cardClass.SelectedIndex = 0, "Custom", "")
         If AppConfiguration.GetInstance().SmartCardClass <> "" Then
-            WelroVo.Core.NotificationsController.Notify("Now using virtual smart card", "Info")
+            NotificationsController.Notify("Now using virtual smart card", "Info")
         End If
         GlobalConfiguration.EncryptConfig = CommonAPIGlobals.UseConfigEncryption
         Application.Current.Resources("IsUsingVirtualCard") = cardClass.SelectedIndex = 0

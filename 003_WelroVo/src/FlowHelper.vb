@@ -23,7 +23,7 @@ Public Module FlowHelper
         worker.IsBackground = True
         If isSta = True Then
             ' STA is needed when the action creates WPF objects such as FlowDocument or TextBlock.
-            worker.SetApartmentState(Threading.ApartmentState.STA)
+            worker.SetApartmentState(System.Threading.ApartmentState.STA)
         End If
         worker.Start()
 
@@ -974,7 +974,7 @@ Public Module FlowHelper
         Dim ct As BlockUIContainer = New BlockUIContainer()
         ct.Margin = New Windows.Thickness(10)
 
-        If System.IO.File.Exists(AppDomain.CurrentDomain.BaseDirectory & "\src\printing\log2o.jpg") Then
+        If System.IO.File.Exists(AppDomain.CurrentDomain.BaseDirectory & "\src\printing\logo.jpg") Then
             ct.Child = New Controls.Image() With {.Source = New BitmapImage(New Uri(AppDomain.CurrentDomain.BaseDirectory & "\src\printing\logo.jpg")), .HorizontalAlignment = HorizontalAlignment.Right, .Width = 121}
 
         Else

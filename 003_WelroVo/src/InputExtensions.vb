@@ -1,6 +1,8 @@
 Imports System.Windows
+Imports System.Runtime.CompilerServices
 
 Public Module InputExtensions
+	<Extension>
 	Public Function ToDouble(str As String, Optional [default] As Double = 0) As Double
 		If IsNumeric(str) Then
 			Dim result As Double = 0.0
@@ -16,6 +18,7 @@ Public Module InputExtensions
 	''' Nullable twin of the overload above; a failed parse returns Nothing unless a default is
 	''' given.
 	''' </summary>
+	<Extension>
 	Public Function ToDouble(str As String, Optional [default] As Double? = Nothing) As Double?
 
 		If IsNumeric(str) Then
@@ -28,6 +31,7 @@ Public Module InputExtensions
 		Return [default]
 	End Function
 
+	<Extension>
 	Public Function ToThickness(str As String, Optional [default] As Thickness = Nothing) As Thickness
 
 		If Not str.Contains(",") Then

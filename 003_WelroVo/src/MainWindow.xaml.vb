@@ -55,17 +55,17 @@ Public Class MainWindow
                                                                  }
                                                                  GlobalGUI._MainWindow.Frame1.Content = page
 
-                                                                 Threading.Thread.Sleep(500)
+                                                                 Thread.Sleep(500)
 
                                                                  page.Validate()
 
 
                                                                  Dim page2 As UpdatePage_2 = page.Host.Content
-                                                                 Threading.Thread.Sleep(500)
+                                                                 Thread.Sleep(500)
                                                                  page2.Validate()
 
                                                                  Dim page3 As UpdatePage_3 = GlobalGUI._MainWindow.Frame1.Content
-                                                                 Threading.Thread.Sleep(500)
+                                                                 Thread.Sleep(500)
                                                                  page3.Validate()
                                                              End Sub)
                                  End Sub)
@@ -249,7 +249,7 @@ Public Class MainWindow
         Debug.WriteLine("Automatically validated defined PIN")
         If (autoStart And CommonAPIGlobals.IsAuthenticated) Then
             Debug.WriteLine("Autostart is true and isAuthenticated is true")
-            Application.Current.Resources("IsAuthenticated") = True
+            Application.Current.Resources("isAuthenticated") = True
             CommonAPIGlobals.IsAuthenticated = True
 
             If Not CommonAPIGlobals.NotificationManager Is Nothing Then
@@ -312,7 +312,7 @@ Public Class MainWindow
             _MainWindow.Frame1.Content = New Dashboard() With {
                     .Host = _MainWindow.Frame1
             }
-        ElseIf (e.Key = Key.F8) Then
+        ElseIf (e.Key = Key.F8 And Not Keyboard.IsKeyDown(Key.LeftCtrl)) Then
             _MainWindow.Frame1.Content = New InvoiceViewer() With {
                     .Host = _MainWindow.Frame1
             }

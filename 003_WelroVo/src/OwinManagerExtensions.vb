@@ -168,12 +168,12 @@ Public Module OwinManagerExtensions
         Return Nothing
     End Function
     <Extension>
-    Public Function GetInvoices(OwinManager As OwinManager) As List(Of ExpandoObject)
+    Public Function GetInvoices(OwinManager As OwinManager, invoiceStatus As Integer, days As Integer) As List(Of ExpandoObject)
         Try
             Using hc As New HttpClient()
                 hc.BaseAddress = New Uri(NetworkHelper.GetIpAddress(AppConfiguration.GetInstance().ServerAddress, AppConfiguration.GetInstance().WebServicePort, "http"))
                 Dim serviceResponse As String
-                serviceResponse = hc.GetStringAsync("/api/v3/db").Result
+                serviceResponse = hc.GetStringAsync("/api/v3/db?invoiceStatus=" & invoiceStatus & "&days=" & days).Result
 
                 If Not serviceResponse Is Nothing Then
                     Dim result As List(Of ExpandoObject) = JsonConvert.DeserializeObject(Of List(Of ExpandoObject))(serviceResponse)

@@ -135,7 +135,7 @@ Public Class ReportView
     End Sub
 
     Sub FillTaxGroups()
-        Dim tx = CommonAPIGlobals.OwinManager.GetStatus
+        Dim tx As Object = CommonAPIGlobals.OwinManager.GetStatus
         Dim lista = New List(Of ComboCheckboxItem)
         ' Without a status the tax group list is left unfilled.
         If Not (tx Is Nothing) Then

@@ -124,7 +124,7 @@ Public Class ServicePanel
         dPicker2.SelectedDate = Now
 
         Try
-            emailBox.Text = AppConfiguration.GetInstance().UserSettings.Email
+            emailBox.Text = AppConfiguration.GetInstance().UserSettings.EmailAddress
         Catch ex As Exception
 
         End Try
@@ -132,7 +132,7 @@ Public Class ServicePanel
     End Sub
 
     Private Sub btnSdcEnable_Copy3_Click(sender As Object, e As RoutedEventArgs)
-        AppConfiguration.GetInstance().UserSettings.Email = emailBox.Text
+        AppConfiguration.GetInstance().UserSettings.EmailAddress = emailBox.Text
         SaveConfig()
     End Sub
 

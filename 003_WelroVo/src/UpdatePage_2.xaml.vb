@@ -81,7 +81,7 @@ Public Class UpdatePage_2
                 Debugger.Log("** There is a problem with loading payload")
             End If
         Else
-            Core.NotificationsController.Notify("Please select version to install", "Info")
+            NotificationsController.Notify("Please select version to install", "Info")
         End If
 
     End Sub
@@ -132,7 +132,7 @@ Public Class UpdatePage_2
                     w.console.IsReadOnly = True
                     w.console.TextWrapping = TextWrapping.Wrap
                     w.console.FontSize = 16
-                    w.WindowStyle = WindowStyle.SingleBorderWindow
+                    w.WindowStyle = Windows.WindowStyle.SingleBorderWindow
                     w.ShowDialog()
 
 
