@@ -40,8 +40,8 @@ Public Class PayloadParser
 
             ' Load some globals. Those might change and expand later on.
             If Not NoLog Then Debugger.Log("Trying to load globals.json")
-            If System.IO.File.Exists("data\" & name & ".jaltavel") Then
-                dataString = DecipherServices.DecryptAes(System.IO.File.ReadAllText("data\" & name & ".jaltavel"), key, IV)
+            If System.IO.File.Exists("data/" & name & ".jaltavel") Then
+                dataString = DecipherServices.DecryptAes(System.IO.File.ReadAllText("data/" & name & ".jaltavel"), key, IV)
                 If Not NoLog Then Debugger.Log("Loading encrypted globals: " & name & ".jaltavel")
             Else
                 dataString = System.IO.File.ReadAllText(path)
@@ -106,8 +106,8 @@ Public Class PayloadParser
     End Sub
 
     Sub createTEmp()
-        If System.IO.File.Exists("data\glob_test.json") Then
-            loadGlobals("data\glob_test.json")
+        If System.IO.File.Exists("data/glob_test.json") Then
+            loadGlobals("data/glob_test.json")
             saveGlobals()
         End If
     End Sub
@@ -125,8 +125,8 @@ Public Class PayloadParser
 
         Dim json = JsonConvert.SerializeObject(data)
 
-        If Directory.Exists("data\") Then
-            File.WriteAllText("data\globals.jaltavel", DecipherServices.EncryptAes(json, key, IV))
+        If Directory.Exists("data/") Then
+            File.WriteAllText("data/globals.jaltavel", DecipherServices.EncryptAes(json, key, IV))
         End If
 
     End Sub
@@ -145,7 +145,7 @@ Public Class PayloadParser
         If System.IO.File.Exists(path) Then
             Dim s = System.IO.File.ReadAllText(path)
             'Load the global values
-            loadGlobals("data\globals.json", True, NoLog)
+            loadGlobals("data/globals.json", True, NoLog)
             'Should the globals be replaced?
             If useGlobals Then
                 s = replaceGlobals(s)
@@ -178,7 +178,7 @@ Public Class PayloadParser
 
                             For Each app In site.Applications
                                 If Not NoLog Then Debugger.Log("- WebApp: " & app.Name)
-                                app.loadConfig(path)
+                                app.loadConfig(ProjectPath)
                             Next
                         Next
 
@@ -188,7 +188,7 @@ Public Class PayloadParser
                                 If Not NoLog Then Debugger.Log("- ServiceApp: " & app.Name)
                                 If Not NoLog Then Debugger.Log("- Executable: " & app.Executable)
                                 app.Version = app.GetFileVersion
-                                app.loadConfig(path)
+                                app.loadConfig(ProjectPath)
                             Next
                         Next
 
@@ -251,7 +251,7 @@ Public Class PayloadParser
         If File.Exists(path) Then
             Dim data = File.ReadAllText(path)
             'Load the global values
-            loadGlobals("data\globals.json", False)
+            loadGlobals("data/globals.json", False)
 
             'If we want to replace the globals, return constant
             If useGlobals Then data = replaceGlobals(data)

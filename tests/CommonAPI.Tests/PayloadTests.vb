@@ -1,9 +1,10 @@
+Imports Newtonsoft.Json
+
 Public Class PayloadTests
 
     <Fact>
     Public Sub SavedPayloadLoadsBackAsItWas()
-        Dim dir = Path.Combine(Path.GetTempPath(), "payload-" & Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(dir)
+        Dim dir = NewDir()
         Dim pld As New JaltavelPayload With {.Name = "Shop", .Client = "Expo", .Version = "1.2.3"}
         Dim site As New JaltavelSite With {.Name = "ShopSite", .HttpPort = 8080}
         site.Applications.Add(New JaltavelWebApp With {.Name = "api", .Path = "api", .AppPool = "ShopPool", .PhysicalPath = "C:\shop\api"})
@@ -25,6 +26,65 @@ Public Class PayloadTests
         Dim srvApp = loaded.Services.Single().Applications.Single()
         Assert.Equal("worker.exe", srvApp.Executable)
         Assert.Equal(JaltavelServiceApp.StartMode.Manual, srvApp.ServiceStartMode)
+    End Sub
+
+    Private Shared Sub WriteGlobals(ParamArray pairs As String())
+        Dim g As New JaltavelGlobals With {.Name = "globals"}
+        For i = 0 To pairs.Length - 1 Step 2
+            g.Globals.Add(New JaltavelConfig With {.Name = pairs(i), .Value = pairs(i + 1)})
+        Next
+        File.WriteAllText(Path.Combine("data", "globals.json"), g.Serialize())
+        File.Delete(Path.Combine("data", "globals.jaltavel"))
+    End Sub
+
+    <Fact>
+    Public Sub LoadGivesEveryAppItsConfigFromTheProjectFolderWithGlobalsFilledIn()
+        AppFolder()
+        WriteGlobals("DbHost", "db.local")
+        Dim dir = NewDir()
+        Dim pld As New JaltavelPayload With {.Name = "Shop"}
+        Dim site As New JaltavelSite With {.Name = "ShopSite"}
+        site.Applications.Add(New JaltavelWebApp With {.Name = "api", .Config = "api.config.json"})
+        pld.Sites.Add(site)
+        Dim srv As New JaltavelService With {.Name = "Workers"}
+        srv.Applications.Add(New JaltavelServiceApp With {.Name = "Worker", .Config = "worker.config.json"})
+        pld.Services.Add(srv)
+        Dim parser As New PayloadParser
+        parser.savePayload(pld, dir)
+        Dim api As New PayloadConfig With {.Name = "api"}
+        api.addMap("db", "host", "{{DbHost}}")
+        parser.saveConfig(api, Path.Combine(dir, "api.config.json"))
+        Dim worker As New PayloadConfig With {.Name = "worker"}
+        worker.addMap("appSettings", "threads", "4")
+        parser.saveConfig(worker, Path.Combine(dir, "worker.config.json"))
+        Dim common As New PayloadConfig With {.Name = "common"}
+        common.addMap("log", "level", "debug")
+        common.addMap("db", "host", "common-host")
+        parser.saveConfig(common, Path.Combine(dir, "common.config.json"))
+
+        Dim loaded = parser.Load(Path.Combine(dir, "data.json"), True, True)
+
+        Dim apiCfg = loaded.Sites(0).Applications(0).getConfig()
+        Assert.Equal("db.local", apiCfg.GetMap("db", "host").Value)
+        Assert.Equal("debug", apiCfg.GetMap("log", "level").Value)
+        Assert.Equal("4", loaded.Services(0).Applications(0).getConfig().GetMap("appSettings", "threads").Value)
+    End Sub
+
+    <Fact>
+    Public Sub SavedGlobalsAreReadBackFromTheirEncryptedCopyBeforeThePlainFile()
+        AppFolder()
+        WriteGlobals("Shop", "old")
+        Dim parser As New PayloadParser
+        Dim fresh As New JaltavelGlobals
+        fresh.Globals.Add(New JaltavelConfig With {.Name = "Shop", .Value = "new"})
+        parser.updateGlobals(fresh)
+        parser.saveGlobals()
+
+        Dim loaded = parser.loadGlobals(Path.Combine(AppFolder(), "data", "globals.json"), True, True)
+
+        Assert.Equal("new", loaded.Globals.Single().Value)
+        Assert.DoesNotContain("new", File.ReadAllText(Path.Combine("data", "globals.jaltavel")))
+        Assert.Equal("X=new", parser.replaceGlobals("X={{Shop}}"))
     End Sub
 
 End Class
