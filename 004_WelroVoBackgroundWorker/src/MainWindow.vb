@@ -38,6 +38,10 @@ Public Class MainWindow
     ShowState()
   End Sub
 
+  Private Sub MainWindow_Disposed(sender As Object, e As EventArgs) Handles Me.Disposed
+    Watch.Dispose()
+  End Sub
+
   Private Sub ShowState()
     State.Text = String.Join(vbCrLf, Programs.Select(Function(p) p.Key & ": " & If(p.Value.HasExited, "exited", "running, process " & p.Value.Id)))
   End Sub
