@@ -39,8 +39,12 @@ Public Class FileServices
 
     Private Event ProgressChanged As IProgressCounter.ProgressChangedEventHandler Implements IProgressCounter.ProgressChanged
 
+    ''' <summary>
+    ''' Ends with a separator, as callers append names to it; mono-service sets the program's folder
+    ''' without one.
+    ''' </summary>
     Public Shared Function GetBaseDirectory() As String
-        Return AppDomain.CurrentDomain.BaseDirectory
+        Return AppDomain.CurrentDomain.BaseDirectory.TrimEnd("\"c, "/"c) & IO.Path.DirectorySeparatorChar
     End Function
 
     ''' <summary>
