@@ -7,8 +7,9 @@ Public Class Utilities
         Dim downloadsFolder As String = "files\downloads\"
         Dim relativePath As String = downloadsFolder & If(Not String.IsNullOrEmpty(data.ClientCode), data.ClientCode, "Default") & "\" & If(Not String.IsNullOrEmpty(data.Project), data.Project, "Default") & "\" & If(Not String.IsNullOrEmpty(data.Version), data.Version, "1.0.0.0") & "\" & IO.Path.GetFileName(data.FileName)
 
-        Dim baseFull As String = IO.Path.GetFullPath(downloadsFolder)
-        Dim targetFull As String = IO.Path.GetFullPath(relativePath)
+        ' Rooted before GetFullPath: Mono reads "\" as a separator only in rooted paths.
+        Dim baseFull As String = IO.Path.GetFullPath(IO.Path.Combine(Environment.CurrentDirectory, downloadsFolder))
+        Dim targetFull As String = IO.Path.GetFullPath(IO.Path.Combine(Environment.CurrentDirectory, relativePath))
         If Not targetFull.StartsWith(baseFull, StringComparison.OrdinalIgnoreCase) Then
             Throw New UnauthorizedAccessException("Download path is outside the downloads folder.")
         End If

@@ -1,0 +1,104 @@
+Imports CommonAPI.FileSystem
+Imports CommonAPI.Management
+
+Public Class FileTests
+
+    Private Shared Function Put(file As String, text As String) As String
+        Directory.CreateDirectory(Path.GetDirectoryName(file))
+        IO.File.WriteAllText(file, text)
+        Return file
+    End Function
+
+    <Fact>
+    Public Sub PackedProjectExtractsToTheDestinationWithoutWhatItsFilterExcludes()
+        Dim project = NewDir()
+        Dim pld As New JaltavelPayload With {.Name = "Shop", .Version = "2.0.0"}
+        Dim site As New JaltavelSite With {.Name = "ShopSite"}
+        site.Applications.Add(New JaltavelWebApp With {.Name = "api", .Source = "data\api"})
+        pld.Sites.Add(site)
+        Call New PayloadParser().savePayload(pld, project)
+        Put(Path.Combine(project, "data", "api", "index.html"), "<html/>")
+        Put(Path.Combine(project, "data", "api", "trace.log"), "noise")
+        Put(Path.Combine(project, "filters.json"), "[{""name"":""*.log"",""path"":"""",""action"":2}]")
+        Dim zip = Path.Combine(NewDir(), "data.zip")
+        Assert.True(Compression.CompressFolder(project, zip))
+
+        Dim dest = NewDir()
+        Dim loaded = New Compression().ExtractProjectToFolder(zip, dest, "filters.json")
+
+        Assert.Equal("2.0.0", loaded.Version)
+        Assert.Equal("<html/>", IO.File.ReadAllText(Path.Combine(dest, "api", "index.html")))
+        Assert.False(IO.File.Exists(Path.Combine(dest, "api", "trace.log")))
+    End Sub
+
+    <Fact>
+    Public Sub CopyOnlyIfNewerSkipsUnchangedFilesAndCopiesChangedOnes()
+        Dim src = NewDir(), dest = NewDir()
+        Dim same = Put(Path.Combine(src, "same.txt"), "source")
+        Dim changed = Put(Path.Combine(src, "sub", "changed.txt"), "new")
+        Put(Path.Combine(dest, "same.txt"), "target")
+        Put(Path.Combine(dest, "sub", "changed.txt"), "old")
+        IO.File.SetLastWriteTime(Path.Combine(dest, "same.txt"), IO.File.GetLastWriteTime(same))
+        IO.File.SetLastWriteTime(Path.Combine(dest, "sub", "changed.txt"), IO.File.GetLastWriteTime(changed).AddHours(-1))
+
+        Dim fs As New FileServices(src, "filters.json")
+        fs.copyFolder(src, dest, True)
+
+        Assert.Equal("target", IO.File.ReadAllText(Path.Combine(dest, "same.txt")))
+        Assert.Equal("new", IO.File.ReadAllText(Path.Combine(dest, "sub", "changed.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub DownloadHistoryIsRebuiltFromThePackagesInTheDownloadsFolder()
+        Dim pkg = Path.Combine(AppFolder(), "files", "downloads", "137", "Till", "3.1.0", "data.zip")
+        Put(pkg, "zip")
+
+        DownloadHistoryManager.Rebuild()
+
+        Dim item = DownloadHistoryManager.DownloadedItems("137").Single(Function(f) f.Project = "Till")
+        Assert.Equal("3.1.0", item.Version)
+        Assert.Equal(pkg, Path.GetFullPath(item.Name))
+        Dim saved = IO.File.ReadAllText(Path.Combine(AppFolder(), "files", "downloads", "history.json"))
+        Assert.Contains("""Till""", saved)
+    End Sub
+
+    <Fact>
+    Public Sub DownloadPathStaysInsideTheDownloadsFolder()
+        AppFolder()
+        Dim good = New CloudFile With {.ClientCode = "7", .Project = "Shop", .Version = "1.0", .FileName = "/7/Shop/1.0/data.zip"}
+        Assert.Equal("files\downloads\7\Shop\1.0\data.zip", Utilities.GetDownloadPath(good))
+        Dim climbing = New CloudFile With {.ClientCode = "7", .Project = "..\..\..", .Version = "1.0", .FileName = "data.zip"}
+        Assert.Throws(Of UnauthorizedAccessException)(Sub() Utilities.GetDownloadPath(climbing))
+    End Sub
+
+    <Fact>
+    Public Sub ArchiveWithAnEntryOutsideTheDestinationIsNotExtracted()
+        Dim zip = Path.Combine(NewDir(), "evil.zip")
+        Using z As New Ionic.Zip.ZipFile()
+            z.AddEntry("ok.txt", "fine")
+            z.AddEntry("../escaped.txt", "bad")
+            z.Save(zip)
+        End Using
+        Dim dest = Path.Combine(NewDir(), "out")
+
+        Assert.False(New NewCompression(zip).DeCompressFolder(zip, dest))
+        Assert.False(IO.File.Exists(Path.Combine(dest, "ok.txt")))
+        Assert.False(IO.File.Exists(Path.Combine(Path.GetDirectoryName(dest), "escaped.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub VersionCheckReportsLibrariesMissingOrDifferentInTheSecondFolder()
+        Dim a = NewDir(), b = NewDir()
+        Dim lib1 = GetType(PayloadParser).Assembly.Location
+        For Each d In {a, b}
+            IO.File.Copy(lib1, Path.Combine(d, "same.dll"))
+            IO.File.SetLastWriteTime(Path.Combine(d, "same.dll"), New Date(2024, 1, 1))
+        Next
+        IO.File.Copy(lib1, Path.Combine(a, "missing.dll"))
+
+        Dim differing As List(Of JaltavelFileVersion) = New FileVersionService().validatePaths(a, b)
+
+        Assert.Equal("missing.dll", Path.GetFileName(differing.Single().FileName))
+    End Sub
+
+End Class
