@@ -211,7 +211,7 @@ Public Class DevPage
         Dim t As New Thread(Sub()
                                 If (CommonAPIGlobals.ServiceManager IsNot Nothing) Then
                                     If CommonAPIGlobals.ServiceManager.Status = ServiceStatus.Running Then
-                                        CommonAPIGlobals.ServiceManager.SendCommand(CommonAPIGlobals.SDCInternalCommands.SetSdcLanguage)
+                                        CommonAPIGlobals.ServiceManager.SendCommand(ZaldeVio.SDCInternalCommands.SetSdcLanguage)
                                     End If
                                 End If
                             End Sub)

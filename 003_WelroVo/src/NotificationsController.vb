@@ -25,7 +25,7 @@ Public Class NotificationsController
 
     Private Shared Function GetIcon() As NotifyIcon
         If trayIcon Is Nothing Then
-            trayIcon = New NotifyIcon() With {.Icon = Drawing.SystemIcons.Application, .Text = "WelroVo SDC", .Visible = True}
+            trayIcon = New NotifyIcon() With {.Icon = System.Drawing.SystemIcons.Application, .Text = "WelroVo SDC", .Visible = True}
             Dim menu As New ContextMenuStrip()
             For Each item In {"Start SDC", "Stop SDC", "Register"}
                 menu.Items.Add(item, Nothing, Sub(s, e) RaiseEvent OnItemClicked(CType(s, ToolStripItem).Text))

@@ -104,7 +104,7 @@ Public Class UpdatePage_2
                               End If
                               ' Bytes are shown as MB rounded to three decimals. For example,
                               ' 5,242,880 bytes shows as 5.
-                              progress.Content = String.Format("{0}/{1} MB downloaded...", Math.Round(totalBytesDownloaded / 1024 / 1024, 3), Math.Round(totalFileSize / 1024 / 1024, 3))
+                              progress.Content = String.Format("{0}/{1} MB downloaded...", Math.Round(totalBytesDownloaded / 1024 / 1024, 3), Math.Round(CDbl(totalFileSize / 1024 / 1024), 3))
                           End Sub)
     End Sub
 
