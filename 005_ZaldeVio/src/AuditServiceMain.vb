@@ -60,6 +60,7 @@ Public Class AuditServiceMain
 
     Protected Overrides Sub OnStop()
         ' Add code here to perform any tear-down necessary to stop your service.
+        AuditServiceInstance.DisableTimer()
     End Sub
 
     'Required by the Component Designer

@@ -109,6 +109,13 @@ Public Class AuditWorker
     End Sub
 
     ''' <summary>
+    ''' True once the queue is drained and no audit run is in progress.
+    ''' </summary>
+    Public Function Complete() As Boolean Implements IServiceWorker.Complete
+        Return DataSource.DataSource.Count = 0 AndAlso Not IsRunning
+    End Function
+
+    ''' <summary>
     ''' The invoice file name is the id handed to each post-script.
     ''' </summary>
     Friend Function Complete(Item As InvoiceDbItem) As Boolean Implements IServiceWorker(Of InvoiceDbItem).Complete
@@ -123,7 +130,7 @@ Public Class AuditWorker
     Public Class AuditWorkerSource
         Implements IServiceDataSource(Of InvoiceDbItem)
 
-        Friend Property Worker As IServiceWorker(Of InvoiceDbItem)
+        Friend Property Worker As IServiceWorker(Of InvoiceDbItem) Implements IServiceDataSource(Of InvoiceDbItem).Worker
 
         Public Property RefreshInterval As TimeSpan _
             Implements IServiceDataSource.RefreshInterval
@@ -231,9 +238,9 @@ Public Class AuditWorker
     Public Function ExportAuditPackage(fileName As String, uid As String) As Integer
         Dim result As Integer = -1
         Dim audit_json = ""
-        NetworkWorker.LogToFile("Checking if file exists on disk: " & AppConfiguration.GetInstance.WelroVoPath & "\Audit\" & fileName & ".json")
-        If IO.File.Exists(AppConfiguration.GetInstance.WelroVoPath & "\Audit\" & fileName & ".json") Then
-            audit_json = IO.File.ReadAllText(AppConfiguration.GetInstance.WelroVoPath & "\Audit\" & fileName & ".json")
+        NetworkWorker.LogToFile("Checking if file exists on disk: " & AppConfiguration.GetInstance.WebServicePath & "\Audit\" & fileName & ".json")
+        If IO.File.Exists(AppConfiguration.GetInstance.WebServicePath & "\Audit\" & fileName & ".json") Then
+            audit_json = IO.File.ReadAllText(AppConfiguration.GetInstance.WebServicePath & "\Audit\" & fileName & ".json")
             If uid Is Nothing Then
                 ' Without a uid, the text before the first dash is used: "AB12-XY-5" gives "AB12".
                 If fileName.Contains("-") Then

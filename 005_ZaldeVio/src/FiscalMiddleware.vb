@@ -85,6 +85,8 @@ Public Class FiscalMiddleware
     Public Property DataSource As IServiceDataSource Implements IServiceWorker(Of ExpandoObject).DataSource
     <JsonIgnore>
     Public Property IsRunning As Boolean Implements IServiceWorker(Of ExpandoObject).IsRunning
+    <JsonIgnore>
+    Public Property access_token As String = "" Implements IServiceWorker(Of ExpandoObject).access_token
 
     Public Property Enabled As Boolean Implements IServiceWorker(Of ExpandoObject).Enabled
 
@@ -196,7 +198,7 @@ Public Class InvoiceBackupWorker
 
     Public Function Process(invoiceId As String) As String Implements IServiceFinalizer(Of String).Process
         ' Nothing is fetched or sent while cloud backup is off.
-        If AppConfiguration.GetInstance().CloudBackupEnabled = False Then Return False
+        If AppConfiguration.GetInstance().UserSettings.CloudBackupEnabled = False Then Return False
         Dim invoice = GetInvoice(invoiceId)
         Dim audit = GetAuditFile(invoiceId)
 

@@ -24,6 +24,7 @@ Public Interface IServiceWorker(Of T)
     ''' Adds a typed Complete next to the parameterless one from IServiceWorker.
     ''' </summary>
     Overloads Function Complete(ByVal Item As T) As Boolean
+    Property access_token As String
 End Interface
 Public Interface IServiceDataSource
     Property RefreshInterval As TimeSpan
@@ -35,4 +36,11 @@ Public Interface IServiceDataSource
     Function GetDataSource() As IList
     Property Worker As IServiceWorker 'passed reference to consuming worker
     Function GetNext(Of T)() As T
+End Interface
+''' <summary>
+''' A data source whose consuming worker works on items of T.
+''' </summary>
+Public Interface IServiceDataSource(Of T)
+    Inherits IServiceDataSource
+    Shadows Property Worker As IServiceWorker(Of T)
 End Interface

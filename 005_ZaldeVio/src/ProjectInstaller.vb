@@ -42,7 +42,7 @@ Imports System.ServiceProcess
         '
         'ServiceInstaller1
         '
-        Me.ServiceInstaller1.ServiceName = "Service1"
+        Me.ServiceInstaller1.ServiceName = "WelroVo.AuditService"
         '
         'ProjectInstaller
         '

@@ -12,7 +12,7 @@ Public Class QrCodeShortener
 Implements IServiceFinalizer(Of String)
     Public Function Process(invoiceId As String) As String Implements IServiceFinalizer(Of String).Process
         ' When disabled, no request is made.
-        If Not AppConfiguration.GetInstance.QrCodeShortenerEnabled Then
+        If Not AppConfiguration.GetInstance.UserSettings.QrCodeShortenerEnabled Then
             Return False
         End If
         Dim verificationUrl = GetQrCodeVerificationUrl(invoiceId)

@@ -17,4 +17,8 @@ Public Enum SDCInternalCommands
     ProofOfAuditRequest = 151
     LaunchDebugger = 152
     UpdateWebService = 153
+    ''' <summary>
+    ''' Sent by the control panel after it saved its settings: the service reloads its configuration.
+    ''' </summary>
+    SetSdcLanguage = 154
 End Enum
