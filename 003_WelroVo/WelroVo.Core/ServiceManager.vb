@@ -1,0 +1,81 @@
+Imports CommonAPI.Management
+
+''' <summary>
+''' The audit service (ZaldeVio.exe in ServicePath). Installed as the Windows service ServiceName,
+''' it is run and sent commands through the service control manager; otherwise its program is run
+''' here (under Mono with mono-service).
+''' </summary>
+Public Class ServiceManager
+    Inherits ManagerBase
+
+    ''' <summary>The service's name (005's AuditServiceMain.ServiceName).</summary>
+    Public Property ServiceName As String = "WelroVo.AuditService"
+
+    Public Sub New(path As String, exe As String, displayName As String)
+        MyBase.New(path, exe, displayName)
+    End Sub
+
+    Private Function IsInstalled() As Boolean
+        Return New WindowsManager().CheckIsInstalled(ServiceName)
+    End Function
+
+    Private Function IsInstalledAndRunning() As Boolean
+        Try
+            Return IsInstalled() AndAlso New ServiceProcess.ServiceController(ServiceName).Status = ServiceProcess.ServiceControllerStatus.Running
+        Catch ex As Exception
+            Return False
+        End Try
+    End Function
+
+    Public Function IsServiceRunning() As Boolean
+        Return ProcessAlive OrElse IsInstalledAndRunning() OrElse RunningElsewhere()
+    End Function
+
+    ''' <summary>
+    ''' Stops the running service, else starts it: False, with the status Error or UnInstalled,
+    ''' when it does not start.
+    ''' </summary>
+    Public Function Toggle() As Boolean
+        If IsServiceRunning() Then
+            [Stop]()
+            Return True
+        End If
+        If IsInstalled() Then
+            Status = If(New WindowsManager().StartService(ServiceName), ServiceStatus.Auto, ServiceStatus.Error)
+        ElseIf Not IO.File.Exists(ExecutablePath) Then
+            Status = ServiceStatus.UnInstalled
+        Else
+            Try
+                StartProcess("mono-service", "--no-daemon")
+                If OwnProcess.WaitForExit(1000) Then OwnProcess = Nothing
+                Status = If(OwnProcess Is Nothing, ServiceStatus.Error, ServiceStatus.Running)
+            Catch ex As Exception
+                CommonAPI.Debugger.Log("Error while starting " & DisplayName & ": " & ex.Message)
+                Status = ServiceStatus.Error
+            End Try
+        End If
+        Return Status = ServiceStatus.Running Or Status = ServiceStatus.Auto
+    End Function
+
+    Public Sub [Stop]()
+        If ProcessAlive Then
+            StopProcess()
+        ElseIf IsInstalledAndRunning() Then
+            Call New WindowsManager().StopService(ServiceName)
+        ElseIf RunningElsewhere() Then
+            Call New WindowsManager().KillProcess(Executable, ServicePath)
+        End If
+        Status = ServiceStatus.Stopped
+    End Sub
+
+    ''' <summary>
+    ''' Sends a custom command (005's SDCInternalCommands, 128-255) through the service control
+    ''' manager; False when it cannot be delivered.
+    ''' </summary>
+    Public Function SendCommand(command As Integer) As Boolean
+        Dim sent = New WindowsManager().SendCustomCommand(ServiceName, CStr(command))
+        CommonAPI.Debugger.Log("Command " & command & " to " & ServiceName & If(sent, " sent", " not delivered"))
+        Return sent
+    End Function
+
+End Class
