@@ -1,11 +1,13 @@
-Imports System.Net.Http
+Imports System.IO
+Imports System.Net
 Imports System.Security.Cryptography.X509Certificates
 Imports Newtonsoft.Json.Linq
 
 ''' <summary>
 ''' Gets a token for a UID from the tax authority's token API: GET {taxCoreApiUrl}/api/token?uid=
 ''' over TLS with the certificate as the client certificate. The reply is {"token", "expiresAt"}.
-''' A refused or failed request throws; the expiry of the last token stays for GetExpiresAt.
+''' A refused or failed request throws a WebException, which can cross into the caller's
+''' domain; the expiry of the last token stays for GetExpiresAt.
 ''' </summary>
 Public Class TaxAuthorityCommander
 
@@ -23,10 +25,10 @@ Public Class TaxAuthorityCommander
 
         SetPinForPrivateKey(certificate, PIN)
 
-        Dim handler As New HttpClientHandler()
-        If certificate IsNot Nothing Then handler.ClientCertificates.Add(certificate)
-        Using client As New HttpClient(handler)
-            Dim reply = JObject.Parse(client.GetStringAsync(taxCoreApiUrl.TrimEnd("/"c) & "/api/token?uid=" & Uri.EscapeDataString(UID)).GetAwaiter().GetResult())
+        Dim request = DirectCast(WebRequest.Create(taxCoreApiUrl.TrimEnd("/"c) & "/api/token?uid=" & Uri.EscapeDataString(UID)), HttpWebRequest)
+        If certificate IsNot Nothing Then request.ClientCertificates.Add(certificate)
+        Using response = request.GetResponse(), reader As New StreamReader(response.GetResponseStream())
+            Dim reply = JObject.Parse(reader.ReadToEnd())
             expiresAt = reply.Value(Of Date?)("expiresAt")
             Return reply.Value(Of String)("token")
         End Using

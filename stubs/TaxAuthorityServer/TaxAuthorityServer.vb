@@ -103,10 +103,10 @@ Public Class Server
 
     ''' <summary>
     ''' A self-signed certificate named name (also good for the host localhost) with its private
-    ''' key, valid from yesterday for a year.
+    ''' key (1024 bits, quick to make), valid from yesterday for a year.
     ''' </summary>
     Public Shared Function CreateCertificate(name As String) As X509Certificate2
-        Dim key As New RSACryptoServiceProvider(2048)
+        Dim key As New RSACryptoServiceProvider(1024)
         Dim builder As New Mono.Security.X509.X509CertificateBuilder(3) With {
             .SerialNumber = Guid.NewGuid().ToByteArray(),
             .IssuerName = "CN=" & name,
