@@ -36,16 +36,20 @@ Public Class FileTests
         Dim src = NewDir(), dest = NewDir()
         Dim same = Put(Path.Combine(src, "same.txt"), "source")
         Dim changed = Put(Path.Combine(src, "sub", "changed.txt"), "new")
+        Put(Path.Combine(src, "added.txt"), "added")
         Put(Path.Combine(dest, "same.txt"), "target")
         Put(Path.Combine(dest, "sub", "changed.txt"), "old")
-        IO.File.SetLastWriteTime(Path.Combine(dest, "same.txt"), IO.File.GetLastWriteTime(same))
-        IO.File.SetLastWriteTime(Path.Combine(dest, "sub", "changed.txt"), IO.File.GetLastWriteTime(changed).AddHours(-1))
+        For Each f In {same, Path.Combine(dest, "same.txt"), changed}
+            IO.File.SetLastWriteTime(f, New Date(2024, 1, 1))
+        Next
+        IO.File.SetLastWriteTime(Path.Combine(dest, "sub", "changed.txt"), New Date(2023, 1, 1))
 
         Dim fs As New FileServices(src, "filters.json")
         fs.copyFolder(src, dest, True)
 
         Assert.Equal("target", IO.File.ReadAllText(Path.Combine(dest, "same.txt")))
         Assert.Equal("new", IO.File.ReadAllText(Path.Combine(dest, "sub", "changed.txt")))
+        Assert.Equal("added", IO.File.ReadAllText(Path.Combine(dest, "added.txt")))
     End Sub
 
     <Fact>

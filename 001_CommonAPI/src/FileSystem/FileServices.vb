@@ -455,14 +455,15 @@ Public Class FileServices
                 Try
 
                     ' The trailing separator lets Replace strip it too. With src "C:\s", a file in
-                    ' "C:\s\a" gives subFolder "a\", and a top-level file gives "".
+                    ' "C:\s\a" gives subFolder "a\", and a top-level file gives "". GetFullPath ends
+                    ' with the system's separator, so subFolder does too.
                     If Not src.EndsWith("\") Then
                         src = src & "\"
                     End If
                     Dim fullPath As String = Path.GetFullPath(src)
 
                     Dim objPath As String = Path.GetDirectoryName(obj)
-                    Dim subFolder = IO.Path.GetDirectoryName(obj) & "\"
+                    Dim subFolder = IO.Path.GetDirectoryName(obj) & IO.Path.DirectorySeparatorChar
                     subFolder = subFolder.Replace(fullPath, "")
 
                     src = fullPath

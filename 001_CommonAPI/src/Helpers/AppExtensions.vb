@@ -58,7 +58,7 @@ Public Module AppExtensions
         If Not app Is Nothing Then
             Dim wm As New WebManager
             If wm.doesSiteExists(siteName) And wm.DoesWebAppExists(siteName, app.Name) Then
-                wm.InstallWebApp(app.Path, app.AppPool, app.PhysicalPath, siteName)
+                wm.RemoveWebApp(app.Path, app.AppPool, app.PhysicalPath, siteName)
             End If
         End If
     End Sub
