@@ -1,0 +1,202 @@
+Imports System.Net
+Imports System.Net.Http
+Imports System.Net.Sockets
+Imports System.Text
+Imports Newtonsoft.Json.Linq
+
+''' <summary>
+''' The audit service's jobs, each started as the service starts them (a custom command or its
+''' timer), against the SDC and cloud stand-ins on 127.0.0.1.
+''' </summary>
+Public Class AuditServiceTests
+    Implements IDisposable
+
+    Private Const Uid = "TEST0001"
+    Private ReadOnly sdc As New SdcServer.Server()
+    Private ReadOnly cloud As New UpdateServer.Server()
+    Private ReadOnly root As String = Path.Combine(Path.GetTempPath(), "zaldevio-" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly config As AppConfiguration = AppConfiguration.GetInstance()
+    Private service As AuditService
+
+    Public Sub New()
+        sdc.Uid = Uid
+        sdc.AuditFolder = Path.Combine(root, "sdc", "Audit")
+        sdc.Start()
+        cloud.Start()
+        config.UID = Uid
+        config.ServerAddress = "127.0.0.1"
+        config.WebServicePort = New Uri(sdc.Url).Port
+        config.CloudService = cloud.Url
+        config.WebServicePath = Path.Combine(root, "sdc")
+        config.LocalAuditPath = Path.Combine(root, "local")
+        config.FiscalMiddleWarePath = Path.Combine(root, "fm")
+        config.IsLocalAudit = False
+        config.AuditInterval = TimeSpan.FromSeconds(1)
+        config.UserSettings = New AppConfiguration.UserSettingsInfo With {.ServiceTimerInterval = "01:00:00"}
+        Directory.CreateDirectory(config.LocalAuditPath)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        ' waits for a tick in progress
+        If service IsNot Nothing Then service.OnCustomCommand(SDCInternalCommands.StopTimers)
+        sdc.Stop()
+        cloud.Stop()
+        Try
+            Directory.Delete(root, True)
+        Catch ex As IOException
+        End Try
+    End Sub
+
+    Private Function Start() As AuditService
+        service = New AuditService(New AuditServiceMain())
+        Return service
+    End Function
+
+    ''' <summary>A point of sale has the SDC fiscalize an invoice; returns its invoice number.</summary>
+    Private Function Fiscalize(requestId As String) As String
+        Using hc As New HttpClient()
+            Dim reply = hc.PostAsync(sdc.Url & "/api/v3/invoices", New StringContent("{""requestId"":""" & requestId & """}", Encoding.UTF8, "application/json")).Result
+            Return JObject.Parse(reply.Content.ReadAsStringAsync().Result)("invoiceNumber").ToString()
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub PostAuditPackages_UploadsQueuedInvoices_AndTheSdcMarksThem()
+        Dim number = Fiscalize("r1")
+        Start().OnCustomCommand(SDCInternalCommands.PostAuditPackages)
+        Assert.Equal({number}, sdc.Uploaded)
+        Assert.Equal(4, CInt(sdc.Db.Single()("status")))
+        ' the post-scripts are switched off
+        Assert.Empty(cloud.QrCodes)
+        Assert.Empty(cloud.Backups)
+    End Sub
+
+    <Fact>
+    Public Sub PostAuditPackages_WithABlankLocalAuditPath_UploadsInstead()
+        config.IsLocalAudit = True
+        config.LocalAuditPath = " "
+        Dim number = Fiscalize("r1")
+        Start().OnCustomCommand(SDCInternalCommands.PostAuditPackages)
+        Assert.Equal({number}, sdc.Uploaded)
+        Assert.False(config.IsLocalAudit)
+    End Sub
+
+    <Fact>
+    Public Sub ProofOfAuditRequest_InLocalAudit_WritesTheArpFile()
+        config.IsLocalAudit = True
+        Fiscalize("r1")
+        Start().OnCustomCommand(SDCInternalCommands.ProofOfAuditRequest)
+        Dim arp = File.ReadAllBytes(Path.Combine(config.LocalAuditPath, Uid, Uid & ".arp"))
+        Assert.Equal(1, CInt(JObject.Parse(Encoding.UTF8.GetString(arp))("issued")))
+    End Sub
+
+    <Fact>
+    Public Sub PostAuditPackages_InLocalAudit_CopiesThePackage_AndMarksIt()
+        config.IsLocalAudit = True
+        Dim number = Fiscalize("r1")
+        Start().OnCustomCommand(SDCInternalCommands.PostAuditPackages)
+        Assert.Equal(File.ReadAllText(Path.Combine(sdc.AuditFolder, number & ".json")),
+                     File.ReadAllText(Path.Combine(config.LocalAuditPath, Uid, number & ".json")))
+        Assert.Equal(4, CInt(sdc.Db.Single()("status")))
+        Assert.Empty(sdc.Uploaded)
+    End Sub
+
+    <Fact>
+    Public Sub Timer_FiscalizesAnImportedInvoice_IntoExport()
+        config.UserSettings.FiscalMiddlewareEnabled = True
+        config.UserSettings.ServiceTimerInterval = "00:00:01"
+        config.AuditInterval = TimeSpan.FromHours(1)
+        Dim import = Path.Combine(config.FiscalMiddleWarePath, "Import", Uid)
+        Directory.CreateDirectory(import)
+        File.WriteAllText(Path.Combine(import, "r9.json"), "{""requestId"":""r9"",""invoiceNumber"":""9""}")
+        Start()
+        Dim export = Path.Combine(config.FiscalMiddleWarePath, "Export", Uid, Uid & "-" & Uid & "-1.json")
+        Dim deadline = Now.AddSeconds(20)
+        Do Until File.Exists(export) OrElse Now > deadline
+            Threading.Thread.Sleep(200)
+        Loop
+        Threading.Thread.Sleep(200)
+        Assert.Equal("00-" & Uid, JObject.Parse(File.ReadAllText(export))("mrc").ToString())
+        Assert.Equal("WelroVo-9", sdc.Packages.Values.Single()("request")("invoiceNumber").ToString())
+        Assert.False(File.Exists(Path.Combine(import, "r9.json")))
+    End Sub
+
+    <Fact>
+    Public Sub PostAuditPackages_QrCodeShortener_SendsTheVerificationUrlToTheCloud()
+        config.UserSettings.QrCodeShortenerEnabled = True
+        Dim number = Fiscalize("r1")
+        Start().OnCustomCommand(SDCInternalCommands.PostAuditPackages)
+        Dim qr = cloud.QrCodes.Single()
+        Assert.Equal(number, qr("FiscalId").ToString())
+        Assert.Equal(Uid, qr("UID").ToString())
+        Assert.Equal(sdc.Invoices(number)("verificationUrl").ToString(), qr("VerificationUrl").ToString())
+    End Sub
+
+    <Fact>
+    Public Sub PostAuditPackages_CloudBackup_SendsTheInvoiceAndItsAudit()
+        config.UserSettings.CloudBackupEnabled = True
+        Dim number = Fiscalize("r1")
+        Start().OnCustomCommand(SDCInternalCommands.PostAuditPackages)
+        Dim backup = cloud.Backups.Single()
+        Assert.Equal(number, backup("invoiceNumber").ToString())
+        Assert.Equal("r1", backup("invoice")("requestId").ToString())
+        Assert.Equal(number, backup("audit")("invoiceNumber").ToString())
+    End Sub
+
+    <Fact>
+    Public Sub GetNtpTime_TakesTheTimeFromTheNtpServer()
+        Dim serverTime = New DateTime(2001, 2, 3, 4, 5, 6, DateTimeKind.Utc)
+        Dim received As New Concurrent.BlockingCollection(Of DateTime)
+        Dim handler As NTPHelper.OnTimeReceivedEventHandler = Sub(t, at) received.Add(t)
+        AddHandler NTPHelper.OnTimeReceived, handler
+        Try
+            Using ntp As New UdpClient(New IPEndPoint(IPAddress.Loopback, 123))
+                ntp.Client.ReceiveTimeout = 5000
+                NTPHelper.NTP_Server = "127.0.0.1"
+                Start().OnCustomCommand(SDCInternalCommands.GetNtpTime)
+                ' answer as an NTP server: version 3, mode 4, the transmit time at byte 40
+                Dim client As IPEndPoint = Nothing
+                ntp.Receive(client)
+                Dim reply(47) As Byte
+                reply(0) = &H1C
+                Dim seconds = BitConverter.GetBytes(CUInt((serverTime - New DateTime(1900, 1, 1, 0, 0, 0, DateTimeKind.Utc)).TotalSeconds))
+                Array.Reverse(seconds)
+                seconds.CopyTo(reply, 40)
+                ntp.Send(reply, reply.Length, client)
+            End Using
+            Dim got As DateTime
+            Assert.True(received.TryTake(got, 5000))
+            Assert.Equal(serverTime, got)
+        Finally
+            RemoveHandler NTPHelper.OnTimeReceived, handler
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub MonoService_Starts_Logs_Ticks_AndStopsOnTerm()
+        ' the service's folder: this build's ZaldeVio.exe beside its libraries and a config.json
+        Dim dir = Path.Combine(root, "service")
+        Directory.CreateDirectory(dir)
+        For Each f In Directory.GetFiles(AppDomain.CurrentDomain.BaseDirectory)
+            File.Copy(f, Path.Combine(dir, Path.GetFileName(f)))
+        Next
+        config.UserSettings.ServiceTimerInterval = "00:00:01"
+        File.WriteAllText(Path.Combine(dir, "config.json"), AppConfiguration.Serialize(False))
+        Dim info As New ProcessStartInfo("mono-service", "--no-daemon -l:" & Path.Combine(dir, "lock") & " ZaldeVio.exe") With {
+            .WorkingDirectory = dir, .UseShellExecute = False}
+        info.EnvironmentVariables("MONO_IOMAP") = "all"
+        Using host = Process.Start(info)
+            Dim log = ""
+            Dim deadline = Now.AddSeconds(30)
+            Do Until log.Contains("Timer tick") OrElse Now > deadline
+                Threading.Thread.Sleep(300)
+                log = If(Directory.Exists(Path.Combine(dir, "logs")), String.Concat(Directory.GetFiles(Path.Combine(dir, "logs")).Select(AddressOf File.ReadAllText)), "")
+            Loop
+            Assert.Contains("Audit service starting for " & Uid, log)
+            Assert.Contains("Timer tick", log)
+            Process.Start("kill", host.Id.ToString()).WaitForExit()
+            Assert.True(host.WaitForExit(15000))
+        End Using
+        Assert.Contains("Timer stopped", String.Concat(Directory.GetFiles(Path.Combine(dir, "logs")).Select(AddressOf File.ReadAllText)))
+    End Sub
+End Class
