@@ -36,6 +36,26 @@ Public Class Dashboard
         Dispatcher.BeginInvoke(New Action(AddressOf ValidateGUI))
     End Sub
 
+    Private Sub OnRequest(method As String, url As String, body As String)
+        CommonAPI.Debugger.Log("Control panel server: " & method & " " & url)
+    End Sub
+
+    ''' <summary>
+    ''' The control panel's own server: a message posted to it is shown in the tray.
+    ''' </summary>
+    Private Function OnResponse(url As String, body As String) As String
+        NotificationsController.Notify(body, "WelroVo")
+        Return "{""status"":""ok""}"
+    End Function
+
+    ''' <summary>
+    ''' A page read from it shows the services' states.
+    ''' </summary>
+    Private Function OnPageResponse(url As String) As String
+        Return "<html><body>SDC: " & CommonAPIGlobals.OwinManager.Status.ToString() & "<br/>Audit service: " & CommonAPIGlobals.ServiceManager.Status.ToString() &
+            "<br/>Notifications: " & CommonAPIGlobals.NotificationManager.Status.ToString() & "</body></html>"
+    End Function
+
     Private Sub btnSdc_Click(sender As Object, e As RoutedEventArgs) Handles btnSdc.Click
         controller.ToggleOwinManager()
         ValidateGUI()
