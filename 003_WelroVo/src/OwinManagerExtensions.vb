@@ -341,7 +341,7 @@ Public Module OwinManagerExtensions
     <Extension>
     Public Function GetTokenExpiryDate(OwinManager As OwinManager) As Date?
         If Not String.IsNullOrEmpty(AppConfiguration.GetInstance().SmartCardClass) Then
-            Return ""
+            Return Nothing
         Else
             Dim expiresAt As Date? = Nothing
             Try
