@@ -11,6 +11,9 @@ Module Place
         Dim dir = AppDomain.CurrentDomain.BaseDirectory
         Environment.CurrentDirectory = dir
         Directory.CreateDirectory(Path.Combine(dir, "data"))
+        ' The runner's app domain has no trailing separator on its base directory, and the code
+        ' appends "data\..." to it: that folder must exist too.
+        Directory.CreateDirectory(dir & "data")
         Return dir
     End Function
 End Module

@@ -586,7 +586,7 @@ Public Class CloudManager
         Dim appIV = Text.Encoding.UTF8.GetBytes("PLACEHOLDER_KEY!")
         Dim authJson = Helpers.JSONHelper.Serialize(AuthorizationHeader)
         Dim authEncrypted = FileSystem.DecipherServices.EncryptAes(authJson, appPsw, appIV)
-        IO.File.WriteAllText("data\" & AppDomain.CurrentDomain.FriendlyName & ".authorization", authEncrypted)
+        IO.File.WriteAllText("data/" & AppDomain.CurrentDomain.FriendlyName & ".authorization", authEncrypted)
 
     End Sub
     Public Shared Function GetAuthorization() As RclAuthorization
@@ -598,8 +598,8 @@ Public Class CloudManager
         Return full.StartsWith(root, StringComparison.OrdinalIgnoreCase)
     End Function
     Public Shared Sub LoadAuthorization()
-        If IO.File.Exists("data\" & AppDomain.CurrentDomain.FriendlyName & ".authorization") Then
-            Dim authEncryptedFile = IO.File.ReadAllText("data\" & AppDomain.CurrentDomain.FriendlyName & ".authorization")
+        If IO.File.Exists("data/" & AppDomain.CurrentDomain.FriendlyName & ".authorization") Then
+            Dim authEncryptedFile = IO.File.ReadAllText("data/" & AppDomain.CurrentDomain.FriendlyName & ".authorization")
             Dim appPsw = Text.Encoding.UTF8.GetBytes("PLACEHOLDER_KEY!")
             Dim appIV = Text.Encoding.UTF8.GetBytes("PLACEHOLDER_KEY!")
             Dim authDecrypt = FileSystem.DecipherServices.DecryptAes(authEncryptedFile, appPsw, appIV)
