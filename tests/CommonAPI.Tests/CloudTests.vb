@@ -141,4 +141,16 @@ Public Class CloudTests
         Assert.Equal(token, CloudManager.Token)
     End Sub
 
+    <Fact>
+    Public Sub InstalledAppsAreSavedAndLoadedBack()
+        InstallManager.InstalledItems.Clear()
+        InstallManager.addItem("7", New JaltavelApp With {.Name = "till", .Version = "2.0.0"}, CloudManager.CloudTransactionStatus.OK)
+        InstallManager.Save()
+        InstallManager.InstalledItems.Clear()
+
+        InstallManager.Load()
+
+        Assert.Equal("2.0.0", InstallManager.InstalledItems("7").Single().Version)
+    End Sub
+
 End Class

@@ -583,7 +583,7 @@ Namespace Management
             End Sub
 
             Public Function getConfig(project As String, clientCode As String, name As String, computerID As String) As List(Of CloudConfig) Implements ICloudServiceManager.getConfig
-                Return db.getConfig(project, clientCode, name, computerID)
+                Return db.getConfig(clientCode, project, name, computerID)
             End Function
 
             Public Sub deleteService(Current As CloudService) Implements ICloudServiceManager.deleteService

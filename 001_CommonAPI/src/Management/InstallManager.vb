@@ -52,9 +52,9 @@ Public Class InstallManager
 
         ' Once the folder exists, installation_history.json must exist too, because ReadAllText
         ' throws when it is missing.
-        If IO.Directory.Exists("files\downloads\") Then
+        If IO.Directory.Exists("files/downloads/") Then
 
-            Dim content = IO.File.ReadAllText("files\downloads\installation_history.json")
+            Dim content = IO.File.ReadAllText("files/downloads/installation_history.json")
             Dim tmp = JsonConvert.DeserializeObject(Of List(Of InstallHistory))(content)
 
             ' Clearing happens only after a successful parse, so a read or parse failure keeps the
@@ -89,14 +89,14 @@ Public Class InstallManager
 
         serialized = JsonConvert.SerializeObject(tmp, Formatting.Indented)
 
-        If IO.Directory.Exists("files\downloads\") = False Then
+        If IO.Directory.Exists("files/downloads/") = False Then
 
-            IO.Directory.CreateDirectory("files\downloads")
+            IO.Directory.CreateDirectory("files/downloads")
 
         End If
 
 
-        System.IO.File.WriteAllText("files\downloads\installation_history.json", serialized)
+        System.IO.File.WriteAllText("files/downloads/installation_history.json", serialized)
 
     End Sub
 
