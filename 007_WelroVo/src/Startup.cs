@@ -20,6 +20,8 @@ public class Startup
         // scans controllers from the assemblies it returns.
         config.Services.Replace(typeof(System.Web.Http.Dispatcher.IAssembliesResolver), new CustomAssembliesResolver());
         config.MapHttpAttributeRoutes();
+        // Convention routes for the controllers without attribute routes, such as errorEx.
+        config.Routes.MapHttpRoute("DefaultApi", "api/{controller}/{id}", new { id = RouteParameter.Optional });
 
          config.Services.Replace(typeof (System.Web.Http.ExceptionHandling.IExceptionLogger), new ExceptionLog());
          config.Services.Replace(typeof (System.Web.Http.ExceptionHandling.IExceptionHandler), new ExceptionWatch());

@@ -6,6 +6,7 @@ using System.Diagnostics;
 using System.IO;
 using System.Text;
 using System.Threading.Tasks;
+using WelroVo;
 using WelroVo.Models;
 using Newtonsoft.Json;
 using Owin;
