@@ -144,6 +144,24 @@ Public Class AuditServiceTests
     End Sub
 
     <Fact>
+    Public Sub SetSdcLanguage_AfterTheControlPanelSaved_ReloadsConfigJson()
+        Dim service = Start()
+        Assert.Null(service.FiscalMiddleware)
+        ' as the control panel saves it and hands it on beside the service
+        config.UserSettings.FiscalMiddlewareEnabled = True
+        Dim file = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "config.json")
+        IO.File.WriteAllText(file, AppConfiguration.Serialize(False))
+        config.UserSettings.FiscalMiddlewareEnabled = False
+        Try
+            service.OnCustomCommand(SDCInternalCommands.SetSdcLanguage)
+        Finally
+            IO.File.Delete(file)
+        End Try
+        Assert.NotNull(service.FiscalMiddleware)
+        Assert.True(AppConfiguration.GetInstance().UserSettings.FiscalMiddlewareEnabled)
+    End Sub
+
+    <Fact>
     Public Sub GetNtpTime_TakesTheTimeFromTheNtpServer()
         Dim serverTime = New DateTime(2001, 2, 3, 4, 5, 6, DateTimeKind.Utc)
         Dim received As New Concurrent.BlockingCollection(Of DateTime)
