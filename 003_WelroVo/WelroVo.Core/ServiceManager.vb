@@ -27,8 +27,29 @@ Public Class ServiceManager
         End Try
     End Function
 
+    ''' <summary>
+    ''' The process that holds mono-service's lock (its id is in the lock file), when it is alive.
+    ''' A lock left by a process that was killed is removed, as it would keep the service from
+    ''' starting.
+    ''' </summary>
+    Private Function MonoServiceHolder() As Process
+        Dim lockFile = Path.Combine(Path.GetTempPath(), Executable & ".lock")
+        If Not OnMono OrElse Not IO.File.Exists(lockFile) Then Return Nothing
+        Try
+            Dim pid As Integer
+            If Integer.TryParse(IO.File.ReadAllText(lockFile).Trim(), pid) Then
+                Dim holder = Process.GetProcessById(pid)
+                If Not holder.HasExited Then Return holder
+            End If
+        Catch ex As ArgumentException
+            ' No process with that id.
+        End Try
+        IO.File.Delete(lockFile)
+        Return Nothing
+    End Function
+
     Public Function IsServiceRunning() As Boolean
-        Return ProcessAlive OrElse IsInstalledAndRunning() OrElse RunningElsewhere()
+        Return ProcessAlive OrElse IsInstalledAndRunning() OrElse RunningElsewhere() OrElse MonoServiceHolder() IsNot Nothing
     End Function
 
     ''' <summary>
@@ -64,6 +85,9 @@ Public Class ServiceManager
             Call New WindowsManager().StopService(ServiceName)
         ElseIf RunningElsewhere() Then
             Call New WindowsManager().KillProcess(Executable, ServicePath)
+        Else
+            Dim holder = MonoServiceHolder()
+            If holder IsNot Nothing Then Process.Start(New ProcessStartInfo("kill", "-TERM " & holder.Id) With {.UseShellExecute = False}).WaitForExit()
         End If
         Status = ServiceStatus.Stopped
     End Sub

@@ -73,14 +73,14 @@ Public Class ServiceManagerTests
             Assert.True(sm.Toggle())
             Dim pid = Process.GetProcesses().First(Function(p) p.Id <> Process.GetCurrentProcess().Id AndAlso IsServiceProcess(p)).Id
             Process.GetProcessById(pid).Kill()
-            ' Killed, mono-service leaves its lock behind.
-            IO.File.Delete(Path.Combine(Path.GetTempPath(), "ZaldeVio.exe.lock"))
             Dim deadline = Now.AddSeconds(10)
             Do While sm.Status <> ServiceStatus.Stopped AndAlso Now < deadline
                 Threading.Thread.Sleep(100)
             Loop
             Assert.Equal(ServiceStatus.Stopped, sm.Status)
             Assert.Equal(New ServiceStatus() {ServiceStatus.Running, ServiceStatus.Stopped, ServiceStatus.Running, ServiceStatus.Stopped}, seen.ToArray())
+            ' The lock the killed service left behind does not keep it from starting again.
+            Assert.True(sm.Toggle())
         Finally
             If sm.IsServiceRunning() Then sm.Stop()
         End Try
