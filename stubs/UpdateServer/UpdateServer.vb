@@ -196,7 +196,8 @@ Public Class Server
 
     Private Function AddFileRecord(posted As JObject) As JObject
         Dim rel = CStr(posted("Data"))
-        Dim onDisk = Path.Combine(FilesRoot, rel.TrimStart("/"c))
+        ' As CloudManager downloads it: a name under /files/ as it is, any other under /files.
+        Dim onDisk = Path.Combine(FilesRoot, If(rel.StartsWith("/files/"), rel.Substring(7), rel.TrimStart("/"c)))
         Dim f As New JObject From {
             {"id", NewId()}, {"Name", posted("Name")}, {"FileName", rel}, {"Project", posted("ProjectName")},
             {"ClientCode", posted("ClientCode")}, {"Version", posted("Version")}, {"uid", posted("uid")}, {"platform", posted("platform")},

@@ -195,12 +195,12 @@ Namespace Management
                 Return False
             End If
 
-            If Not (IO.Directory.Exists("files\temp")) Then
-                IO.Directory.CreateDirectory("files\temp")
+            If Not (IO.Directory.Exists("files/temp")) Then
+                IO.Directory.CreateDirectory("files/temp")
             End If
 
-            If Not (IO.Directory.Exists("files\temp\data")) Then
-                IO.Directory.CreateDirectory("files\temp\data")
+            If Not (IO.Directory.Exists("files/temp/data")) Then
+                IO.Directory.CreateDirectory("files/temp/data")
             End If
 
 
@@ -219,7 +219,7 @@ Namespace Management
                 End If
             End If
 
-            fileservices.deleteAllFilesAndSubfolders("files\temp\")
+            fileservices.deleteAllFilesAndSubfolders("files/temp/")
             For Each s As JaltavelService In payload.Services
 
                 For Each virc As JaltavelServiceApp In s.Applications
@@ -230,8 +230,8 @@ Namespace Management
                         End If
                     End If
 
-                    Dim new_file As String = "files\temp\data\" & virc.Name
-                    Dim temp_file As String = "files\temp\"
+                    Dim new_file As String = "files/temp/data/" & virc.Name
+                    Dim temp_file As String = "files/temp/"
 
                     If Not (IO.Directory.Exists(new_file)) Then
                         IO.Directory.CreateDirectory(new_file)
