@@ -56,7 +56,7 @@ Partial Public Class DesktopManager
                 Debug.WriteLine(prc.MainModule.FileName)
                 ' Exact, case-sensitive match against the full module path, so path must have no
                 ' trailing backslash.
-                If path & "\" & exe = prc.MainModule.FileName Then
+                If IO.Path.GetFullPath(path & "\" & exe) = prc.MainModule.FileName Then
                     Return True
                 End If
             Next

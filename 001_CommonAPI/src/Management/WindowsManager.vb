@@ -17,7 +17,7 @@ Partial Public Class WindowsManager
             ' Exited processes are skipped before their MainModule is read.
             If proc.HasExited Then
             Else
-                If path & "\" & exe = proc.MainModule.FileName Then
+                If IO.Path.GetFullPath(path & "\" & exe) = proc.MainModule.FileName Then
                     Return True
                 End If
             End If
@@ -29,7 +29,7 @@ Partial Public Class WindowsManager
         For Each proc In procs
             Debug.WriteLine(proc.MainModule.FileName)
             ' Only the first process whose full path matches is killed.
-            If path & "\" & exe = proc.MainModule.FileName Then
+            If IO.Path.GetFullPath(path & "\" & exe) = proc.MainModule.FileName Then
                 proc.Kill()
                 Return True
             End If
