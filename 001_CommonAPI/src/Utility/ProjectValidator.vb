@@ -4,10 +4,10 @@ Namespace Utility
     Public Class ProjectValidator
         Public Shared Sub ValidateStructure()
             ' These are relative paths, so they resolve against the current working directory.
-            CreateMissingFolder("data\")
-            CreateMissingFolder("files\")
-            CreateMissingFolder("files\downloads\")
-            CreateMissingFolder("files\extracted\")
+            CreateMissingFolder("data/")
+            CreateMissingFolder("files/")
+            CreateMissingFolder("files/downloads/")
+            CreateMissingFolder("files/extracted/")
         End Sub
 
         Private Shared Sub CreateMissingFolder(Path As String)

@@ -1,0 +1,90 @@
+Imports System.Collections
+Imports System.IO.Pipes
+Imports CommonAPI.Management
+
+Public Class LoggingTests
+
+    <Fact>
+    Public Sub LogLinesReachListenersOnTheirChannelAndTheLogFile()
+        Dim heard As New Concurrent.ConcurrentBag(Of String)
+        Dim listener As Debugger.LoggedEventHandler = Sub(e, channel) heard.Add(channel & "|" & e)
+        AddHandler Debugger.Logged, listener
+        Try
+            Debugger.Log("Copied {0} of {1}", "3", "10")
+            Debugger.DevLog("only for developers")
+        Finally
+            RemoveHandler Debugger.Logged, listener
+        End Try
+        Assert.Contains(heard, Function(l) l.StartsWith("public|") AndAlso l.EndsWith(" >> Copied 3 of 10"))
+        Assert.Contains(heard, Function(l) l.StartsWith("private|") AndAlso l.EndsWith(" >> only for developers"))
+
+        Dim mark = Guid.NewGuid().ToString()
+        Debugger.LogToFile(mark)
+
+        Dim logFile = CommonAPI.FileSystem.FileServices.GetBaseDirectory() & "logs\Debug_" & AppDomain.CurrentDomain.FriendlyName.Replace(".", "_") & "_" & Now.ToString("MM_dd_yyyy") & ".txt"
+        Assert.Contains(mark, File.ReadAllText(logFile))
+    End Sub
+
+    <Fact>
+    Public Sub PipeServerSendsTheTimeAndSyncToEachClient()
+        Debugging.Pipes.testPipes()
+        For Each round In {1, 2}
+            Using client As New NamedPipeClientStream(".", "Test")
+                client.Connect(5000)
+                Dim reader As New StreamReader(client)
+                Assert.True(Date.TryParse(reader.ReadLine(), New Date))
+                Assert.Equal("SYNC", reader.ReadLine())
+            End Using
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub StateFileKeepsTheServerAddressesAndClient()
+        AppFolder()
+        UpdaterGlobals.URL_WEB = "http://127.0.0.1:5080"
+        UpdaterGlobals.URL_FTP = "ftp://127.0.0.1:2121/files"
+        GlobalConfiguration.ClientCode = JALTAVELClients.ClientCodes.Expo
+        Assert.True(GlobalConfiguration.saveStateFile())
+        GlobalConfiguration.AppState = Nothing
+
+        Assert.True(GlobalConfiguration.loadStateFile())
+
+        Dim st = GlobalConfiguration.AppState
+        Assert.Equal({"http://127.0.0.1:5080", "ftp://127.0.0.1:2121/files", "137"}, {st.serverURL, st.ftpServerUrl, st.clientCode})
+    End Sub
+
+    <Fact>
+    Public Sub GlobalsRepositoryExportsAndImportsIgnoringProjectAndKeyCase()
+        AppFolder()
+        Dim gm As New GlobalsManager
+        gm.SetGlobal("137", "Shop", "Host", "db.local")
+        gm.SetGlobal("137", "SHOP", "host", "db.main")
+        gm.Export()
+        gm.Clear()
+
+        gm.Import()
+
+        Assert.Equal("db.main", gm.GetGlobal("137", "shop", "HOST"))
+        Assert.Null(gm.GetGlobal("138", "shop", "host"))
+    End Sub
+
+    <Fact>
+    Public Sub ProjectStructureIsCreatedInTheWorkingFolder()
+        Dim dir = NewDir()
+        Environment.CurrentDirectory = dir
+
+        Utility.ProjectValidator.ValidateStructure()
+
+        Assert.True(Directory.Exists(Path.Combine(dir, "files", "downloads")))
+        Assert.True(Directory.Exists(Path.Combine(dir, "files", "extracted")))
+        Assert.True(Directory.Exists(Path.Combine(dir, "data")))
+    End Sub
+
+    <Fact>
+    Public Sub LocalIPv4AddressIsOneOfTheHostsAddresses()
+        Dim ip = NetworkManager.GetLocalIPAddress()
+        Assert.Equal(Net.Sockets.AddressFamily.InterNetwork, Net.IPAddress.Parse(ip).AddressFamily)
+        Assert.Contains(ip, NetworkManager.GetIpAddressList())
+    End Sub
+
+End Class
