@@ -69,7 +69,8 @@ Public Class AppConfiguration
 
 #Region "Local services"
     Public Property ServerAddress As String = "localhost"
-    Public Property ServerPort As Integer
+    ''' <summary>The control panel's own server (NotificationManager), on localhost.</summary>
+    Public Property ServerPort As Integer = 7789
     Public Property WebServicePort As Integer = 7788
     ''' <summary>The web host's folder (its Audit, Invoices and Logs).</summary>
     Public Property WebServicePath As String = ""

@@ -95,3 +95,34 @@ Public Class ServiceManagerTests
     End Function
 
 End Class
+
+Public Class NotificationManagerTests
+
+    <Fact>
+    Public Sub ControlPanelServerAnswersThroughItsHandlers()
+        Dim probe As New TcpListener(Net.IPAddress.Loopback, 0)
+        probe.Start()
+        AppConfiguration.GetInstance().ServerPort = CType(probe.LocalEndpoint, Net.IPEndPoint).Port
+        probe.Stop()
+        Dim nm As New NotificationManager(AppDomain.CurrentDomain.BaseDirectory, "WelroVoHost.exe", "WelroVo-CP Server")
+        Dim requests As New List(Of String)
+        AddHandler nm.ws.request, Sub(method, url, body) requests.Add(method & " " & url & " " & body)
+        nm.ws._externalHandler = Function(url, body) If(url = "/notify", "{""shown"":" & body & "}", Nothing)
+        nm.ws._externalPageHandler = Function(url) "<p>" & url & "</p>"
+
+        Assert.True(nm.Toggle())
+        Assert.Equal(ServiceStatus.Running, nm.Status)
+        Dim root = "http://localhost:" & AppConfiguration.GetInstance().ServerPort
+        Using client As New Net.Http.HttpClient()
+            Assert.Equal("{""shown"":1}", client.PostAsync(root & "/notify", New Net.Http.StringContent("1")).Result.Content.ReadAsStringAsync().Result)
+            Assert.Equal("<p>/status</p>", client.GetStringAsync(root & "/status").Result)
+            Assert.Equal(Net.HttpStatusCode.NotFound, client.PostAsync(root & "/other", New Net.Http.StringContent("")).Result.StatusCode)
+        End Using
+        Assert.Equal({"POST /notify 1", "GET /status ", "POST /other "}, requests)
+
+        Assert.True(nm.Toggle())
+        Assert.Equal(ServiceStatus.Stopped, nm.Status)
+        Assert.False(nm.IsServiceRunning())
+    End Sub
+
+End Class
