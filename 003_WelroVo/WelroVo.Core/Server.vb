@@ -18,6 +18,7 @@ Namespace Global.WelroVo.WebServer
         Public _externalPageHandler As requestPageHandler
 
         Private listener As HttpListener
+        Private listenThread As Thread
 
         Public ReadOnly Property IsListening As Boolean
             Get
@@ -30,14 +31,17 @@ Namespace Global.WelroVo.WebServer
             listener.Prefixes.Add(prefix)
             listener.Start()
             Dim l = listener
-            Dim th As New Thread(Sub() Listen(l)) With {.IsBackground = True}
-            th.Start()
+            listenThread = New Thread(Sub() Listen(l)) With {.IsBackground = True}
+            listenThread.Start()
         End Sub
 
         Public Sub [Stop]()
             If listener Is Nothing Then Return
+            ' Stop ends IsListening, and with it Listen's loop (under Mono, Close alone leaves it True).
+            listener.Stop()
             listener.Close()
             listener = Nothing
+            listenThread.Join()
         End Sub
 
         Private Sub Listen(l As HttpListener)
