@@ -1,6 +1,12 @@
 Public Class ConfigurationTests
+    Implements IDisposable
 
     Private ReadOnly file As String = AppDomain.CurrentDomain.BaseDirectory & "\config.json"
+
+    ' The next run would start from the file written here (GetInstance reads it first).
+    Public Sub Dispose() Implements IDisposable.Dispose
+        IO.File.Delete(file)
+    End Sub
 
     ' As CommonAPIGlobals.SaveConfig and LoadConfig write and read it.
     Private Function RoundTrip(encrypt As Boolean) As AppConfiguration

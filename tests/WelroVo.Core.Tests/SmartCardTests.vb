@@ -30,6 +30,8 @@ Public Class SmartCardTests
         APDUSimulator.IsoReader.AppConfiguration.CertificatePath = Path.Combine(folder, "7379SNFZ.cert")
         AppConfiguration.GetInstance().SmartCardClass = "Custom"
         AppConfiguration.GetInstance().UID = "7379SNFZ"
+        ' A new card: no PIN tries of this UID yet (other tests and config.json leave theirs in the shared configuration).
+        AppConfiguration.GetInstance().SdcPinConfigs.Remove("7379SNFZ")
     End Sub
 
     <Fact>
