@@ -25,16 +25,32 @@ Public Class LoggingTests
         Assert.Contains(mark, File.ReadAllText(logFile))
     End Sub
 
+    ' Under Mono a pipe is a Unix socket whose listener takes a client while the server still
+    ' serves the one before (on Windows Connect waits for the next instance); when the server then
+    ' closes that instance, the waiting client is reset before it got anything, and connects again.
+    Private Shared Function ConnectAndRead(deadline As Date) As String()
+        Do
+            Using client As New NamedPipeClientStream(".", "Test")
+                client.Connect(5000)
+                Dim reader As New StreamReader(client)
+                Dim first As String
+                Try
+                    first = reader.ReadLine()
+                Catch ex As IOException When Now < deadline
+                    Continue Do
+                End Try
+                Return {first, reader.ReadLine()}
+            End Using
+        Loop
+    End Function
+
     <Fact>
     Public Sub PipeServerSendsTheTimeAndSyncToEachClient()
         Debugging.Pipes.testPipes()
         For Each round In {1, 2}
-            Using client As New NamedPipeClientStream(".", "Test")
-                client.Connect(5000)
-                Dim reader As New StreamReader(client)
-                Assert.True(Date.TryParse(reader.ReadLine(), New Date))
-                Assert.Equal("SYNC", reader.ReadLine())
-            End Using
+            Dim lines = ConnectAndRead(Now.AddSeconds(5))
+            Assert.True(Date.TryParse(lines(0), New Date))
+            Assert.Equal("SYNC", lines(1))
         Next
     End Sub
 
