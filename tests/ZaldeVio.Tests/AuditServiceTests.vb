@@ -13,7 +13,7 @@ Public Class AuditServiceTests
 
     Private Const Uid = "TEST0001"
     Private ReadOnly sdc As New SdcServer.Server()
-    Private ReadOnly cloud As New UpdateServer.Server()
+    Private ReadOnly cloud As UpdateServer.Server
     Private ReadOnly root As String = Path.Combine(Path.GetTempPath(), "zaldevio-" & Guid.NewGuid().ToString("N"))
     Private ReadOnly config As AppConfiguration = AppConfiguration.GetInstance()
     Private service As AuditService
@@ -22,6 +22,8 @@ Public Class AuditServiceTests
         sdc.Uid = Uid
         sdc.AuditFolder = Path.Combine(root, "sdc", "Audit")
         sdc.Start()
+        ' made once the SDC listens: each stand-in takes a port that is free when it is made
+        cloud = New UpdateServer.Server()
         cloud.Start()
         config.UID = Uid
         config.ServerAddress = "127.0.0.1"
