@@ -120,7 +120,10 @@ Public Class Server
         Dim pfx As New Mono.Security.X509.PKCS12() With {.Password = name}
         pfx.AddCertificate(New Mono.Security.X509.X509Certificate(builder.Sign(key)))
         pfx.AddPkcs8ShroudedKeyBag(key)
-        Return New X509Certificate2(pfx.GetBytes(), name, X509KeyStorageFlags.Exportable)
+        Dim made As New X509Certificate2(pfx.GetBytes(), name, X509KeyStorageFlags.Exportable)
+        ' Mono.Security writes a key number that begins with a zero byte as it is, which Mono's TLS
+        ' (BoringSSL) refuses: that certificate comes without its key (about 1 in 100), so another is made.
+        Return If(made.HasPrivateKey, made, CreateCertificate(name))
     End Function
 End Class
 
