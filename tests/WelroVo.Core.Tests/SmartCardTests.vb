@@ -17,6 +17,12 @@ Public Class SmartCardTests
         Dim pfx As New PKCS12() With {.Password = "1234"}
         pfx.AddCertificate(New X509Certificate(cert))
         pfx.AddPkcs8ShroudedKeyBag(key)
+        ' A key number that begins with a zero byte is written as it is, and Mono's TLS library then
+        ' opens the file without its key (about 1 in 100): that card is made again.
+        If Not New Security.Cryptography.X509Certificates.X509Certificate2(pfx.GetBytes(), "1234").HasPrivateKey Then
+            MakeCard(folder)
+            Return
+        End If
         IO.File.WriteAllBytes(Path.Combine(folder, "7379SNFZ.cert"), pfx.GetBytes())
     End Sub
 
