@@ -36,6 +36,9 @@ Public Class UpdateTests
     End Function
 
     Public Shared Sub UpdateIsDownloadedRecordedAndInstalled()
+        ' The history an earlier run left beside the tests is not this run's record.
+        Dim history = AppDomain.CurrentDomain.BaseDirectory & "files/downloads/history.json"
+        If IO.File.Exists(history) Then IO.File.Delete(history)
         Dim cloud As New UpdateServer.Server(Nothing)
         Dim root = cloud.Url & "/updater"
         cloud = New UpdateServer.Server(root & "/")
@@ -73,7 +76,7 @@ Public Class UpdateTests
             Assert.Equal(CloudManager.CloudTransactionStatus.OK, result)
             Assert.Equal("WebCoreHost", DownloadLogic.currentPayload.Name)
             Assert.Contains(DownloadHistoryManager.DownloadedItems("1"), Function(c) c.id = release.id AndAlso c.Version = "1.0.2")
-            Assert.Contains("1.0.2", IO.File.ReadAllText(AppDomain.CurrentDomain.BaseDirectory & "files/downloads/history.json"))
+            Assert.Contains("1.0.2", IO.File.ReadAllText(history))
 
             ' UpdatePage_3 installs it where the web host lives.
             DownloadLogic.InstallSelfHostedApp(False)
