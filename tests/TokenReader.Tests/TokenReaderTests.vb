@@ -82,5 +82,8 @@ Public Class TokenReaderTests
         mgr.UnloadDomain(domainName, AssemblyReflectionManager.AppDomainStatusType.Unloaded)
         server.Stop()
         Mono.Security.X509.X509StoreManager.CurrentUser.Personal.Remove(stored)
+        ' Remove leaves the key the store kept for the certificate (~/.config/.mono/keypairs): it goes too.
+        Using key As New RSACryptoServiceProvider(New CspParameters With {.KeyContainerName = Mono.Security.Cryptography.CryptoConvert.ToHex(stored.Hash)}) With {.PersistKeyInCsp = False}
+        End Using
     End Sub
 End Class
