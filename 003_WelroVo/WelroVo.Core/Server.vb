@@ -38,10 +38,12 @@ Namespace Global.WelroVo.WebServer
         Public Sub [Stop]()
             If listener Is Nothing Then Return
             ' Stop ends IsListening, and with it Listen's loop (under Mono, Close alone leaves it True).
-            listener.Stop()
+            If listener.IsListening Then
+                listener.Stop()
+                listenThread.Join()
+            End If
             listener.Close()
             listener = Nothing
-            listenThread.Join()
         End Sub
 
         Private Sub Listen(l As HttpListener)
