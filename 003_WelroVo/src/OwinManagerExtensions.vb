@@ -251,7 +251,7 @@ Public Module OwinManagerExtensions
         Try
             If Not mgr Is Nothing Then
                 mgr.UnloadAssembly("TokenReader")
-                mgr.UnloadDomain("TestDomain", AssemblyReflectionManager.AppDomainStatusType.Unloaded)
+                mgr.UnloadDomain("TestDomain2", AssemblyReflectionManager.AppDomainStatusType.Unloaded)
             End If
         Catch ex As Exception
             CommonAPI.Debugger.Log("Error: " & ex.Message)
@@ -346,7 +346,7 @@ Public Module OwinManagerExtensions
             Dim expiresAt As Date? = Nothing
             Try
                 If String.IsNullOrEmpty(mgr.GetAssemblyInfo("TokenReader")) Then
-                    mgr.LoadAssembly("TokenReader", File.ReadAllBytes(AppDomain.CurrentDomain.BaseDirectory & "\TokenReader.dll"), "TestDomain", "")
+                    mgr.LoadAssembly("TokenReader", File.ReadAllBytes(AppDomain.CurrentDomain.BaseDirectory & "\TokenReader.dll"), "TestDomain2", "")
                     Debug.WriteLine(mgr.GetAssemblyInfo("TokenReader") & vbNewLine)
 
                 End If
