@@ -26,13 +26,6 @@ Public Class CloudTests
         Return tcs.Task.Result
     End Function
 
-    Private Shared Function SignIn(cloud As CloudManager, password As String) As CloudManager.CloudTransactionStatus
-        Dim signedIn As New TaskCompletionSource(Of CloudManager.CloudTransactionStatus)
-        AddHandler cloud.OnAuthorizeComplete, Sub(t, s) signedIn.TrySetResult(s)
-        cloud.AuthorizeEx("updater", password, "7")
-        Return Await(signedIn)
-    End Function
-
     Private Shared Function Listed(cloud As CloudManager) As List(Of CloudFile)
         Dim list As New TaskCompletionSource(Of List(Of CloudFile))
         AddHandler cloud.OnCheckUpdateComplete, Sub(s, e) list.TrySetResult(e)
@@ -84,7 +77,7 @@ Public Class CloudTests
     <Fact>
     Public Sub WrongPasswordFailsTheSignInAndListingNeedsOne()
         Dim cloud As New CloudManager
-        Assert.Equal(CloudManager.CloudTransactionStatus.Failed, SignIn(cloud, "wrong"))
+        Assert.Equal(CloudManager.CloudTransactionStatus.Failed, SignIn(cloud, "updater", "wrong", "7"))
         Assert.Null(Listed(cloud))
     End Sub
 
@@ -93,7 +86,7 @@ Public Class CloudTests
         Dim kept = server.AddFile("7", "Shop", "1.0.0", "Shop", "data.zip", {1})
         Dim dropped = server.AddFile("7", "Shop", "1.1.0", "Shop", "data.zip", {2})
         Dim cloud As New CloudManager
-        SignIn(cloud, "s3cret")
+        SignIn(cloud, "updater", "s3cret", "7")
 
         cloud.markFileForDelete(CInt(dropped("id")))
         Threading.Thread.Sleep(500)
@@ -108,7 +101,7 @@ Public Class CloudTests
     Public Sub GlobalsGoUpComeBackIntoTheLocalStoreAndCanBeDeleted()
         File.WriteAllText(AppDomain.CurrentDomain.BaseDirectory & "data\globals.json", "{}")
         Dim cloud As New CloudManager
-        SignIn(cloud, "s3cret")
+        SignIn(cloud, "updater", "s3cret", "7")
         Dim g As New JaltavelGlobals With {.ClientCode = "7", .Project = ""}
         g.Globals.Add(New JaltavelConfig With {.Name = "Shop", .Value = "Main street"})
         Dim uploaded As New TaskCompletionSource(Of CloudManager.CloudTransactionStatus)
@@ -131,7 +124,7 @@ Public Class CloudTests
 
     <Fact>
     Public Sub SavedAuthorizationLoadsBackItsToken()
-        SignIn(New CloudManager, "s3cret")
+        SignIn(New CloudManager, "updater", "s3cret", "7")
         Dim token = CloudManager.Token
         CloudManager.SaveAuthorization()
         CloudManager.Token = ""

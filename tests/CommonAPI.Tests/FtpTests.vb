@@ -1,4 +1,3 @@
-Imports System.Threading.Tasks
 Imports CommonAPI.Management
 
 ''' <summary>Against the FTP server .ci/run starts: anonymous uploads to ftp://127.0.0.1:2121/files, kept in /srv/welrovo-ftp/files.</summary>
@@ -17,11 +16,7 @@ Public Class FtpTests
         GlobalConfiguration.AppState.saveLogTo = ""
         FTPManager.FtpUserName = "anonymous"
         AppFolder()
-        Dim cloud As New CloudManager
-        Dim signedIn As New TaskCompletionSource(Of Boolean)
-        AddHandler cloud.OnAuthorizeComplete, Sub(t, s) signedIn.TrySetResult(True)
-        cloud.AuthorizeEx("uploader", "pw", "137")
-        Assert.True(signedIn.Task.Wait(10000))
+        SignIn(New CloudManager, "uploader", "pw", "137")
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose

@@ -16,4 +16,13 @@ Module Place
         Directory.CreateDirectory(dir & "data")
         Return dir
     End Function
+
+    ''' <summary>Signs in to the update cloud as a caller does and gives the answer's status.</summary>
+    Function SignIn(cloud As CommonAPI.Management.CloudManager, user As String, password As String, client As String) As CommonAPI.Management.CloudManager.CloudTransactionStatus
+        Dim signedIn As New Threading.Tasks.TaskCompletionSource(Of CommonAPI.Management.CloudManager.CloudTransactionStatus)
+        AddHandler cloud.OnAuthorizeComplete, Sub(t, s) signedIn.TrySetResult(s)
+        cloud.AuthorizeEx(user, password, client)
+        Assert.True(signedIn.Task.Wait(30000), "no answer")
+        Return signedIn.Task.Result
+    End Function
 End Module

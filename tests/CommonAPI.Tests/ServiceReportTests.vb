@@ -10,11 +10,7 @@ Public Class ServiceReportTests
         server.AddUser("monitor", "pw")
         server.Start()
         UpdaterGlobals.URL_WEB = server.Url
-        Dim cloud As New CloudManager
-        Dim signedIn As New TaskCompletionSource(Of Boolean)
-        AddHandler cloud.OnAuthorizeComplete, Sub(t, s) signedIn.TrySetResult(True)
-        cloud.AuthorizeEx("monitor", "pw", "137")
-        Assert.True(signedIn.Task.Wait(10000))
+        SignIn(New CloudManager, "monitor", "pw", "137")
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
