@@ -18,12 +18,10 @@ Public Module Enums
 End Module
 
 ''' <summary>
-''' The service type a CloudService record reports (com, windows, web).
+''' The service type a CloudService record reports (web is 2, after com and windows).
 ''' </summary>
 Public Enum AppTypes
-    Com
-    Windows
-    Web
+    Web = 2
 End Enum
 
 Public Enum JaltavelServiceStatus

@@ -41,8 +41,6 @@ Namespace Global.APDUSimulator
             End Set
         End Property
 
-        Public ReadOnly Property ReaderName As String = "Virtual smart card" Implements IIsoReader.ReaderName
-
         Public Function Transmit(command As CommandApdu) As Response Implements IIsoReader.Transmit
             Select Case command.INS
                 Case &HA4

@@ -127,7 +127,7 @@ Public Class DevPage
         CommonAPIGlobals.UseConfigEncryption = encryptFIles.IsChecked
         AppConfiguration.GetInstance().SmartCardClass = If(cardClass.SelectedIndex = 0, "Custom", "")
         If AppConfiguration.GetInstance().SmartCardClass <> "" Then
-            NotificationsController.Notify("Now using virtual smart card", "Info")
+            WelroVo.Core.NotificationsController.Notify("Now using virtual smart card", "Info")
         End If
         GlobalConfiguration.EncryptConfig = CommonAPIGlobals.UseConfigEncryption
         Application.Current.Resources("IsUsingVirtualCard") = cardClass.SelectedIndex = 0

@@ -145,7 +145,7 @@ Public Class UpdatePage_1
                 ' example, with a 30-day CloudUpdateTimeSpan, only a release from the last 30 days
                 ' opens the next page.
                 If f.time > DateAndTime.Now.AddDays(-Core.AppConfiguration.GetInstance().CloudUpdateTimeSpan.Days) Then
-                    NotificationsController.Notify("Update is available. Version " & f.version, "Update")
+                    Core.NotificationsController.Notify("Update is available. Version " & f.version, "Update")
                     DownloadLogic.files = l
                     Host.Content = New UpdatePage_2 With {.Host = Host}
                     Exit For
@@ -153,10 +153,10 @@ Public Class UpdatePage_1
             Next
             If l.Count = 0 Then
                 btnNext.IsEnabled = True
-                NotificationsController.Notify("No updates available at the moment... ", "Update")
+                Core.NotificationsController.Notify("No updates available at the moment... ", "Update")
             End If
         Else
-            NotificationsController.Notify("Error while connecting to cloud server... ", "Update")
+            Core.NotificationsController.Notify("Error while connecting to cloud server... ", "Update")
             btnNext.IsEnabled = True
         End If
     End Sub

@@ -81,7 +81,7 @@ Public Class UpdatePage_2
                 Debugger.Log("** There is a problem with loading payload")
             End If
         Else
-            NotificationsController.Notify("Please select version to install", "Info")
+            Core.NotificationsController.Notify("Please select version to install", "Info")
         End If
 
     End Sub

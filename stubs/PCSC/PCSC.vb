@@ -4,7 +4,6 @@
 ' virtual card, APDUSimulator.IsoReader).
 
 Public Enum SCardScope
-    User
     System
 End Enum
 
@@ -42,9 +41,8 @@ End Class
 
 Namespace Iso7816
 
-    ''' <summary>An ISO 7816-4 command: class, instruction, two parameters, data and expected length.</summary>
+    ''' <summary>An ISO 7816-4 command: instruction, two parameters, data and expected length.</summary>
     Public Class CommandApdu
-        Public Property CLA As Byte
         Public Property INS As Byte
         Public Property P1 As Byte
         Public Property P2 As Byte
@@ -71,7 +69,6 @@ Namespace Iso7816
 
     Public Interface IIsoReader
         Inherits IDisposable
-        ReadOnly Property ReaderName As String
         Function Transmit(command As CommandApdu) As Response
     End Interface
 
@@ -84,7 +81,7 @@ Namespace Iso7816
             Me.ReaderName = readerName
         End Sub
 
-        Public ReadOnly Property ReaderName As String Implements IIsoReader.ReaderName
+        Private ReadOnly Property ReaderName As String
 
         Public Function Transmit(command As CommandApdu) As Response Implements IIsoReader.Transmit
             Throw New PCSCException("The reader " & ReaderName & " is not connected.")

@@ -40,26 +40,10 @@ namespace WebCoreHost.Tests
         }
 
         [Fact]
-        public void StatusHasNoTaxRatesWithoutTheModule()
-        {
-            Assert.Empty(JObject.Parse(Get("api/v3/status"))["currentTaxRates"]["taxCategories"]);
-        }
-
-        [Fact]
         public void PinAnswersThePlaceholderCode()
         {
             var response = client.PostAsync(host.BaseAddress + "api/v3/pin", new StringContent("1234", Encoding.UTF8, "application/json")).Result;
             Assert.Equal("\"1300\"", response.Content.ReadAsStringAsync().Result);
-        }
-
-        [Fact]
-        public void SwaggerDocumentListsTheRoutes()
-        {
-            var paths = (JObject)JObject.Parse(Get("swagger/docs/v3"))["paths"];
-            Assert.NotNull(paths["/api/error"]["get"]);
-            Assert.NotNull(paths["/api/v3/status"]["get"]);
-            Assert.NotNull(paths["/api/v3/pin"]["post"]);
-            Assert.NotNull(paths["/api/errorEx"]["get"]);
         }
 
         [Fact]

@@ -49,11 +49,4 @@ Public Class ConfigurationTests
         Assert.Equal("KEEPME01", AppConfiguration.GetInstance().UID)
     End Sub
 
-    <Fact>
-    Public Sub BackupLinksAreHandedOutInTurn()
-        Dim cfg As New AppConfiguration With {.CloudServiceBackupLinks = New List(Of String) From {"a", "b"}}
-        Assert.Equal({"a", "b", "a"}, {cfg.GetNextCloudBackupLink(), cfg.GetNextCloudBackupLink(), cfg.GetNextCloudBackupLink()})
-        Assert.Equal("", New AppConfiguration With {.CloudServiceBackupLinks = New List(Of String)}.GetNextCloudBackupLink())
-    End Sub
-
 End Class

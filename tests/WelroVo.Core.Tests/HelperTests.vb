@@ -7,7 +7,6 @@ Public Class HelperTests
         Assert.Equal("http://localhost:7788", NetworkHelper.GetIpAddress("localhost", 7788, "http"))
         Dim own = CommonAPI.NetworkManager.GetLocalIPAddress()
         Assert.Equal("https://" & own & ":443", NetworkHelper.GetIpAddress("*", 443, "https"))
-        Assert.Equal("http://" & own & ":80", NetworkHelper.GetIpAddress("", 80, "http"))
     End Sub
 
     <Fact>

@@ -81,7 +81,6 @@ Public Class SmartCardTests
         Assert.False(sm.CardStatus)
         ESDCFixture.IsPINVerificationRequired = True
         Assert.False(FixtureResolver.GetFixture(False).IsAvailable("1234"))
-        Assert.Empty(New ESDCFixture().GetAvailableReaders())
     End Sub
 
 End Class

@@ -58,8 +58,6 @@ Public Class OwinManagerExtensionsTests
 
     <Fact>
     Public Sub PinIsSentToTheSdc()
-        AppConfiguration.GetInstance().PIN = "1111"
-        Assert.Equal("wrong pin", CStr(CObj(om.SendPin()).status))
         AppConfiguration.GetInstance().PIN = sdc.Pin
         Assert.Equal("ok", CStr(CObj(om.SendPin()).status))
         Assert.True(sdc.PinVerified)

@@ -6,7 +6,7 @@ Public Class PageHelperTests
     <Fact>
     Public Sub StartupScriptRunsWithTheMethodsTheProgramSet()
         Dim file = AppDomain.CurrentDomain.BaseDirectory & "\src\scripts\startup.js"
-        Dim shipped = IO.File.ReadAllText(file)
+        IO.Directory.CreateDirectory(AppDomain.CurrentDomain.BaseDirectory & "\src\scripts")
         Try
             IO.File.WriteAllText(file, "started(owinManager.Executable);")
             CommonAPIGlobals.DynamicScriptManager = New DynamicScriptManager(Nothing, New OwinManager(AppDomain.CurrentDomain.BaseDirectory, "WebCoreHost.exe", "WebCoreHost"), Nothing, Nothing)
@@ -20,7 +20,7 @@ Public Class PageHelperTests
             Assert.True(ran.Wait(10000))
             Assert.Equal("WebCoreHost.exe", got)
         Finally
-            IO.File.WriteAllText(file, shipped)
+            IO.File.Delete(file)
         End Try
     End Sub
 End Class

@@ -54,8 +54,8 @@ Partial Public Class DesktopManager
             Debugger.Log("Checking if executable is running: " & exe)
             For Each prc As System.Diagnostics.Process In processes
                 Debug.WriteLine(prc.MainModule.FileName)
-                ' Exact, case-sensitive match against the full module path, so path must have no
-                ' trailing backslash.
+                ' Case-sensitive match of the full path (GetFullPath normalizes its separators)
+                ' against the module's file name.
                 If IO.Path.GetFullPath(path & "\" & exe) = prc.MainModule.FileName Then
                     Return True
                 End If

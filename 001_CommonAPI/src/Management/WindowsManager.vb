@@ -9,8 +9,8 @@ Partial Public Class WindowsManager
 
     Function IsProcessRunning(exe As String, Optional path As String = "") As Boolean
         ' Process names come without the extension, so ".exe" is stripped before the lookup; the
-        ' match then needs path & "\" & exe to equal the module's full file name exactly, case
-        ' included.
+        ' match then needs the full path of path & "\" & exe (GetFullPath normalizes its
+        ' separators) to equal the module's file name, case included.
         Dim procs() = Process.GetProcessesByName(exe.Replace(".exe", ""))
         Debugger.Log("Checking if executable is running: " & exe)
         For Each proc In procs

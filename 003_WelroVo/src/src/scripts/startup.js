@@ -1,1 +1,0 @@
-// Run after a successful PIN check (PageHelper.RunStartupScript); it has nothing to do by default.
