@@ -62,12 +62,14 @@ Public Class ServiceManager
             Return True
         End If
         If IsInstalled() Then
-            Status = If(New WindowsManager().StartService(ServiceName), ServiceStatus.Auto, ServiceStatus.Error)
+            Status = If(New WindowsManager().StartService(ServiceName), ServiceStatus.Running, ServiceStatus.Error)
         ElseIf Not IO.File.Exists(ExecutablePath) Then
             Status = ServiceStatus.UnInstalled
         Else
             Try
-                StartProcess("mono-service", "--no-daemon")
+                ' As the README starts it: the folder as -d: and the bare file name, which names the
+                ' service's domain (CommonAPI's log file takes that name).
+                StartProcess("mono-service", "--no-daemon -d:""" & ServicePath & """", False, Executable)
                 If OwnProcess.WaitForExit(1000) Then OwnProcess = Nothing
                 Status = If(OwnProcess Is Nothing, ServiceStatus.Error, ServiceStatus.Running)
             Catch ex As Exception
@@ -75,7 +77,7 @@ Public Class ServiceManager
                 Status = ServiceStatus.Error
             End Try
         End If
-        Return Status = ServiceStatus.Running Or Status = ServiceStatus.Auto
+        Return Status = ServiceStatus.Running
     End Function
 
     Public Sub [Stop]()

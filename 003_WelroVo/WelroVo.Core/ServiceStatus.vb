@@ -71,11 +71,11 @@ Public MustInherit Class ManagerBase
     ''' Starts the program; under Mono through the runner (mono, mono-service), as Mono runs .exe
     ''' files. When it ends, the status becomes Stopped.
     ''' </summary>
-    Protected Sub StartProcess(monoRunner As String, Optional monoOptions As String = "", Optional redirectInput As Boolean = False)
+    Protected Sub StartProcess(monoRunner As String, Optional monoOptions As String = "", Optional redirectInput As Boolean = False, Optional monoProgram As String = Nothing)
         Dim info As New ProcessStartInfo With {.UseShellExecute = False, .RedirectStandardInput = redirectInput, .WorkingDirectory = ServicePath}
         If OnMono Then
             info.FileName = monoRunner
-            info.Arguments = (monoOptions & " """ & ExecutablePath & """").Trim()
+            info.Arguments = (monoOptions & " """ & If(monoProgram, ExecutablePath) & """").Trim()
         Else
             info.FileName = ExecutablePath
         End If
@@ -90,10 +90,12 @@ Public MustInherit Class ManagerBase
 
     ''' <summary>
     ''' Asks the started program to end (SIGTERM under Mono, Enter on its input when redirected),
-    ''' and kills it after the wait.
+    ''' and kills it after the wait. The process is let go first, so its end does not set the
+    ''' status: the caller does.
     ''' </summary>
     Protected Sub StopProcess(Optional waitMs As Integer = 10000)
         Dim p = OwnProcess
+        OwnProcess = Nothing
         If p Is Nothing OrElse p.HasExited Then Return
         Dim asked = False
         Try

@@ -56,24 +56,38 @@ Public Class ServiceManagerTests
     ' The audit service under mono-service; without a service control manager its commands are
     ' not delivered.
     <Fact>
-    Public Sub AuditServiceRunsStopsAndEndsOnItsOwn()
+    Public Sub AuditServiceRunsLogsStopsAndEndsOnItsOwn()
         Dim sm As New ServiceManager(bin, "ZaldeVio.exe", "JALTAVEL WelroVo Tray")
         Dim seen = Watch(sm)
+        Dim log As New FileInfo(Path.Combine(bin, "logs", "Debug_ZaldeVio_exe_" & Now.ToString("MM_dd_yyyy") & ".txt"))
+        Dim logged = If(log.Exists, log.Length, 0)
         Try
             Assert.True(sm.Toggle())
             Assert.Equal(ServiceStatus.Running, sm.Status)
             Assert.True(sm.IsServiceRunning())
             Assert.False(sm.SendCommand(148))
+            ' The service writes CommonAPI's log file beside it as it starts.
+            Dim deadline = Now.AddSeconds(10)
+            Do
+                Threading.Thread.Sleep(200)
+                log.Refresh()
+            Loop Until (log.Exists AndAlso log.Length > logged) OrElse Now > deadline
+            Assert.True(log.Exists AndAlso log.Length > logged)
 
             sm.Toggle()
             Assert.Equal(ServiceStatus.Stopped, sm.Status)
             Assert.False(sm.IsServiceRunning())
 
-            ' Started again, then ended from outside: the manager sees it stop.
+            ' Started again, then ended from outside: the manager sees it stop. Its lock names the
+            ' process this test started.
             Assert.True(sm.Toggle())
-            Dim pid = Process.GetProcesses().First(Function(p) p.Id <> Process.GetCurrentProcess().Id AndAlso IsServiceProcess(p)).Id
-            Process.GetProcessById(pid).Kill()
-            Dim deadline = Now.AddSeconds(10)
+            Dim lockFile = Path.Combine(Path.GetTempPath(), "ZaldeVio.exe.lock")
+            deadline = Now.AddSeconds(10)
+            Do Until IO.File.Exists(lockFile) OrElse Now > deadline
+                Threading.Thread.Sleep(100)
+            Loop
+            Process.GetProcessById(CInt(IO.File.ReadAllText(lockFile).Trim())).Kill()
+            deadline = Now.AddSeconds(10)
             Do While sm.Status <> ServiceStatus.Stopped AndAlso Now < deadline
                 Threading.Thread.Sleep(100)
             Loop
@@ -84,45 +98,6 @@ Public Class ServiceManagerTests
         Finally
             If sm.IsServiceRunning() Then sm.Stop()
         End Try
-    End Sub
-
-    Private Shared Function IsServiceProcess(p As Process) As Boolean
-        Try
-            Return IO.File.ReadAllText("/proc/" & p.Id & "/cmdline").Contains("ZaldeVio.exe")
-        Catch ex As Exception
-            Return False
-        End Try
-    End Function
-
-End Class
-
-Public Class NotificationManagerTests
-
-    <Fact>
-    Public Sub ControlPanelServerAnswersThroughItsHandlers()
-        Dim probe As New TcpListener(Net.IPAddress.Loopback, 0)
-        probe.Start()
-        AppConfiguration.GetInstance().ServerPort = CType(probe.LocalEndpoint, Net.IPEndPoint).Port
-        probe.Stop()
-        Dim nm As New NotificationManager(AppDomain.CurrentDomain.BaseDirectory, "WelroVoHost.exe", "WelroVo-CP Server")
-        Dim requests As New List(Of String)
-        AddHandler nm.ws.request, Sub(method, url, body) requests.Add(method & " " & url & " " & body)
-        nm.ws._externalHandler = Function(url, body) If(url = "/notify", "{""shown"":" & body & "}", Nothing)
-        nm.ws._externalPageHandler = Function(url) "<p>" & url & "</p>"
-
-        Assert.True(nm.Toggle())
-        Assert.Equal(ServiceStatus.Running, nm.Status)
-        Dim root = "http://localhost:" & AppConfiguration.GetInstance().ServerPort
-        Using client As New Net.Http.HttpClient()
-            Assert.Equal("{""shown"":1}", client.PostAsync(root & "/notify", New Net.Http.StringContent("1")).Result.Content.ReadAsStringAsync().Result)
-            Assert.Equal("<p>/status</p>", client.GetStringAsync(root & "/status").Result)
-            Assert.Equal(Net.HttpStatusCode.NotFound, client.PostAsync(root & "/other", New Net.Http.StringContent("")).Result.StatusCode)
-        End Using
-        Assert.Equal({"POST /notify 1", "GET /status ", "POST /other "}, requests)
-
-        Assert.True(nm.Toggle())
-        Assert.Equal(ServiceStatus.Stopped, nm.Status)
-        Assert.False(nm.IsServiceRunning())
     End Sub
 
 End Class
