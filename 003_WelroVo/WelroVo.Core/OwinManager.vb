@@ -29,12 +29,14 @@ Public Class OwinManager
     End Function
 
     ''' <summary>
-    ''' Stops the running host, else starts it and waits until it answers on its port. False, with
-    ''' the status Error or UnInstalled, when it does not start or the port is taken.
+    ''' Stops the host when its status is Running or Debugging (Stopped after), else starts it and
+    ''' waits until it answers on its port. False, with the status Error or UnInstalled, when it
+    ''' does not start or the port is taken.
     ''' </summary>
     Public Function Toggle() As Boolean
-        If IsServiceRunning() Then
+        If Status = ServiceStatus.Running OrElse Status = ServiceStatus.Debugging Then
             [Stop]()
+            Status = ServiceStatus.Stopped
             Return True
         End If
         If Not IO.File.Exists(ExecutablePath) Then
@@ -54,7 +56,6 @@ Public Class OwinManager
             Loop
             If OwnProcess.HasExited OrElse Not PortAnswers() Then
                 StopProcess(0)
-                OwnProcess = Nothing
                 Status = ServiceStatus.Error
                 Return False
             End If
@@ -67,13 +68,16 @@ Public Class OwinManager
         Return True
     End Function
 
+    ''' <summary>
+    ''' Ends the host and leaves the status as it was: ControlPanelController stops a running host,
+    ''' then calls Toggle, which reads the status.
+    ''' </summary>
     Public Sub [Stop]()
         If ProcessAlive Then
             StopProcess()
         ElseIf RunningElsewhere() Then
             Call New CommonAPI.Management.WindowsManager().KillProcess(Executable, ServicePath)
         End If
-        Status = ServiceStatus.Stopped
     End Sub
 
 End Class

@@ -284,11 +284,13 @@ Public Class MainWindow
     Sub OnItemClicked(icon As String)
         Select Case icon.ToLower()
             Case "start sdc"
-
+                ' A later controller takes the managers the control panel already made.
+                Call New ControlPanelController(Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing).ToggleOwinManager(True)
             Case "stop sdc"
-
+                Call New ControlPanelController(Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing).ToggleOwinManager(False)
             Case "register"
-
+                Dim frame = GlobalGUI.GetControlPanel()
+                frame.Content = New RegistrationPage() With {.Host = frame}
         End Select
     End Sub
 

@@ -22,6 +22,13 @@ Public Class ControlPanelControllerTests
         probe.Stop()
     End Function
 
+    ' The class is Friend (and a WPF assembly's InternalsVisibleTo aborts Mono), so it is made by
+    ' reflection, with the handlers the constructor takes.
+    Private Shared Function NewController(ParamArray handlers As Object()) As Object
+        Dim type = GetType(CommonAPIGlobals).Assembly.GetType("WelroVo.ControlPanelController")
+        Return Activator.CreateInstance(type, BindingFlags.Public Or BindingFlags.Instance, Nothing, handlers, Nothing)
+    End Function
+
     <Fact>
     Public Sub ToggledNotificationsServerHandsPostedMessagesToTheScreen()
         AppConfiguration.GetInstance().ServerPort = FreePort()
@@ -30,15 +37,12 @@ Public Class ControlPanelControllerTests
         CommonAPIGlobals.SmartCardManager = New SmartCardManager(AppDomain.CurrentDomain.BaseDirectory, "WelroVoHost.exe", "WelroVoHost", False)
         Dim posted As String = Nothing
         Dim statuses As New List(Of ServiceStatus)
-        ' the class is Friend (and a WPF assembly's InternalsVisibleTo aborts Mono), so it is made by reflection
-        Dim type = GetType(CommonAPIGlobals).Assembly.GetType("WelroVo.ControlPanelController")
         Dim onStatus As IServiceManager.StatusChangedEventHandler = Sub(s, status) statuses.Add(status)
         Dim onPost As WebServer.Server.requestHandler = Function(url, body)
                                                              posted = body
                                                              Return "{}"
                                                          End Function
-        Dim controller As Object = Activator.CreateInstance(type, BindingFlags.Public Or BindingFlags.Instance, Nothing,
-                                                            New Object() {Nothing, Nothing, onStatus, Nothing, Nothing, Nothing, onPost, Nothing}, Nothing)
+        Dim controller As Object = NewController(Nothing, Nothing, onStatus, Nothing, Nothing, Nothing, onPost, Nothing)
         controller.ToggleNotifications(True)
         Assert.Equal(ServiceStatus.Running, CommonAPIGlobals.NotificationManager.Status)
         Using hc As New HttpClient()
@@ -52,5 +56,50 @@ Public Class ControlPanelControllerTests
         Assert.Equal(ServiceStatus.Running, CommonAPIGlobals.NotificationManager.Status)
         controller.ToggleNotifications(False)
         Assert.Equal("Running,Stopped", String.Join(",", statuses))
+    End Sub
+
+    ' The web host (WebCoreHost.exe in WebServicePath) behind the Dashboard's SDC button, which
+    ' toggles, and the tray's Start SDC and Stop SDC (MainWindow.OnItemClicked), which ask a later
+    ' controller for a state.
+    <Fact>
+    Public Sub SdcButtonStartsAndStopsTheWebHostAndTheTrayAsksForAState()
+        Dim bin = AppDomain.CurrentDomain.BaseDirectory
+        Dim folder = Path.Combine(Path.GetTempPath(), "webhost-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(folder)
+        For Each f In Directory.GetFiles(bin, "*.dll").Concat({Path.Combine(bin, "WebCoreHost.exe"), Path.Combine(bin, "WebCoreHost.exe.config")})
+            File.Copy(f, Path.Combine(folder, Path.GetFileName(f)))
+        Next
+        Dim cfg = AppConfiguration.GetInstance()
+        cfg.WebServicePath = folder
+        cfg.ServerAddress = "127.0.0.1"
+        cfg.WebServicePort = FreePort()
+        cfg.Debugging = False
+        CommonAPIGlobals.OwinManager = Nothing
+        CommonAPIGlobals.SmartCardManager = New SmartCardManager(bin, "WelroVoHost.exe", "WelroVoHost", False)
+        Dim sdcButton = NewController(Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        Dim host = CommonAPIGlobals.OwinManager
+        Try
+            sdcButton.ToggleOwinManager()
+            Assert.Equal(ServiceStatus.Running, host.Status)
+            sdcButton.ToggleOwinManager()
+            Assert.Equal(ServiceStatus.Stopped, host.Status)
+            Assert.False(host.IsServiceRunning())
+
+            NewController(Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing).ToggleOwinManager(True)
+            Assert.Equal(ServiceStatus.Running, host.Status)
+            Assert.Same(host, CommonAPIGlobals.OwinManager)
+            NewController(Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing).ToggleOwinManager(False)
+            Assert.Equal(ServiceStatus.Stopped, host.Status)
+            Assert.False(host.IsServiceRunning())
+        Finally
+            If host.IsServiceRunning() Then host.Stop()
+            Directory.Delete(folder, True)
+        End Try
+    End Sub
+
+    ' MainWindow starts the watchdog from the control panel's own folder (EnableBackgroundProcess, F6).
+    <Fact>
+    Public Sub BackgroundWorkerIsBesideTheControlPanel()
+        Assert.True(File.Exists(Path.Combine(Path.GetDirectoryName(GetType(CommonAPIGlobals).Assembly.Location), "WelroVo.BackgroundWorker.exe")))
     End Sub
 End Class
