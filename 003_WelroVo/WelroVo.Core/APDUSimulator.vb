@@ -13,9 +13,10 @@ Namespace Global.APDUSimulator
     Public Class IsoReader
         Implements IIsoReader
 
+        ''' <summary>The card's files, by default in src\ beside the program, as Installation_Finished finds them.</summary>
         Public Class AppConfiguration
-            Public Shared Property PublicKeyPath As String = ""
-            Public Shared Property CertificatePath As String = ""
+            Public Shared Property PublicKeyPath As String = AppDomain.CurrentDomain.BaseDirectory & "\src\7379SNFZ_public_key.dat"
+            Public Shared Property CertificatePath As String = AppDomain.CurrentDomain.BaseDirectory & "\src\7379SNFZ.cert"
         End Class
 
         Private selected As Byte() = Nothing

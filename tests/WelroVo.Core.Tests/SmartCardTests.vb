@@ -72,6 +72,34 @@ Public Class SmartCardTests
         Assert.Equal("6983", AppConfiguration.GetInstance().SdcPinConfigs("7379SNFZ").StatusCode)
     End Sub
 
+    ' The autostart (PageHelper.GoToControlPanel) sets no card files: the virtual card is found in
+    ' src\ beside the program. In a domain of its own, where no other test has set them.
+    <Fact>
+    Public Sub AutostartFindsTheVirtualCardBesideTheProgram()
+        Dim src = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "src")
+        Directory.CreateDirectory(src)
+        MakeCard(src)
+        Dim domain = AppDomain.CreateDomain("autostart", Nothing, AppDomain.CurrentDomain.SetupInformation)
+        Try
+            domain.DoCallBack(AddressOf CheckCardAsAutostart)
+            Assert.Equal("7379SNFZ Test d.o.o.", domain.GetData("holder"))
+            Assert.True(CBool(domain.GetData("available")))
+        Finally
+            AppDomain.Unload(domain)
+            File.Delete(Path.Combine(src, "7379SNFZ_public_key.dat"))
+            File.Delete(Path.Combine(src, "7379SNFZ.cert"))
+        End Try
+    End Sub
+
+    Private Shared Sub CheckCardAsAutostart()
+        ESDCFixture.CustomIsoReaderResolver = New ESDCFixture.GetCustomIsoReader(Function(context) New APDUSimulator.IsoReader(context, False))
+        AppConfiguration.GetInstance().SmartCardClass = "Custom"
+        AppConfiguration.GetInstance().UID = "7379SNFZ"
+        AppDomain.CurrentDomain.SetData("holder", New SmartCardManager(False).GetInfo(True))
+        ESDCFixture.IsPINVerificationRequired = True
+        AppDomain.CurrentDomain.SetData("available", FixtureResolver.GetFixture(AppConfiguration.GetInstance().SmartCardClass <> "").IsAvailable("1234"))
+    End Sub
+
     <Fact>
     Public Sub WithoutReaderThereIsNoCard()
         AppConfiguration.GetInstance().SmartCardClass = ""
