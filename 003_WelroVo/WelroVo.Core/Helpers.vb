@@ -125,15 +125,15 @@ End Class
 
 Public Class InstallHelper
     ''' <summary>
-    ''' Puts each file an update left as Name.Update.ext in folder in the place of Name.ext; the
-    ''' file it replaces is kept as Name.ext.old, as files in use can be renamed but not
-    ''' overwritten.
+    ''' Puts each file an update left as Name.Update.ext in folder or its subfolders in the place
+    ''' of Name.ext; the file it replaces is kept as Name.ext.old, as files in use can be renamed
+    ''' but not overwritten.
     ''' </summary>
     Public Shared Sub PatchFiles(folder As String)
-        For Each pending In Directory.GetFiles(folder, "*.Update.*")
+        For Each pending In Directory.GetFiles(folder, "*.Update.*", SearchOption.AllDirectories)
             Dim name = Path.GetFileName(pending)
             Dim i = name.LastIndexOf(".Update.", StringComparison.OrdinalIgnoreCase)
-            Dim target = Path.Combine(folder, name.Substring(0, i) & name.Substring(i + ".Update".Length))
+            Dim target = Path.Combine(Path.GetDirectoryName(pending), name.Substring(0, i) & name.Substring(i + ".Update".Length))
             Try
                 If IO.File.Exists(target & ".old") Then IO.File.Delete(target & ".old")
                 If IO.File.Exists(target) Then IO.File.Move(target, target & ".old")

@@ -86,6 +86,30 @@ Public Class UpdateTests
         End Try
     End Sub
 
+    ' The control panel's own update: DownloadLogic leaves each new file as Name.Update.ext beside
+    ' its target, in subfolders too, and the next start (Application_Startup) patches them in.
+    <Fact>
+    Public Sub ControlPanelUpdateIsPatchedInWithItsSubfolders()
+        Dim name = "patch-" & Guid.NewGuid().ToString("N")
+        Dim release = Path.Combine(Path.GetTempPath(), name)
+        Directory.CreateDirectory(Path.Combine(release, name))
+        IO.File.WriteAllText(Path.Combine(release, name & ".txt"), "top")
+        IO.File.WriteAllText(Path.Combine(release, name, "theme.xaml"), "nested")
+        DownloadLogic.currentPayload = New JaltavelPayload()
+        DownloadLogic.currentPayload.Applications.Add(New JaltavelApp With {.Source = release})
+        Dim bin = AppDomain.CurrentDomain.BaseDirectory
+        Try
+            DownloadLogic.InstallControlPanel()
+            InstallHelper.PatchFiles(bin)
+            Assert.Equal("top", IO.File.ReadAllText(Path.Combine(bin, name & ".txt")))
+            Assert.Equal("nested", IO.File.ReadAllText(Path.Combine(bin, name, "theme.xaml")))
+        Finally
+            IO.File.Delete(Path.Combine(bin, name & ".txt"))
+            Directory.Delete(Path.Combine(bin, name), True)
+            Directory.Delete(release, True)
+        End Try
+    End Sub
+
     <Fact>
     Public Sub NoLicenceFromTheCloudMeansExpired()
         Dim cloud As New UpdateServer.Server(Nothing)
