@@ -1,8 +1,9 @@
 ' Stand-in for the SDC's HTTP API (/api/v3/..., a fiscal device behind the licensed module), not the
-' device. An HttpListener server on 127.0.0.1 that fiscalizes the invoices it is posted, keeps them,
-' their rows and their audit packages in memory (each package also written to AuditFolder, where the
-' SDC leaves it for a local export) and answers from them, for the routes that ZaldeVio and the
-' control panel's OwinManagerExtensions call. One route is one Case in Handle.
+' device. An HttpListener server on 127.0.0.1 that fiscalizes the invoices it is posted with the tax
+' rates it applies, keeps them, their rows and their audit packages in memory (each package also
+' written to AuditFolder, where the SDC leaves it for a local export), and the token it is sent, and
+' answers from them, for the routes that ZaldeVio and the control panel's OwinManagerExtensions and
+' ReportView call. One route is one Case in Handle.
 Imports System.Text
 Imports Newtonsoft.Json
 
@@ -25,6 +26,11 @@ Public Class Server
     ''' <summary>File names of the audit packages sent on (auditpost), in order.</summary>
     Public ReadOnly Property Uploaded As New List(Of String)
     Public Property PinVerified As Boolean
+    ''' <summary>The tax rates it applies, shown as currentTaxRates of /api/v3/status: categories, each with its labels and rates (%, included in the price).</summary>
+    Public Property TaxRates As JObject = JObject.Parse("{""taxCategories"":[{""name"":""VAT"",""taxRates"":[{""label"":""A"",""rate"":20},{""label"":""B"",""rate"":10}]}," &
+                                                        "{""name"":""No VAT"",""taxRates"":[{""label"":""C"",""rate"":0}]}]}")
+    ''' <summary>The token last set through /api/v3/token/set: token, duration and, when sent, validTo.</summary>
+    Public Property Token As JObject
 
     ''' <summary>prefix like http://127.0.0.1:5081/ ; without one, a free port on 127.0.0.1.</summary>
     Public Sub New(Optional prefix As String = Nothing)
@@ -76,7 +82,7 @@ Public Class Server
         Dim body = New StreamReader(req.InputStream, Encoding.UTF8).ReadToEnd()
         Select Case True
             Case p = "/api/v3/status"
-                AnswerJson(ctx, New JObject From {{"uid", Uid}, {"sdcDateTime", Date.Now}, {"isPinVerified", PinVerified},
+                AnswerJson(ctx, New JObject From {{"uid", Uid}, {"sdcDateTime", Date.Now}, {"isPinVerified", PinVerified}, {"currentTaxRates", TaxRates},
                                                   {"invoicesIssued", Db.Count}, {"lastInvoiceNumber", Db.Select(Function(r) r("filename")).LastOrDefault()}})
             Case p = "/api/v3/version"
                 AnswerJson(ctx, New JObject From {{"softwareVersion", GetType(Server).Assembly.GetName().Version.ToString()}})
@@ -91,8 +97,25 @@ Public Class Server
                 Dim found = Invoices.Values.FirstOrDefault(Function(i) Same(i("invoiceNumber"), id) OrElse Same(i("requestId"), id))
                 If found Is Nothing Then NotFound(ctx, id) Else AnswerJson(ctx, found)
             Case p = "/api/v3/db"
+                ' days: the rows of the last so many days; -1 or none, all
                 Dim status = If(q("invoiceStatus"), "-1")
-                AnswerJson(ctx, Db.Where(Function(r) status = "-1" OrElse CStr(r("status")) = status).ToList())
+                Dim days = CInt(If(q("days"), "-1"))
+                AnswerJson(ctx, Db.Where(Function(r) (status = "-1" OrElse CStr(r("status")) = status) AndAlso
+                                             (days < 0 OrElse CDate(r("dateAndTime")) >= Date.Now.AddDays(-days))).ToList())
+            Case p = "/api/v3/db/stats/all"
+                ' the report's totals of the invoices issued from fromDate to toDate (both sent in the "o" format)
+                Dim rows = Issued(q("UID"), ParseDate(q("fromDate")), ParseDate(q("toDate")))
+                Dim totals = rows.Select(Function(r) Typed(r, New JObject From {{"totalAmount", r("amount")}}))
+                Dim payments = rows.SelectMany(Function(r) r("payment").Select(Function(pay) Typed(r, New JObject From {{"name", PaymentName(pay("paymentType"))}, {"totalAmount", pay("amount")}})))
+                Dim taxes = rows.SelectMany(Function(r) r("taxItems").Select(Function(t) Typed(r, CType(t.DeepClone(), JObject))))
+                AnswerJson(ctx, New JObject From {{"invoiceTotals", Summed(totals, "totalAmount")}, {"invoicePayments", Summed(payments, "totalAmount")},
+                                                  {"invoiceTaxes", Summed(taxes, "totalAmount", "amount")}})
+            Case p = "/api/v3/db/stats/invoice/items"
+                ' the invoices with their items, whole days from fromDate to toDate (sent as yyyy-MM-dd)
+                AnswerJson(ctx, Issued(q("UID"), ParseDate(q("fromDate")), ParseDate(q("toDate")).AddDays(1).AddTicks(-1)))
+            Case p = "/api/v3/token/set"
+                Token = JObject.Parse(body)
+                AnswerJson(ctx, New JObject From {{"status", "ok"}, {"duration", Token("duration")}, {"validTo", Token("validTo")}})
             Case p = "/api/v3/db/stats"
                 Dim rows = Db.Where(Function(r) q("uid") Is Nothing OrElse Same(r("uid"), q("uid"))).ToList()
                 Dim sent = rows.Where(Function(r) CInt(r("status")) = 4).Count()
@@ -136,12 +159,28 @@ Public Class Server
             AnswerJson(ctx, New JObject From {{"Message", "The request is invalid: " & ex.Message}}, 400)
             Return
         End Try
+        ' each item's tax at the rate of its label, the rate being included in its totalAmount
+        Dim rates = TaxRates("taxCategories").SelectMany(Function(c) c("taxRates").Select(Function(r) New With {.Category = c("name"), .Label = r("label"), .Rate = CDec(r("rate"))})).ToList()
+        Dim taxes As New List(Of JObject)
+        For Each item In If(request("items"), New JArray())
+            For Each label In If(item("labels"), New JArray())
+                Dim rate = rates.FirstOrDefault(Function(r) Same(r.Label, label))
+                If rate Is Nothing Then
+                    AnswerJson(ctx, New JObject From {{"Message", "Invalid tax label " & label.ToString()}}, 400)
+                    Return
+                End If
+                Dim gross = CDec(item("totalAmount"))
+                taxes.Add(New JObject From {{"label", label}, {"categoryName", rate.Category}, {"rate", rate.Rate},
+                                            {"totalAmount", gross}, {"amount", Math.Round(gross * rate.Rate / (100 + rate.Rate), 4)}})
+            Next
+        Next
         Dim counter = Db.Count + 1
         Dim number = Uid & "-" & Uid & "-" & counter
         Dim issued = Date.Now
         Dim result As New JObject From {
             {"requestId", request("requestId")}, {"invoiceNumber", number}, {"invoiceCounter", counter}, {"mrc", "00-" & Uid},
-            {"sdcDateTime", issued}, {"verificationUrl", Url & "/v/?" & Uri.EscapeDataString(number)}}
+            {"sdcDateTime", issued}, {"verificationUrl", Url & "/v/?" & Uri.EscapeDataString(number)},
+            {"totalAmount", If(request("items"), New JArray()).Sum(Function(i) CDec(i("totalAmount")))}, {"taxItems", Summed(taxes, "totalAmount", "amount")}}
         Invoices(number) = result
         Packages(number) = New JObject From {{"invoiceNumber", number}, {"uid", Uid}, {"request", request}, {"result", result}}
         If Not String.IsNullOrEmpty(AuditFolder) Then
@@ -151,6 +190,53 @@ Public Class Server
         Db.Add(New JObject From {{"id", counter}, {"filename", number}, {"uid", Uid}, {"status", 1}, {"ordinalNumber", counter}, {"dateAndTime", issued}})
         AnswerJson(ctx, result)
     End Sub
+
+    ''' <summary>Invoices of this UID issued from..until, as the reports read them, with their items, payments and taxes.</summary>
+    Private Function Issued(forUid As String, from As Date, until As Date) As List(Of JObject)
+        Return Db.Where(Function(r) Same(r("uid"), forUid) AndAlso CDate(r("dateAndTime")) >= from AndAlso CDate(r("dateAndTime")) <= until).Select(Function(r)
+                     Dim inv = Packages(CStr(r("filename")))
+                     Return New JObject From {
+                         {"fileName", r("filename")}, {"dateAndTime", r("dateAndTime")}, {"status", r("status")}, {"amount", inv("result")("totalAmount")},
+                         {"transactionType", TypeNumber(inv("request")("transactionType"), "Sale", "Refund")},
+                         {"invoiceType", TypeNumber(inv("request")("invoiceType"), "Normal", "ProForma", "Copy", "Training", "Advance")},
+                         {"items", If(inv("request")("items"), New JArray())}, {"payment", If(inv("request")("payment"), New JArray())}, {"taxItems", inv("result")("taxItems")}}
+                 End Function).ToList()
+    End Function
+
+    ''' <summary>The row with the transaction and invoice type of its invoice.</summary>
+    Private Shared Function Typed(invoice As JObject, row As JObject) As JObject
+        row("transactionType") = invoice("transactionType")
+        row("invoiceType") = invoice("invoiceType")
+        Return row
+    End Function
+
+    ''' <summary>A date of a query; an offset's "+" comes as a space, as the control panel does not escape it.</summary>
+    Private Shared Function ParseDate(value As String) As Date
+        Return Date.Parse(value.Replace(" ", "+"), Globalization.CultureInfo.InvariantCulture)
+    End Function
+
+    ''' <summary>The number of a TaxCore type sent by name or number; none is 0.</summary>
+    Private Shared Function TypeNumber(value As JToken, ParamArray names As String()) As Integer
+        If value Is Nothing Then Return 0
+        Dim i = Array.FindIndex(names, Function(n) Same(n, value))
+        Return If(i >= 0, i, CInt(value))
+    End Function
+
+    Private Shared Function PaymentName(value As JToken) As String
+        Dim names = {"Other", "Cash", "Card", "Check", "WireTransfer", "Voucher", "MobileMoney"}
+        Return If(IsNumeric(value.ToString()), names(CInt(value)), value.ToString())
+    End Function
+
+    ''' <summary>Rows alike in all other fields as one row, with these fields added up.</summary>
+    Private Shared Function Summed(rows As IEnumerable(Of JObject), ParamArray sums As String()) As JArray
+        Return New JArray(rows.GroupBy(Function(r) String.Join("|", r.Properties().Where(Function(f) Not sums.Contains(f.Name)).Select(Function(f) f.Value.ToString()))).Select(Function(g)
+                     Dim row = CType(g.First().DeepClone(), JObject)
+                     For Each field In sums
+                         row(field) = g.Sum(Function(r) CDec(r(field)))
+                     Next
+                     Return row
+                 End Function))
+    End Function
 
     Private Shared Function Same(have As Object, wanted As Object) As Boolean
         Return String.Equals(If(have Is Nothing, "", have.ToString()), If(wanted Is Nothing, "", wanted.ToString()), StringComparison.OrdinalIgnoreCase)
