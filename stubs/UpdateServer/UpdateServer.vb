@@ -1,8 +1,13 @@
 ' Stand-in for the update cloud (the /updater web API and its /files folder), not the real server.
 ' An HttpListener server on 127.0.0.1 that keeps the users, sessions, files, globals, services and
 ' configs it is given in memory (file contents in a folder on disk) and answers from them, for the
-' routes that CommonAPI's CloudManager, CloudServiceManager.WebStorage and FTPManager call.
-' Users come only from AddUser or from Main's arguments. One route is one Case in Handle.
+' routes that CommonAPI's CloudManager, CloudServiceManager.WebStorage and FTPManager call; and
+' the control panel's cloud routes (/api/welrovo/...): the SDC statuses it is sent, the commands it
+' is given for a control panel with the statuses and results reported back, and each release's
+' version notes (versioninfo.txt beside its files). Users come only from AddUser or from Main's
+' arguments, commands from AddCommand or --commands. It serves no licences (/api/welrovo/licence).
+' Started at a host's root it answers the same routes under /updater/ too, as the control panel
+' calls most of them there and commands/update at the root. One route is one Case in Handle.
 Imports System.Globalization
 Imports System.Text
 Imports System.Web
@@ -25,6 +30,10 @@ Public Class Server
     Public ReadOnly Property Configs As New List(Of JObject)
     Public ReadOnly Property QrCodes As New List(Of JObject)
     Public ReadOnly Property Backups As New List(Of JObject)
+    ''' <summary>SDC statuses the control panels sent (/api/welrovo/status), each with its id and when it came.</summary>
+    Public ReadOnly Property Statuses As New List(Of JObject)
+    ''' <summary>Commands for the control panels: id, uid, clientId, type, title, content, status (0 new) and result.</summary>
+    Public ReadOnly Property Commands As New List(Of JObject)
 
     ''' <summary>prefix like http://127.0.0.1:5080/ ; without one, a free port on 127.0.0.1.</summary>
     Public Sub New(Optional prefix As String = Nothing)
@@ -55,6 +64,25 @@ Public Class Server
             Return AddFileRecord(New JObject From {{"Data", rel}, {"ProjectName", project}, {"ClientCode", client}, {"Version", version}, {"Name", name}})
         End SyncLock
     End Function
+
+    ''' <summary>A command for the control panel of its uid and clientId, new (status 0), with every field the control panel reads.</summary>
+    Public Function AddCommand(cmd As JObject) As JObject
+        SyncLock gate
+            cmd("id") = NewId()
+            cmd("status") = 0
+            For Each field In {"type", "title", "content", "result"}
+                If cmd(field) Is Nothing Then cmd(field) = ""
+            Next
+            Commands.Add(cmd)
+            Return cmd
+        End SyncLock
+    End Function
+
+    ''' <summary>The notes of a release: versioninfo.txt in its folder under FilesRoot.</summary>
+    Public Sub AddVersionNotes(client As String, project As String, version As String, notes As String)
+        Directory.CreateDirectory(Path.Combine(FilesRoot, client, project, version))
+        File.WriteAllText(Path.Combine(FilesRoot, client, project, version, "versioninfo.txt"), notes)
+    End Sub
 
     Public Sub Start()
         Directory.CreateDirectory(FilesRoot)
@@ -89,11 +117,14 @@ Public Class Server
     Private Sub Handle(ctx As HttpListenerContext)
         Dim req = ctx.Request
         Dim route = req.Url.AbsolutePath.Substring(New Uri(Url & "/").AbsolutePath.Length - 1)
+        If route.ToLowerInvariant().StartsWith("/updater/") Then route = route.Substring(8)
         Dim p = route.ToLowerInvariant()
         Dim q = req.QueryString
         Dim body = New StreamReader(req.InputStream, Encoding.UTF8).ReadToEnd()
-        ' ZaldeVio's post-scripts send no session: /api/qr/generate and /api/invoices/backup are open.
-        Dim open = p = "/api/login" OrElse p = "/api/loginex" OrElse p.StartsWith("/files/") OrElse p = "/api/qr/generate" OrElse p = "/api/invoices/backup"
+        ' ZaldeVio's post-scripts send no session: /api/qr/generate and /api/invoices/backup are open;
+        ' nor do the control panel's status and command calls, nor (before a sign-in) its versioninfo.
+        Dim open = p = "/api/login" OrElse p = "/api/loginex" OrElse p.StartsWith("/files/") OrElse p = "/api/qr/generate" OrElse p = "/api/invoices/backup" OrElse
+                   p = "/api/welrovo/status" OrElse p.StartsWith("/api/welrovo/controlpanel/commands") OrElse p = "/api/file/versioninfo"
         If Not open AndAlso SessionUser(req) Is Nothing Then
             Answer(ctx, 401, "Unauthorized")
             Return
@@ -116,6 +147,9 @@ Public Class Server
                 Dim found = Files.Where(Function(f) Same(f("ClientCode"), q("clientID")) AndAlso CInt(f("status")) = 0 AndAlso
                                            Same(f("Project"), q("project"), True) AndAlso Same(f("Name"), q("name"), True) AndAlso Same(f("uid"), q("uid"), True))
                 AnswerJson(ctx, found.ToList())
+            Case p = "/api/file/versioninfo"
+                Dim notes = Path.Combine(FilesRoot, If(q("clientId"), ""), If(q("project"), ""), If(q("version"), ""), "versioninfo.txt")
+                If File.Exists(notes) Then Send(ctx, 200, File.ReadAllBytes(notes), "text/plain") Else Answer(ctx, 404, "No version notes")
             Case p = "/api/file/update"
                 ' marks the file for delete: it is no longer listed
                 Dim marked = Files.FirstOrDefault(Function(f) CInt(f("id")) = CInt(JObject.Parse(body)("id")))
@@ -168,6 +202,30 @@ Public Class Server
                 posted("id") = NewId()
                 If p = "/api/qr/generate" Then QrCodes.Add(posted) Else Backups.Add(posted)
                 AnswerJson(ctx, posted)
+            Case p = "/api/welrovo/status" AndAlso req.HttpMethod = "POST"
+                Dim s = JObject.Parse(body)
+                s("id") = NewId()
+                s("received") = Date.Now
+                Statuses.Add(s)
+                AnswerJson(ctx, New JObject From {{"id", s("id")}, {"uid", s("uid")}, {"status", s("status")}})
+            Case p = "/api/welrovo/controlpanel/commands"
+                AnswerJson(ctx, Commands.Where(Function(c) Same(c("uid"), q("uid")) AndAlso Same(c("clientId"), q("clientId")) AndAlso Same(c("status"), q("status"), True)).ToList())
+            Case p = "/api/welrovo/controlpanel/commands/update"
+                ' the new status in the query, no body
+                Dim found = Commands.Where(Function(c) Same(c("id"), q("id")) AndAlso Same(c("uid"), q("uid")) AndAlso Same(c("clientId"), q("clientId"))).ToList()
+                found.ForEach(Sub(c) c("status") = CInt(q("status")))
+                AnswerJson(ctx, found)
+            Case p = "/api/welrovo/controlpanel/commands/result"
+                ' the commands as the control panel holds them, each with its new status and its result
+                Dim updated As New List(Of JObject)
+                For Each posted In JArray.Parse(body)
+                    Dim c = Commands.FirstOrDefault(Function(x) Same(x("id"), posted("id")))
+                    If c Is Nothing Then Continue For
+                    c("status") = posted("status")
+                    c("result") = posted("result")
+                    updated.Add(c)
+                Next
+                AnswerJson(ctx, updated)
             Case p.StartsWith("/files/")
                 Dim target = Path.GetFullPath(Path.Combine(FilesRoot, Uri.UnescapeDataString(route.Substring(7))))
                 If Not target.StartsWith(Path.GetFullPath(FilesRoot)) OrElse Not File.Exists(target) Then
@@ -260,12 +318,17 @@ Public Class Server
 End Class
 
 Module Program
-    ''' <summary>UpdateServer.exe &lt;prefix&gt; [user:password]... [--files &lt;folder&gt;]</summary>
+    ''' <summary>UpdateServer.exe &lt;prefix&gt; [user:password]... [--files &lt;folder&gt;] [--commands &lt;file of a JSON array&gt;]</summary>
     Sub Main(args As String())
         Dim srv As New Server(If(args.Length > 0, args(0), "http://127.0.0.1:5080/"))
         For i = 1 To args.Length - 1
             If args(i) = "--files" AndAlso i + 1 < args.Length Then
                 srv.FilesRoot = args(i + 1)
+                i += 1
+            ElseIf args(i) = "--commands" AndAlso i + 1 < args.Length Then
+                For Each cmd As JObject In JArray.Parse(File.ReadAllText(args(i + 1)))
+                    srv.AddCommand(cmd)
+                Next
                 i += 1
             ElseIf args(i).Contains(":") Then
                 srv.AddUser(args(i).Split(":"c)(0), args(i).Substring(args(i).IndexOf(":"c) + 1))
