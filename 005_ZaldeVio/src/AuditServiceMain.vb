@@ -99,6 +99,7 @@ Public Class AuditServiceMain
     Private Sub InitializeComponent()
         components = New System.ComponentModel.Container()
         Me.ServiceName = "WelroVo.AuditService"
+        Me.CanPauseAndContinue = True
     End Sub
 
 End Class

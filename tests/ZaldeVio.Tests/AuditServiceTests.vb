@@ -15,6 +15,7 @@ Public Class AuditServiceTests
     Private ReadOnly sdc As New SdcServer.Server()
     Private ReadOnly cloud As UpdateServer.Server
     Private ReadOnly root As String = Path.Combine(Path.GetTempPath(), "zaldevio-" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly serviceDir As String = Path.Combine(root, "service")
     Private ReadOnly config As AppConfiguration = AppConfiguration.GetInstance()
     Private service As AuditService
 
@@ -192,31 +193,68 @@ Public Class AuditServiceTests
         End Try
     End Sub
 
-    <Fact>
-    Public Sub MonoService_Starts_Logs_Ticks_AndStopsOnTerm()
-        ' the service's folder: this build's ZaldeVio.exe beside its libraries and a config.json
-        Dim dir = Path.Combine(root, "service")
-        Directory.CreateDirectory(dir)
+    ''' <summary>
+    ''' Starts this build's ZaldeVio.exe under mono-service in a folder of its own, beside its
+    ''' libraries and a config.json that ticks every second.
+    ''' </summary>
+    Private Function StartMonoService() As Process
+        Directory.CreateDirectory(serviceDir)
         For Each f In Directory.GetFiles(AppDomain.CurrentDomain.BaseDirectory)
-            File.Copy(f, Path.Combine(dir, Path.GetFileName(f)))
+            File.Copy(f, Path.Combine(serviceDir, Path.GetFileName(f)))
         Next
         config.UserSettings.ServiceTimerInterval = "00:00:01"
-        File.WriteAllText(Path.Combine(dir, "config.json"), AppConfiguration.Serialize(False))
-        Dim info As New ProcessStartInfo("mono-service", "--no-daemon -l:" & Path.Combine(dir, "lock") & " ZaldeVio.exe") With {
-            .WorkingDirectory = dir, .UseShellExecute = False}
+        File.WriteAllText(Path.Combine(serviceDir, "config.json"), AppConfiguration.Serialize(False))
+        Dim info As New ProcessStartInfo("mono-service", "--no-daemon -l:" & Path.Combine(serviceDir, "lock") & " ZaldeVio.exe") With {
+            .WorkingDirectory = serviceDir, .UseShellExecute = False}
         info.EnvironmentVariables("MONO_IOMAP") = "all"
-        Using host = Process.Start(info)
-            Dim log = ""
-            Dim deadline = Now.AddSeconds(30)
-            Do Until log.Contains("Timer tick") OrElse Now > deadline
-                Threading.Thread.Sleep(300)
-                log = If(Directory.Exists(Path.Combine(dir, "logs")), String.Concat(Directory.GetFiles(Path.Combine(dir, "logs")).Select(AddressOf File.ReadAllText)), "")
-            Loop
+        Return Process.Start(info)
+    End Function
+
+    ''' <summary>The service's log, once text shows in it after its first from characters or after 30 seconds.</summary>
+    Private Function WaitForLog(text As String, Optional from As Integer = 0) As String
+        Dim logs = Path.Combine(serviceDir, "logs")
+        Dim log = ""
+        Dim deadline = Now.AddSeconds(30)
+        Do
+            Threading.Thread.Sleep(300)
+            log = If(Directory.Exists(logs), String.Concat(Directory.GetFiles(logs).Select(AddressOf File.ReadAllText)), "")
+        Loop Until log.IndexOf(text, Math.Min(from, log.Length)) >= 0 OrElse Now > deadline
+        Return log
+    End Function
+
+    <Fact>
+    Public Sub MonoService_Starts_Logs_Ticks_AndStopsOnTerm()
+        Using host = StartMonoService()
+            Dim log = WaitForLog("Timer tick")
             Assert.Contains("Audit service starting for " & Uid, log)
             Assert.Contains("Timer tick", log)
             Process.Start("kill", host.Id.ToString()).WaitForExit()
             Assert.True(host.WaitForExit(15000))
         End Using
-        Assert.Contains("Timer stopped", String.Concat(Directory.GetFiles(Path.Combine(dir, "logs")).Select(AddressOf File.ReadAllText)))
+        Assert.Contains("Timer stopped", WaitForLog("Timer stopped"))
+    End Sub
+
+    <Fact>
+    Public Sub MonoService_PausedOnUsr1_DoesNotTick_UntilContinuedOnUsr2()
+        Using host = StartMonoService()
+            Try
+                ' mono-service catches USR1 and USR2 (SigCgt bits 10 and 12) only after OnStart
+                Do Until (Convert.ToInt64(File.ReadAllLines("/proc/" & host.Id & "/status").Single(Function(l) l.StartsWith("SigCgt:")).Substring(7).Trim(), 16) And &HA00) = &HA00
+                    Threading.Thread.Sleep(100)
+                Loop
+                Process.Start("kill", "-USR1 " & host.Id).WaitForExit()
+                WaitForLog("Timer stopped")
+                ' a tick already running when paused may still log
+                Threading.Thread.Sleep(1500)
+                Dim paused = WaitForLog("")
+                Threading.Thread.Sleep(3000)
+                Assert.DoesNotContain("Timer tick", WaitForLog("").Substring(paused.Length))
+                Process.Start("kill", "-USR2 " & host.Id).WaitForExit()
+                Assert.Contains("Timer tick", WaitForLog("Timer tick", paused.Length).Substring(paused.Length))
+            Finally
+                Process.Start("kill", host.Id.ToString()).WaitForExit()
+                host.WaitForExit(15000)
+            End Try
+        End Using
     End Sub
 End Class
