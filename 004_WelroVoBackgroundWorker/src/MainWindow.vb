@@ -23,7 +23,7 @@ Public Class MainWindow
     Dim run = My.Computer.Registry.CurrentUser.CreateSubKey("Software\Microsoft\Windows\CurrentVersion\Run")
     If config.StartOnBoot Then run.SetValue("WelroVo.BackgroundWorker", Application.ExecutablePath) Else run.DeleteValue("WelroVo.BackgroundWorker", False)
     For Each program In {config.WelroVoControlPanelLocation, config.WelroVoAuditServiceLocation, config.WelroVoWebServiceLocation}.Where(Function(l) l <> "")
-      Programs(program) = If(Process.GetProcessesByName(Path.GetFileNameWithoutExtension(program)).FirstOrDefault(), Process.Start(program))
+      Programs(program) = If(Process.GetProcessesByName(Path.GetFileNameWithoutExtension(program)).FirstOrDefault(), Start(program))
     Next
     Watch.Start()
     ShowState()
@@ -32,7 +32,7 @@ Public Class MainWindow
   Private Sub Watch_Tick(sender As Object, e As EventArgs) Handles Watch.Tick
     If AppConfiguration.GetInstance().EnableSmartProcessRestart Then
       For Each program In Programs.Keys.ToList()
-        If Programs(program).HasExited Then Programs(program) = Process.Start(program)
+        If Programs(program)?.HasExited Then Programs(program) = Start(program)
       Next
     End If
     ShowState()
@@ -42,7 +42,17 @@ Public Class MainWindow
     Watch.Dispose()
   End Sub
 
+  ''' <summary>Nothing, which the window shows as not started, where the program cannot be started.</summary>
+  Private Function Start(program As String) As Process
+    Try
+      Return Process.Start(program)
+    Catch ex As Exception
+      Debug.WriteLine("Cannot start " & program & ": " & ex.Message)
+      Return Nothing
+    End Try
+  End Function
+
   Private Sub ShowState()
-    State.Text = String.Join(vbCrLf, Programs.Select(Function(p) p.Key & ": " & If(p.Value.HasExited, "exited", "running, process " & p.Value.Id)))
+    State.Text = String.Join(vbCrLf, Programs.Select(Function(p) p.Key & ": " & If(p.Value Is Nothing, "not started", If(p.Value.HasExited, "exited", "running, process " & p.Value.Id))))
   End Sub
 End Class

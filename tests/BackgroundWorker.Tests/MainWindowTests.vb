@@ -43,16 +43,18 @@ Public Class MainWindowTests
   End Sub
 
   <Fact>
-  Sub StartsTheThreeProgramsAndStartsAgainOneThatExits()
-    Dim programs = {Program("cp"), Program("audit"), Program("web")}
-    Using window = Open(programs(0), programs(1), programs(2), restart:=True, onBoot:=True)
+  Sub StartsTheProgramsPastOneThatCannotStartAndStartsAgainOneThatExits()
+    Dim missing = Path.Combine(Dir, "missing")
+    Dim programs = {Program("cp"), Program("web")}
+    Using window = Open(programs(0), missing, programs(1), restart:=True, onBoot:=True)
       Pump(5, Function() programs.All(Function(p) Pids(p).Length = 1))
       Assert.All(programs, Sub(p) Assert.Single(Pids(p)))
+      Assert.Contains(missing & ": not started", window.Controls(0).Text)
       Assert.Equal(Application.ExecutablePath, Registry.CurrentUser.OpenSubKey(RunKey).GetValue("WelroVo.BackgroundWorker"))
 
-      Process.GetProcessById(CInt(Pids(programs(2))(0))).Kill()
-      Pump(5, Function() Pids(programs(2)).Length = 2)
-      Assert.Equal(2, Pids(programs(2)).Length)
+      Process.GetProcessById(CInt(Pids(programs(1))(0))).Kill()
+      Pump(5, Function() Pids(programs(1)).Length = 2)
+      Assert.Equal(2, Pids(programs(1)).Length)
     End Using
   End Sub
 
