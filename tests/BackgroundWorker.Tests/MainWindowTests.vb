@@ -47,10 +47,12 @@ Public Class MainWindowTests
     Dim missing = Path.Combine(Dir, "missing")
     Dim programs = {Program("cp"), Program("web")}
     Using window = Open(programs(0), missing, programs(1), restart:=True, onBoot:=True)
+      Dim run = Registry.CurrentUser.OpenSubKey(RunKey, True)
+      Assert.Equal(Application.ExecutablePath, run.GetValue("WelroVo.BackgroundWorker"))
+      run.DeleteValue("WelroVo.BackgroundWorker")
       Pump(5, Function() programs.All(Function(p) Pids(p).Length = 1))
       Assert.All(programs, Sub(p) Assert.Single(Pids(p)))
       Assert.Contains(missing & ": not started", window.Controls(0).Text)
-      Assert.Equal(Application.ExecutablePath, Registry.CurrentUser.OpenSubKey(RunKey).GetValue("WelroVo.BackgroundWorker"))
 
       Process.GetProcessById(CInt(Pids(programs(1))(0))).Kill()
       Pump(5, Function() Pids(programs(1)).Length = 2)
