@@ -26,6 +26,8 @@ Public Class TaxAuthorityCommander
         SetPinForPrivateKey(certificate, PIN)
 
         Dim request = DirectCast(WebRequest.Create(taxCoreApiUrl.TrimEnd("/"c) & "/api/token?uid=" & Uri.EscapeDataString(UID)), HttpWebRequest)
+        ' A connection kept alive would go on with the certificate of the call that opened it.
+        request.KeepAlive = False
         If certificate IsNot Nothing Then request.ClientCertificates.Add(certificate)
         Using response = request.GetResponse(), reader As New StreamReader(response.GetResponseStream())
             Dim reply = JObject.Parse(reader.ReadToEnd())

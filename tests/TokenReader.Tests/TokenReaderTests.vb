@@ -70,12 +70,13 @@ Public Class TokenReaderTests
     End Sub
 
     <Fact>
-    Public Sub WithoutTheNamedCertificateLogsItAndIsRefused()
+    Public Sub AfterAGoodCall_WithoutTheNamedCertificateLogsItAndIsRefused()
+        GetToken(Uid, name)
         Dim ex = Assert.ThrowsAny(Of Exception)(Function() GetToken(Uid, "no such certificate"))
 
         Assert.Contains("401", ex.ToString())
         Assert.Contains("certificate", NewLog())
-        Assert.Empty(server.Issued)
+        Assert.Single(server.Issued)
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
