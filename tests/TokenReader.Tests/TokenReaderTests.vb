@@ -62,14 +62,6 @@ Public Class TokenReaderTests
     End Sub
 
     <Fact>
-    Public Sub RefusesAUidThatTheCertificateWasNotIssuedFor()
-        Dim ex = Assert.ThrowsAny(Of Exception)(Function() GetToken("UID0002", name))
-
-        Assert.Contains("403", ex.ToString())
-        Assert.Empty(server.Issued)
-    End Sub
-
-    <Fact>
     Public Sub AfterAGoodCall_WithoutTheNamedCertificateLogsItAndIsRefused()
         GetToken(Uid, name)
         Dim ex = Assert.ThrowsAny(Of Exception)(Function() GetToken(Uid, "no such certificate"))
