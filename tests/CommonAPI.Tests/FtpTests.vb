@@ -23,6 +23,15 @@ Public Class FtpTests
         server.Stop()
     End Sub
 
+    ''' <summary>The cloud's record of the upload, which PackAndUpload sends without waiting for it.</summary>
+    Private Function Recorded() As Newtonsoft.Json.Linq.JObject
+        For i = 1 To 50
+            If server.Files.Count > 0 Then Exit For
+            Threading.Thread.Sleep(100)
+        Next
+        Return server.Files.Single()
+    End Function
+
     <Fact>
     Public Sub PackedProjectIsUploadedByFtpAndListedOnTheCloud()
         Dim project = NewDir()
@@ -43,13 +52,31 @@ Public Class FtpTests
             Dim packed = Newtonsoft.Json.JsonConvert.DeserializeObject(Of JaltavelPayload)(New StreamReader(zip("data.json").OpenReader()).ReadToEnd())
             Assert.Equal("data\api", packed.Sites(0).Applications(0).PhysicalPath)
         End Using
-        For i = 1 To 50
-            If server.Files.Count > 0 Then Exit For
-            Threading.Thread.Sleep(100)
-        Next
-        Dim record = server.Files.Single()
+        Dim record = Recorded()
         Assert.Equal({"137", name, "4.1.0"}, {CStr(record("ClientCode")), CStr(record("Project")), CStr(record("Version"))})
         Assert.Equal(New FileInfo(uploaded).Length, CLng(record("Length")))
+    End Sub
+
+    <Fact>
+    Public Sub PackedServiceAppWithASourceRelativeToTheProjectIsUploadedWithItsFiles()
+        Dim project = NewDir()
+        GlobalConfiguration.ProjectPath = project
+        Dim name = "Pos" & Guid.NewGuid().ToString("N").Substring(0, 6)
+        Dim service As New JaltavelService With {.Name = "PosService"}
+        service.Applications.Add(New JaltavelServiceApp With {.Name = "worker", .Source = "svc"})
+        Dim pld As New JaltavelPayload With {.Name = name, .Version = "4.1.0"}
+        pld.Services.Add(service)
+        Call New PayloadParser().savePayload(pld, project)
+        Directory.CreateDirectory(Path.Combine(project, "svc"))
+        File.WriteAllText(Path.Combine(project, "svc", "worker.exe"), "binary")
+
+        Call New FTPManager().PackAndUpload(FTPManager.UploadType.Project, "137", project, "upload.zip", "")
+        ' the cloud stand-in stops only once the record came
+        Recorded()
+
+        Using zip = Ionic.Zip.ZipFile.Read(Path.Combine(FtpFolder, "Expo", name, Convert.ToBase64String(Text.Encoding.UTF8.GetBytes("4.1.0")), "data.zip"))
+            Assert.Equal("binary", New StreamReader(zip("data/worker/worker.exe").OpenReader()).ReadToEnd())
+        End Using
     End Sub
 
     <Fact>

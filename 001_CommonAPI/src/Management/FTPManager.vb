@@ -242,7 +242,7 @@ Namespace Management
                     Dim pathSourcePhysical = fileservices.resolvePath(pathSource, GlobalConfiguration.ProjectPath)
 
                     If uploadtype = UploadType.Application Or uploadtype = UploadType.Project Then
-                        fileservices.copyFolder(pathSource, new_file, Nothing, True)
+                        fileservices.copyFolder(pathSourcePhysical, new_file, Nothing, True)
                     End If
 
                     If Not virc.Config = "" Then
