@@ -1,7 +1,8 @@
 ''' <summary>
 ''' The worker's window: on load it reads backgroundworker.config, registers the worker to start with
 ''' the user's session where StartOnBoot is set, starts the programs at the configured locations that
-''' are not yet running and, where EnableSmartProcessRestart is set, starts again one that has exited.
+''' are not yet running and, where EnableSmartProcessRestart is set, starts again one that has exited
+''' or could not be started.
 ''' It shows the state of each program.
 ''' </summary>
 Public Class MainWindow
@@ -32,7 +33,7 @@ Public Class MainWindow
   Private Sub Watch_Tick(sender As Object, e As EventArgs) Handles Watch.Tick
     If AppConfiguration.GetInstance().EnableSmartProcessRestart Then
       For Each program In Programs.Keys.ToList()
-        If Programs(program)?.HasExited Then Programs(program) = Start(program)
+        If If(Programs(program)?.HasExited, True) Then Programs(program) = Start(program)
       Next
     End If
     ShowState()

@@ -43,7 +43,7 @@ Public Class MainWindowTests
   End Sub
 
   <Fact>
-  Sub StartsTheProgramsPastOneThatCannotStartAndStartsAgainOneThatExits()
+  Sub StartsTheProgramsPastOneThatCannotStartAndStartsAgainOneThatExitsOrCanStartLater()
     Dim missing = Path.Combine(Dir, "missing")
     Dim programs = {Program("cp"), Program("web")}
     Using window = Open(programs(0), missing, programs(1), restart:=True, onBoot:=True)
@@ -57,6 +57,10 @@ Public Class MainWindowTests
       Process.GetProcessById(CInt(Pids(programs(1))(0))).Kill()
       Pump(5, Function() Pids(programs(1)).Length = 2)
       Assert.Equal(2, Pids(programs(1)).Length)
+
+      Program("missing")
+      Pump(5, Function() Pids(missing).Length = 1)
+      Assert.Single(Pids(missing))
     End Using
   End Sub
 
