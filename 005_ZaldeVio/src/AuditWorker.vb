@@ -242,9 +242,12 @@ Public Class AuditWorker
         If IO.File.Exists(AppConfiguration.GetInstance.WebServicePath & "\Audit\" & fileName & ".json") Then
             audit_json = IO.File.ReadAllText(AppConfiguration.GetInstance.WebServicePath & "\Audit\" & fileName & ".json")
             If uid Is Nothing Then
-                ' Without a uid, the text before the first dash is used: "AB12-XY-5" gives "AB12".
+                ' Without a uid, the text before the first dash is used: "AB12-XY-5" gives "AB12";
+                ' a name without a dash goes to the configured UID's folder.
                 If fileName.Contains("-") Then
                     uid = fileName.Split("-"c)(0)
+                Else
+                    uid = AppConfiguration.GetInstance.UID
                 End If
             End If
 
@@ -252,8 +255,8 @@ Public Class AuditWorker
             Dim dirName = IO.Path.GetDirectoryName(basePath)
             Dim filePath = IO.Path.Combine(basePath, uid, fileName & ".json")
             If IO.Directory.Exists(basePath) And AppConfiguration.GetInstance.IsLocalAudit Then
-                If Not IO.Directory.Exists(IO.Path.Combine(basePath, AppConfiguration.GetInstance.UID)) Then
-                    IO.Directory.CreateDirectory(IO.Path.Combine(basePath, AppConfiguration.GetInstance.UID))
+                If Not IO.Directory.Exists(IO.Path.Combine(basePath, uid)) Then
+                    IO.Directory.CreateDirectory(IO.Path.Combine(basePath, uid))
                 End If
 
                 ' An existing export is never overwritten.

@@ -105,6 +105,16 @@ Public Class AuditServiceTests
     End Sub
 
     <Fact>
+    Public Sub PostAuditPackages_InLocalAudit_CopiesAPackageOfAnotherUid_IntoItsFolder()
+        config.IsLocalAudit = True
+        sdc.Uid = "TEST0002"
+        Dim number = Fiscalize("r1")
+        Start().OnCustomCommand(SDCInternalCommands.PostAuditPackages)
+        Assert.True(File.Exists(Path.Combine(config.LocalAuditPath, "TEST0002", number & ".json")))
+        Assert.Equal(4, CInt(sdc.Db.Single()("status")))
+    End Sub
+
+    <Fact>
     Public Sub Timer_FiscalizesAnImportedInvoice_IntoExport()
         config.UserSettings.FiscalMiddlewareEnabled = True
         config.UserSettings.ServiceTimerInterval = "00:00:01"
