@@ -3,7 +3,7 @@ Public Class Command
     ''' CommandResult.commandId refers back to this value.
     ''' </summary>
     Public Property commandId As Guid
-    Public Property type As System.Data.CommandType
+    Public Property type As CommandsType
     Public Property payload As String
     Public Property uid As String
 End Class

@@ -1,4 +1,4 @@
-Friend Enum CommandsType
+Public Enum CommandsType
     AllTaxRates
     UpdateNTPServiceUrl
     UpdateVerificationURL

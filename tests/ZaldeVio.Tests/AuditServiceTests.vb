@@ -146,6 +146,11 @@ Public Class AuditServiceTests
     End Sub
 
     <Fact>
+    Public Sub Command_ReadsItsKindAsTheServiceCommandType()
+        Assert.Equal("TaxCorePublicKey", Newtonsoft.Json.JsonConvert.DeserializeObject(Of Command)("{""type"":4}").type.ToString())
+    End Sub
+
+    <Fact>
     Public Sub PostAuditPackages_CloudBackup_SendsTheInvoiceAndItsAudit()
         config.UserSettings.CloudBackupEnabled = True
         Dim number = Fiscalize("r1")
