@@ -20,6 +20,14 @@ Public Class FiscalMiddleware
         Public Property DataSource As IList Implements IServiceDataSource(Of ExpandoObject).DataSource
         Private Property IServiceDataSource_Worker As IServiceWorker Implements IServiceDataSource.Worker
         Private Property CheckInterval As TimeSpan
+        ''' <summary>The import file each queued item was read from.</summary>
+        Public Property ImportFiles As New Dictionary(Of ExpandoObject, String)
+        ''' <summary>
+        ''' Import files that were fiscalized but are still there, as their reply could not be saved
+        ''' or they could not be deleted. While the service runs they are not queued again, so none
+        ''' is fiscalized twice.
+        ''' </summary>
+        Public Property Fiscalized As New List(Of String)
 
         Public Sub New(ByVal FileCheckInterval As TimeSpan)
             CheckInterval = FileCheckInterval
@@ -45,8 +53,9 @@ Public Class FiscalMiddleware
 
         Public Function GetDataSource() As IList Implements IServiceDataSource(Of ExpandoObject).GetDataSource
             ' Each refresh replaces the queue. Items not yet taken are dropped, but they come back
-            ' because import files are deleted only after a reply arrives.
+            ' because import files are deleted only once their reply is saved.
             DataSource = New List(Of Dynamic.ExpandoObject)
+            ImportFiles.Clear()
 
             Dim iLimit = 50000
             Dim iOffset = 0
@@ -56,13 +65,19 @@ Public Class FiscalMiddleware
             ' 50,001 files, the oldest waits for a later refresh.
             Dim files = allFiles.OrderByDescending(Function(z) New FileInfo(z).LastWriteTime).ToArray.Skip(iOffset).Take(iLimit).ToArray
             For Each jsonFile As String In files
+                If Fiscalized.Contains(jsonFile) Then Continue For
                 Dim obj As New FileInfo(jsonFile)
-                ' A malformed file throws out of this method, so none of this batch is queued.
-                Dim fileContent As Object = JsonConvert.DeserializeObject(Of Dynamic.ExpandoObject)(File.ReadAllText(jsonFile))
-                ' The prefixed number is what gets sent for fiscalization. A null invoiceNumber is
-                ' left as it is.
-                If fileContent.invoiceNumber IsNot Nothing Then fileContent.invoiceNumber = "WelroVo-" & fileContent.invoiceNumber
-                DataSource.Add(fileContent)
+                ' A malformed file is logged and left where it is; the others are still queued.
+                Try
+                    Dim fileContent As Object = JsonConvert.DeserializeObject(Of Dynamic.ExpandoObject)(File.ReadAllText(jsonFile))
+                    ' The prefixed number is what gets sent for fiscalization. A null or missing
+                    ' invoiceNumber is left as it is.
+                    If CType(fileContent, IDictionary(Of String, Object)).ContainsKey("invoiceNumber") AndAlso fileContent.invoiceNumber IsNot Nothing Then fileContent.invoiceNumber = "WelroVo-" & fileContent.invoiceNumber
+                    DataSource.Add(fileContent)
+                    ImportFiles(fileContent) = jsonFile
+                Catch ex As Exception
+                    NetworkWorker.GetInstance.Log("Import file " & jsonFile & " skipped: " & ex.Message)
+                End Try
             Next
             Return DataSource
         End Function
@@ -145,28 +160,27 @@ Public Class FiscalMiddleware
                     ' A Nothing reply (exception or empty body) leaves the import file in place,
                     ' so it is read again on the next refresh.
                     If response IsNot Nothing Then
-                        If Not Directory.Exists(AppConfiguration.GetInstance().FiscalMiddleWarePath & "\Export\" & AppConfiguration.GetInstance().UID & "\") Then
-                            Directory.CreateDirectory(AppConfiguration.GetInstance().FiscalMiddleWarePath & "\Export\" & AppConfiguration.GetInstance().UID & "\")
-                        End If
+                        Dim importFile = CType(DataSource, FiscalMiddlewareDataSource).ImportFiles(item)
                         Try
+                            If Not Directory.Exists(AppConfiguration.GetInstance().FiscalMiddleWarePath & "\Export\" & AppConfiguration.GetInstance().UID & "\") Then
+                                Directory.CreateDirectory(AppConfiguration.GetInstance().FiscalMiddleWarePath & "\Export\" & AppConfiguration.GetInstance().UID & "\")
+                            End If
                             Dim bkpImportFile As String
-                            Try
-                                ' The import file must be named <requestId>.json. Path.GetFileName
-                                ' strips any folder parts from requestId. A failed delete is
-                                ' ignored and the result is still written.
-                                File.Delete(AppConfiguration.GetInstance().FiscalMiddleWarePath & "\Import\" & AppConfiguration.GetInstance().UID & "\" & Path.GetFileName(item.requestId) & ".json")
-                            Catch ex As Exception
-
-                            End Try
                             bkpImportFile = JsonConvert.SerializeObject(response, Formatting.Indented)
                             ' A fiscalized reply is saved as <invoiceNumber>.json. Any other reply
-                            ' is saved as <requestId>_error.json.
+                            ' is saved as <requestId>_error.json. Path.GetFileName strips any folder
+                            ' parts from either.
                             If CType(response, IDictionary(Of String, Object)).ContainsKey("mrc") Then
                                 File.WriteAllText(AppConfiguration.GetInstance().FiscalMiddleWarePath & "\Export\" & AppConfiguration.GetInstance().UID & "\" & Path.GetFileName(response.invoiceNumber) & ".json", bkpImportFile)
                             Else
                                 File.WriteAllText(AppConfiguration.GetInstance().FiscalMiddleWarePath & "\Export\" & AppConfiguration.GetInstance().UID & "\" & Path.GetFileName(item.requestId) & "_error.json", bkpImportFile)
                             End If
+                            ' The file the item was read from goes only once its reply is saved.
+                            File.Delete(importFile)
                         Catch ex As Exception
+                            ' Kept, with the reply in the log, and not queued again.
+                            CType(DataSource, FiscalMiddlewareDataSource).Fiscalized.Add(importFile)
+                            NetworkWorker.GetInstance.Log("Error while saving the reply to " & importFile & ": " & ex.Message & " " & JsonConvert.SerializeObject(response))
                         End Try
                     End If
                     item = DataSource.GetNext(Of Dynamic.ExpandoObject)()

@@ -134,6 +134,56 @@ Public Class AuditServiceTests
         Assert.False(File.Exists(Path.Combine(import, "r9.json")))
     End Sub
 
+    ''' <summary>Waits up to 20 seconds for done, then lets the timer tick a few more times.</summary>
+    Private Sub WaitAndTick(done As Func(Of Boolean))
+        Dim deadline = Now.AddSeconds(20)
+        Do Until done() OrElse Now > deadline
+            Threading.Thread.Sleep(200)
+        Loop
+        Threading.Thread.Sleep(3000)
+    End Sub
+
+    Private Function StartFiscalMiddleware(ParamArray files As String()) As String
+        config.UserSettings.FiscalMiddlewareEnabled = True
+        config.UserSettings.ServiceTimerInterval = "00:00:01"
+        config.AuditInterval = TimeSpan.FromHours(1)
+        Dim import = Path.Combine(config.FiscalMiddleWarePath, "Import", Uid)
+        Directory.CreateDirectory(import)
+        For i = 0 To files.Length - 1 Step 2
+            File.WriteAllText(Path.Combine(import, files(i)), files(i + 1))
+        Next
+        Start()
+        Return import
+    End Function
+
+    <Fact>
+    Public Sub Timer_SkipsAMalformedImportFile_AndFiscalizesOneWithoutInvoiceNumber()
+        Dim import = StartFiscalMiddleware("bad.json", "{""requestId"":""rb"",""invoiceNumber"":", "r3.json", "{""requestId"":""r3""}")
+        WaitAndTick(Function() sdc.Packages.Count > 0)
+        Assert.Equal("r3", sdc.Packages.Values.Single()("request")("requestId").ToString())
+        Assert.Null(sdc.Packages.Values.Single()("request")("invoiceNumber"))
+        Assert.False(File.Exists(Path.Combine(import, "r3.json")))
+        Assert.True(File.Exists(Path.Combine(import, "bad.json")))
+    End Sub
+
+    <Fact>
+    Public Sub Timer_FiscalizesAnImportFileNamedOtherThanItsRequestId_Once()
+        Dim import = StartFiscalMiddleware("pos-2.json", "{""requestId"":""r2"",""invoiceNumber"":""2""}")
+        WaitAndTick(Function() sdc.Packages.Count > 0)
+        Assert.Equal("r2", sdc.Packages.Values.Single()("request")("requestId").ToString())
+        Assert.False(File.Exists(Path.Combine(import, "pos-2.json")))
+    End Sub
+
+    <Fact>
+    Public Sub Timer_KeepsTheImportFile_WhenItsReplyCannotBeSaved_AndFiscalizesItOnce()
+        ' a folder where the reply's file goes
+        Directory.CreateDirectory(Path.Combine(config.FiscalMiddleWarePath, "Export", Uid, Uid & "-" & Uid & "-1.json"))
+        Dim import = StartFiscalMiddleware("r1.json", "{""requestId"":""r1"",""invoiceNumber"":""1""}")
+        WaitAndTick(Function() sdc.Packages.Count > 0)
+        Assert.Single(sdc.Packages)
+        Assert.True(File.Exists(Path.Combine(import, "r1.json")))
+    End Sub
+
     <Fact>
     Public Sub PostAuditPackages_QrCodeShortener_SendsTheVerificationUrlToTheCloud()
         config.UserSettings.QrCodeShortenerEnabled = True
