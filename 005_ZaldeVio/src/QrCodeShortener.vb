@@ -16,12 +16,13 @@ Implements IServiceFinalizer(Of String)
             Return False
         End If
         Dim verificationUrl = GetQrCodeVerificationUrl(invoiceId)
+        ' A failed lookup posts nothing.
+        If String.IsNullOrEmpty(verificationUrl) Then Return False
         PostQrCodeVerification(invoiceId, verificationUrl)
     End Function
 
     Public Function GetQrCodeVerificationUrl(invoiceId As String) As String
-        ' Each lookup uses its own client. Any failure leaves the URL empty, and the empty URL is
-        ' still posted.
+        ' Each lookup uses its own client. Any failure is logged and leaves the URL empty.
         Dim sdcClient As New HttpClient
         sdcClient.BaseAddress = New Uri(Common.GetSDCUri())
         Dim verificationUrl = ""
@@ -39,7 +40,7 @@ Implements IServiceFinalizer(Of String)
                 End If
             End If
         Catch ex As Exception
-
+            NetworkWorker.GetInstance.Log("QR code lookup of " & invoiceId & " failed: " & ex.Message)
         End Try
 
         ' Placed after the Try, so it runs even when the request failed.

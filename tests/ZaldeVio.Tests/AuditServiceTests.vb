@@ -196,6 +196,13 @@ Public Class AuditServiceTests
     End Sub
 
     <Fact>
+    Public Sub QrCodeShortener_ForAnInvoiceTheSdcDoesNotKnow_PostsNothing()
+        config.UserSettings.QrCodeShortenerEnabled = True
+        Call New QrCodeShortener().Process(Uid & "-" & Uid & "-9")
+        Assert.Empty(cloud.QrCodes)
+    End Sub
+
+    <Fact>
     Public Sub Command_ReadsItsKindAsTheServiceCommandType()
         Assert.Equal("TaxCorePublicKey", Newtonsoft.Json.JsonConvert.DeserializeObject(Of Command)("{""type"":4}").type.ToString())
     End Sub
