@@ -142,8 +142,8 @@ namespace WebCoreHost
 				    }
 				    Console.WriteLine(client.GetAsync(baseAddress + "api/error").Result.Content
 					    .ReadAsStringAsync().Result);
-				    Console.ReadLine();
 			    }
+			    Console.ReadLine();
 	    }
 	    }
 
