@@ -67,10 +67,10 @@ public class HttpLoggingMiddleware : OwinMiddleware
         logRequest.HttpMethod = context.Request.Method;
         logRequest.Headers = context.Request.Headers.ToDictionary();
         logRequest.UserAgent = context.Request.Headers.Get("User-Agent");
-        string body = new StreamReader(context.Request.Body).ReadToEndAsync().Result;
-        var byteArray = Encoding.UTF8.GetBytes(body);
         MemoryStream requestStream = new MemoryStream();
-        requestStream.Write(Encoding.UTF8.GetBytes(body), 0, byteArray.Length);
+        context.Request.Body.CopyTo(requestStream);
+        // The bytes go downstream as they came; the text is for the log.
+        string body = new StreamReader(new MemoryStream(requestStream.ToArray())).ReadToEnd();
         // The original body stream has been consumed, so a seekable copy replaces it for the
         // downstream handlers.
         context.Request.Body = requestStream;
@@ -103,15 +103,21 @@ public class HttpLoggingMiddleware : OwinMiddleware
             StringBuilder excM = new StringBuilder();
 
             excM.AppendLine(e.Message);
-            excM.AppendLine(e.StackTrace.ToString());
-            excM.AppendLine(e.TargetSite.ToString());
+            excM.AppendLine(e.StackTrace);
+            excM.AppendLine(Convert.ToString(e.TargetSite));
             if (e.InnerException != null)
             {
                 excM.AppendLine(e.InnerException.Message.ToString());
-                excM.AppendLine(e.InnerException.StackTrace.ToString());
+                excM.AppendLine(e.InnerException.StackTrace);
             }
 
-            File.WriteAllText(AppDomain.CurrentDomain.BaseDirectory + "\\Logs\\" + uid + "-" + timestamp + "_exception.json", excM.ToString());
+            try
+            {
+                File.WriteAllText(AppDomain.CurrentDomain.BaseDirectory + "\\Logs\\" + uid + "-" + timestamp + "_exception.json", excM.ToString());
+            }
+            catch (Exception)
+            {
+            }
             context.Response.StatusCode = 500;
         }
 
