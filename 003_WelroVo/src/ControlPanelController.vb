@@ -19,7 +19,8 @@ Friend Class ControlPanelController
 
         'initialization
         If IO.File.Exists(System.AppDomain.CurrentDomain.BaseDirectory & "\config.json") Then
-            Dim config = CommonAPIGlobals.LoadConfig("")
+            ' A file that does not read leaves the settings as they are.
+            Dim config = If(CommonAPIGlobals.LoadConfig(""), AppConfiguration.GetInstance())
 
             AppConfiguration.GetInstance().PIN = config.PIN
             AppConfiguration.GetInstance().ServerAddress = config.ServerAddress

@@ -97,6 +97,23 @@ Public Class ControlPanelControllerTests
         End Try
     End Sub
 
+    ' A config.json beside the program that does not read (cut off while written): the control
+    ' panel is still built, on the settings it holds.
+    <Fact>
+    Public Sub ControllerIsBuiltBesideAConfigFileThatDoesNotRead()
+        Dim bin = AppDomain.CurrentDomain.BaseDirectory
+        Dim file = Path.Combine(bin, "config.json")
+        CommonAPIGlobals.SmartCardManager = New SmartCardManager(bin, "WelroVoHost.exe", "WelroVoHost", False)
+        AppConfiguration.GetInstance().WebServicePath = "webhost"
+        IO.File.WriteAllText(file, "{""UID"": ""A1B2C3D4"", ""WebServicePath"": ")
+        Try
+            NewController(Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+            Assert.Equal("webhost", AppConfiguration.GetInstance().WebServicePath)
+        Finally
+            IO.File.Delete(file)
+        End Try
+    End Sub
+
     ' MainWindow starts the watchdog from the control panel's own folder (EnableBackgroundProcess, F6).
     <Fact>
     Public Sub BackgroundWorkerIsBesideTheControlPanel()
