@@ -296,7 +296,7 @@ Public Class ReportView
         cfg.SetOptions(Of Double)(Me.reportName.Text, "DefaultFontSize", OptionsFontSize.Text.ToDouble(12))
 
         ' The options set above are saved together with the report.
-        ReportsConfiguration.Save()
+        If Not ReportsConfiguration.Save() Then NotificationsController.Notify("Report settings could not be saved.", "Error", NotificationsController.NotificationIcon.Error)
         'Refill reportName
         reportName.ItemsSource = Nothing
         reportName.ItemsSource = ReportsConfiguration.GetInstance.Reports
@@ -576,6 +576,7 @@ Public Class ReportView
         Try
             SaveReport()
         Catch ex As Exception
+            NotificationsController.Notify("Report settings could not be saved: " & ex.Message, "Error", NotificationsController.NotificationIcon.Error)
         End Try
     End Sub
 

@@ -56,19 +56,21 @@ Public Class ReportsConfiguration
 		Return Instance
 	End Function
 
-	Public Shared Sub Save()
+	Public Shared Function Save() As Boolean
 		Try
 			' WriteAllText does not create folders, so the directory comes first; a failed write
-			' is swallowed silently.
+			' gives False.
 			If Not IO.Directory.Exists(AppDomain.CurrentDomain.BaseDirectory & "\src\printing\") Then
 				IO.Directory.CreateDirectory(AppDomain.CurrentDomain.BaseDirectory & "\src\printing\")
 			End If
 
 			IO.File.WriteAllText(AppDomain.CurrentDomain.BaseDirectory & "\src\printing\reportsConfiguration.json", JsonConvert.SerializeObject(GetInstance(), Formatting.Indented))
+			Return True
 		Catch ex As Exception
 
 		End Try
-	End Sub
+		Return False
+	End Function
 
 	Public Sub SetOptions(Of T)(report As String, prop As String, Optional value As T = Nothing)
 		Dim r = GetReport(report)

@@ -16,4 +16,17 @@ Public Class ReportsConfigurationTests
         Assert.Equal(-1, CInt(saved("SelectedReport")))
         Assert.Empty(saved("Reports"))
     End Sub
+
+    ' ReportView's save tells the user when the file cannot be written (here a folder holds its name).
+    <Fact>
+    Public Sub SaveThatCannotWriteTheFileSaysSo()
+        Dim folder = AppDomain.CurrentDomain.BaseDirectory & "\src\printing\"
+        If Directory.Exists(folder) Then Directory.Delete(folder, True)
+        Directory.CreateDirectory(folder & "reportsConfiguration.json")
+        Try
+            Assert.False(ReportsConfiguration.Save())
+        Finally
+            Directory.Delete(folder, True)
+        End Try
+    End Sub
 End Class
