@@ -10,7 +10,7 @@ Public Class DateTimePickerControl
     Public Shared ReadOnly TestPropProperty As DependencyProperty = DependencyProperty.Register("TestProp",
                                                  GetType(String),
                                                  GetType(DateTimePickerControl),
-                                                 New UIPropertyMetadata(Nothing))
+                                                 New UIPropertyMetadata(Nothing, AddressOf OnTestPropChanged, AddressOf CoerceTestProp))
 
     Public Shared ReadOnly DatePropProperty As DependencyProperty = DependencyProperty.Register("DateValue",
                                                  GetType(DateTime),
@@ -45,9 +45,26 @@ Public Class DateTimePickerControl
         End Set
     End Property
 
+    ''' <summary>
+    ''' A binding, style or markup sets TestProp without the setter above: text that does not parse
+    ''' keeps the current text, and parseable text sets the date and the hour as the setter does.
+    ''' </summary>
+    Private Shared Function CoerceTestProp(d As DependencyObject, value As Object) As Object
+        Dim val = New DateTime()
+        Return If(DateTime.TryParse(CStr(value), val), value, d.GetValue(TestPropProperty))
+    End Function
+
+    Private Shared Sub OnTestPropChanged(d As DependencyObject, e As DependencyPropertyChangedEventArgs)
+        Dim val = New DateTime()
+        If DateTime.TryParse(CStr(e.NewValue), val) Then
+            d.SetValue(DatePropProperty, val)
+            d.SetValue(HourPropProperty, val.Hour)
+        End If
+    End Sub
+
     Public Property DateValue As String
         Get
-            Return GetValue(TestPropProperty)
+            Return GetValue(DatePropProperty)
         End Get
         Set(ByVal value As String)
             ' Text that fails to parse leaves the stored date unchanged.

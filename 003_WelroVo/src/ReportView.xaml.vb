@@ -212,7 +212,7 @@ Public Class ReportView
             ' Seconds are set to 59 so the end minute is inclusive, for example 23:59 becomes
             ' 23:59:59.
             Return New DateTime(dv.Year, dv.Month, dv.Day, xx.hour, xx.minute, 59)
-        ElseIf val Is Nothing Then
+        Else
             Return Now
         End If
 
