@@ -25,6 +25,7 @@ Public Class DocumentView
 
 
     Private WithEvents tmr As DispatcherTimer = New DispatcherTimer
+    Private tmrWasRunning As Boolean = False
     Private ht As HttpClient = Nothing
 
     Sub New()
@@ -43,8 +44,8 @@ Public Class DocumentView
 
                     If bb.GetType() = GetType(Section) Then
                         For Each cc As Block In (CType(bb, Section)).Blocks
-                            Dim c As UIElement = (CType(cc, BlockUIContainer)).Child
-                            If c.GetType() = GetType(Button) Then
+                            Dim c As UIElement = TryCast(cc, BlockUIContainer)?.Child
+                            If c IsNot Nothing AndAlso c.GetType() = GetType(Button) Then
                                 For Each h In rs
                                     RemoveHandler (CType(c, Button)).Click, h
                                 Next
@@ -58,7 +59,10 @@ Public Class DocumentView
 
     Public Sub AddHandlers()
         CommonAPIGlobals.DynamicScriptManager.SetMethod("setDocument", New Func(Of String, String, String)(Function(name As String, content As String)
-                                                                                                              Return SetContent(name, content)
+                                                                                                              ' document.js runs on a thread of its own (InitScript), so the page is changed on
+                                                                                                              ' the page's thread, without waiting there while the script holds the engine.
+                                                                                                              Dispatcher.BeginInvoke(New Action(Sub() SetContent(name, content)))
+                                                                                                              Return Nothing
                                                                                                           End Function))
 
         CommonAPIGlobals.DynamicScriptManager.SetMethod("getDocument", New Func(Of String, String)(Function(name As String)
@@ -71,16 +75,18 @@ Public Class DocumentView
                                                                                                                      Return Nothing
                                                                                                                  End If
 
-                                                                                                                 If Objects.ContainsKey(name) Then
-                                                                                                                     If Objects(name).GetType() = GetType(Button) Then
-                                                                                                                         CType(Objects(name), Button).Content = title
-                                                                                                                     ElseIf Objects(name).GetType() = GetType(Paragraph) Then
-                                                                                                                         CType(Objects(name), Paragraph).Inlines.Clear()
-                                                                                                                         CType(Objects(name), Paragraph).Inlines.Add(New Run(title))
-                                                                                                                     ElseIf Objects(name).GetType() = GetType(Block) Then
-                                                                                                                     ElseIf Objects(name).GetType() = GetType(Section) Then
-                                                                                                                     End If
-                                                                                                                 End If
+                                                                                                                 Dispatcher.BeginInvoke(New Action(Sub()
+                                                                                                                                                       If Objects.ContainsKey(name) Then
+                                                                                                                                                           If Objects(name).GetType() = GetType(Button) Then
+                                                                                                                                                               CType(Objects(name), Button).Content = title
+                                                                                                                                                           ElseIf Objects(name).GetType() = GetType(Paragraph) Then
+                                                                                                                                                               CType(Objects(name), Paragraph).Inlines.Clear()
+                                                                                                                                                               CType(Objects(name), Paragraph).Inlines.Add(New Run(title))
+                                                                                                                                                           ElseIf Objects(name).GetType() = GetType(Block) Then
+                                                                                                                                                           ElseIf Objects(name).GetType() = GetType(Section) Then
+                                                                                                                                                           End If
+                                                                                                                                                       End If
+                                                                                                                                                   End Sub))
                                                                                                              End If
                                                                                                              Return Nothing
                                                                                                          End Function))
@@ -99,8 +105,8 @@ Public Class DocumentView
 
                     If cc.GetType() = GetType(Section) Then
                         For Each d As Block In (CType(cc, Section)).Blocks
-                            Dim c As UIElement = (CType(d, BlockUIContainer)).Child
-                            If c.GetType() = GetType(Button) Then
+                            Dim c As UIElement = TryCast(d, BlockUIContainer)?.Child
+                            If c IsNot Nothing AndAlso c.GetType() = GetType(Button) Then
                                 Dim handler1 As RoutedEventHandler = New RoutedEventHandler(AddressOf OnClick2)
                                 AddHandler (CType(c, Button)).Click, handler1
                                 rs.Add(handler1)
@@ -252,8 +258,8 @@ Public Class DocumentView
                             End If
                         Next
                     Else
-                        Dim s = CType(b, Section)
-                        For Each bb As Block In s.Blocks
+                        Dim s = TryCast(b, Section)
+                        For Each bb As Block In If(s?.Blocks, Enumerable.Empty(Of Block)())
                             Debug.WriteLine(bb.GetType().ToString)
                             If TypeOf bb Is Paragraph Then
                                 For Each i As Inline In CType(bb, Paragraph).Inlines
@@ -341,7 +347,15 @@ Public Class DocumentView
     End Function
 
 
+    ' A page left by other navigation stops its timeout, which would go back from the page shown
+    ' then, and starts it again when it is shown again.
+    Private Sub DocumentView_Loaded(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles Me.Loaded
+        If tmrWasRunning Then tmr.Start()
+    End Sub
+
     Private Sub DocumentView_Unloaded(ByVal sender As Object, ByVal e As RoutedEventArgs) Handles Me.Unloaded
+        tmrWasRunning = tmr.IsEnabled
+        tmr.Stop()
         CommonAPIGlobals.DynamicScriptManager.SetMethod("setContent", Nothing)
         CommonAPIGlobals.DynamicScriptManager.SetMethod("setDocument", Nothing)
         CommonAPIGlobals.DynamicScriptManager.SetMethod("getDocument", Nothing)
