@@ -154,7 +154,7 @@ Public Class MainWindow
     Public Sub Animate(Optional From As Double = Nothing, Optional [To] As Double = Nothing, Optional max As Double = Nothing)
         Dim NewDoubleAni As DoubleAnimation = New DoubleAnimation()
         NewDoubleAni.From = From
-        If max = Nothing Then
+        If max = Nothing AndAlso [To] = Nothing Then
             NewDoubleAni.[To] = Me.ProgressBar1.Maximum
         Else
             NewDoubleAni.[To] = [To]
@@ -185,7 +185,7 @@ Public Class MainWindow
             NotificationsController.Dispose()
 
             If Not CommonAPIGlobals.OwinManager Is Nothing Then
-                If Not CommonAPIGlobals.OwinManager.Status = ServiceStatus.Running Then
+                If CommonAPIGlobals.OwinManager.Status = ServiceStatus.Running Then
                     CommonAPIGlobals.OwinManager.Stop()
 
                 Else
@@ -276,7 +276,7 @@ Public Class MainWindow
                 End If
             End If
 
-        Else
+        ElseIf Not CommonAPIGlobals.IsAuthenticated Then
             NotificationsController.Notify("PIN validation failed. Please check your config file (UID and PIN) and restart.", "ERROR", NotificationsController.NotificationIcon.[Error])
         End If
     End Sub
