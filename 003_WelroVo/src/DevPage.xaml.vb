@@ -43,7 +43,7 @@ Public Class DevPage
             If vs IsNot Nothing Then
                 Dim vers As String = vs.softwareVersion
                 Dim ver As Version = New Version(vers)
-                If ver.Major >= 1 And ver.Minor >= 0 And ver.Build >= 2 And ver.Revision >= 96 Then
+                If ver >= New Version(1, 0, 2, 96) Then
                     useNewPaging = True
                 End If
             End If
@@ -189,6 +189,9 @@ Public Class DevPage
             UpdateServiceConfig()
             Initializer.LoadThemeFiles()
         Catch ex As Exception
+            ' A value that does not read (e.g. an interval that is not a number) keeps the page open.
+            NotificationsController.Notify("Error while saving settings: " & ex.Message, "Error", NotificationsController.NotificationIcon.Error)
+            Return
         End Try
         Host.GoBack()
 
