@@ -21,9 +21,8 @@ Public Class FileManager
         cloud.Style = Resources("CloudDrive")
         Dim drive = addDrive("X", "CloudDrive")
         treeView.Items.Add(drive)
-        ' Only the first level is listed. If x:\ is unavailable, GetDirectories throws and the
-        ' page is not constructed.
-        Dim allfolders As String() = System.IO.Directory.GetDirectories("x:\")
+        ' Only the first level is listed. If x:\ is unavailable, the drive is shown without folders.
+        Dim allfolders As String() = If(System.IO.Directory.Exists("x:\"), System.IO.Directory.GetDirectories("x:\"), {})
         For Each folder In allfolders
             ' The header is the last path segment, for example "x:\Docs" gives "Docs".
             drive.Items.Add(addFolder(System.IO.Path.GetFileName(folder), "CloudFolder"))

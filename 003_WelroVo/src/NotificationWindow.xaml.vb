@@ -28,9 +28,8 @@ Public Class ToastNotificationWindow
                                                                                   ' Get Work Area //
                                                                                   Dim workingArea As Rect = SystemParameters.WorkArea
 
-                                                                                  ' Convert System Metrics To WPF Pixels //
-                                                                                  Dim transform As Matrix = PresentationSource.FromVisual(Me).CompositionTarget.TransformFromDevice
-                                                                                  Dim corner As Point = transform.Transform(New Point(workingArea.Right, workingArea.Bottom))
+                                                                                  ' The work area is already in WPF units //
+                                                                                  Dim corner As Point = New Point(workingArea.Right, workingArea.Bottom)
 
                                                                                   ' Set Window Position //
                                                                                   Me.Left = corner.X - Me.ActualWidth - 10

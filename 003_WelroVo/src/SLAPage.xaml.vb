@@ -113,7 +113,7 @@ Public Class SLAPage
         machineInfo.clientId = 1
 
         Try
-            Dim cres = httpClient.PostAsync("http://cloud.example/api/contracts/post", New StringContent(JsonConvert.SerializeObject(contractText), Encoding.UTF8, "application/json")).Result
+            Dim cres = httpClient.PostAsync("http://cloud.example/api/contracts/post", New StringContent(JsonConvert.SerializeObject(machineInfo), Encoding.UTF8, "application/json")).Result
             Dim vres = cres.Content.ReadAsStringAsync.Result
             If vres <> "" And vres <> "null" Then
 

@@ -13,8 +13,8 @@ Public Class UpdatePage_1
     Private Sub Button_Click_1(sender As Object, e As RoutedEventArgs)
         GlobalGUI._MainWindow.Animate(0, 0, 0)
         ' The button stays disabled while the lookup runs. Validate re-enables it only when
-        ' nothing was found or the server gave no list. The Loaded handler re-enables it when the
-        ' page is shown again.
+        ' no release in the update window was found or the server gave no list. The Loaded
+        ' handler re-enables it when the page is shown again.
         btnNext.IsEnabled = False
         Try
             ' Errors are only logged, so after an exception the button stays disabled until the
@@ -140,6 +140,7 @@ Public Class UpdatePage_1
                        Return 0
                    End Function)
 
+            Dim opened As Boolean = False
             For Each f In l
                 ' Because the list is newest first, the first match is the newest release. For
                 ' example, with a 30-day CloudUpdateTimeSpan, only a release from the last 30 days
@@ -148,10 +149,11 @@ Public Class UpdatePage_1
                     Core.NotificationsController.Notify("Update is available. Version " & f.version, "Update")
                     DownloadLogic.files = l
                     Host.Content = New UpdatePage_2 With {.Host = Host}
+                    opened = True
                     Exit For
                 End If
             Next
-            If l.Count = 0 Then
+            If Not opened Then
                 btnNext.IsEnabled = True
                 Core.NotificationsController.Notify("No updates available at the moment... ", "Update")
             End If

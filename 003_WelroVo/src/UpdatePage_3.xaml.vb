@@ -78,7 +78,7 @@ Public Class UpdatePage_3
         Host.Content = New UpdatePage_Completed With {
                 .Host = Host
             }
-        If DownloadLogic.currentPayload.Applications.Count > 0 Then
+        If DownloadLogic.currentPayload IsNot Nothing AndAlso DownloadLogic.currentPayload.Applications.Count > 0 Then
             If DownloadLogic.currentPayload.Name = "WelroVo-CP" Then
 
                 ' For the control panel, the updater is started and LaunchAsAdmin ends this
