@@ -13,7 +13,7 @@ Public Class DataFilter
 
             Try
                 df = New DataFilter
-                df.Filters = Newtonsoft.Json.JsonConvert.DeserializeObject(Of List(Of Filter))(data)
+                df.Filters = If(Newtonsoft.Json.JsonConvert.DeserializeObject(Of List(Of Filter))(data), New List(Of Filter))
             Catch ex As Exception
 
             End Try
@@ -37,7 +37,7 @@ Public Class DataFilter
         Return New DataFilter
     End Function
     Private Function getHash(e As String) As String
-        Return e
+        Return e.ToLower
     End Function
 #End Region
     Public Sub setAction(fileName As String, path As String, action As Filter.actionType)
@@ -45,7 +45,7 @@ Public Class DataFilter
         If path <> "" Then
             key = path & "\" & fileName
         Else
-            key = fileName
+            key = "\" & fileName
         End If
         If Not checkHash(key) Then
             Dim f As New Filter(fileName, path, action)
@@ -107,7 +107,7 @@ Public Class DataFilter
                 Dim ext As String = IO.Path.GetExtension(e.name)
                 If filename <> "" Then
 
-                    If filename Like e.name.ToLower And (path = e.path Or e.path = "") Then
+                    If filename Like e.name.ToLower And (path = LCase(e.path) Or e.path = "") Then
                         Dim filterName As String = e.name.ToLower.Replace("*", "")
                         Dim index As Integer = filename.ToLower.IndexOf(filterName)
                         If index <> -1 Then
