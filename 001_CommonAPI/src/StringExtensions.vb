@@ -27,11 +27,11 @@ Public Module StringExtensions
                 isExt = True
             End If
         End If
-        ' Patterns such as *.txt skip this retry. For others, each * becomes d*, and the match may
-        ' fall anywhere in str. For example, ab* becomes abd*.
+        ' Patterns such as *.txt skip this retry. For others, each * becomes .*, and the match may
+        ' fall anywhere in str. For example, a*c becomes a.*c.
         If madeIt = False And pattern.Contains("*") = True And isExt = False Then
 
-            madeIt = New Regex(pattern.Replace("*", "d*"), RegexOptions.IgnoreCase Or RegexOptions.Singleline).IsMatch(str)
+            madeIt = New Regex(pattern.Replace("*", ".*"), RegexOptions.IgnoreCase Or RegexOptions.Singleline).IsMatch(str)
         End If
 
         Return madeIt

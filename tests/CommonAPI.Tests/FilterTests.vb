@@ -28,4 +28,10 @@ Public Class FilterTests
         Assert.Equal(DataFilter.Filter.actionType.Default, df.GetAction("trace.log", "").action)
     End Sub
 
+    <Fact>
+    Public Sub StarBetweenCharactersStandsForAnyCharacters()
+        Assert.True("1.2.0".[Like]("1*0"))
+        Assert.False("2.2.1".[Like]("1*0"))
+    End Sub
+
 End Class
