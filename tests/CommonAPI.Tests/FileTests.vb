@@ -103,6 +103,16 @@ Public Class FileTests
         Dim differing As List(Of JaltavelFileVersion) = New FileVersionService().validatePaths(a, b)
 
         Assert.Equal("missing.dll", Path.GetFileName(differing.Single().FileName))
+
+        ' The first folder given relative to the current directory.
+        Dim cwd = Environment.CurrentDirectory
+        Environment.CurrentDirectory = Path.GetDirectoryName(a)
+        Try
+            differing = New FileVersionService().validatePaths(Path.GetFileName(a), b)
+        Finally
+            Environment.CurrentDirectory = cwd
+        End Try
+        Assert.Equal("missing.dll", Path.GetFileName(differing.Single().FileName))
     End Sub
 
 End Class

@@ -12,10 +12,10 @@ Public Class FileVersionService
     ''' <param name="fileName">Original file name</param>
     ''' <returns>Return relative path</returns>
     Public Function getRelativePath(path As String, fileName As String)
-        ' Replace removes every occurrence of path, not only a prefix. Path "C:\a" with
-        ' "C:\a\x.dll" gives "\x.dll", keeping the leading separator.
-        If fileName.Contains(path) Then
-            Return fileName.Replace(path, "")
+        ' Only a leading path is removed. Path "C:\a" with "C:\a\x.dll" gives "\x.dll", keeping the
+        ' leading separator.
+        If fileName.StartsWith(path) Then
+            Return fileName.Substring(path.Length)
         End If
         Return fileName
     End Function
@@ -65,7 +65,7 @@ Public Class FileVersionService
                 For Each fi As FileInfo In di.GetFiles("*.dll", SearchOption.AllDirectories)
                     Dim fileVer As JaltavelFileVersion = getFileVersion(fi.FullName)
                     Dim fileName As String = fileVer.FileName
-                    Dim relPath As String = getRelativePath(pathA, fileName)
+                    Dim relPath As String = getRelativePath(di.FullName, fileName)
                     ' pathB plus "\x.dll" yields "C:\b\\x.dll", with a doubled separator.
                     If File.Exists(pathB & "\" & relPath) Then
                         Dim fileVerB = getFileVersion(pathB & "\" & relPath)
