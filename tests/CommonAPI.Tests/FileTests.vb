@@ -36,10 +36,12 @@ Public Class FileTests
         Dim src = NewDir(), dest = NewDir()
         Dim same = Put(Path.Combine(src, "same.txt"), "source")
         Dim changed = Put(Path.Combine(src, "sub", "changed.txt"), "new")
+        Dim kept = Put(Path.Combine(src, "sub", "kept.txt"), "source")
         Put(Path.Combine(src, "added.txt"), "added")
         Put(Path.Combine(dest, "same.txt"), "target")
         Put(Path.Combine(dest, "sub", "changed.txt"), "old")
-        For Each f In {same, Path.Combine(dest, "same.txt"), changed}
+        Put(Path.Combine(dest, "sub", "kept.txt"), "target")
+        For Each f In {same, Path.Combine(dest, "same.txt"), changed, kept, Path.Combine(dest, "sub", "kept.txt")}
             IO.File.SetLastWriteTime(f, New Date(2024, 1, 1))
         Next
         IO.File.SetLastWriteTime(Path.Combine(dest, "sub", "changed.txt"), New Date(2023, 1, 1))
@@ -48,6 +50,7 @@ Public Class FileTests
         fs.copyFolder(src, dest, True)
 
         Assert.Equal("target", IO.File.ReadAllText(Path.Combine(dest, "same.txt")))
+        Assert.Equal("target", IO.File.ReadAllText(Path.Combine(dest, "sub", "kept.txt")))
         Assert.Equal("new", IO.File.ReadAllText(Path.Combine(dest, "sub", "changed.txt")))
         Assert.Equal("added", IO.File.ReadAllText(Path.Combine(dest, "added.txt")))
     End Sub
@@ -113,6 +116,41 @@ Public Class FileTests
             Environment.CurrentDirectory = cwd
         End Try
         Assert.Equal("missing.dll", Path.GetFileName(differing.Single().FileName))
+    End Sub
+
+    <Fact>
+    Public Sub CopyFromAMissingSourceLeavesTheDestinationAlone()
+        Dim dest = NewDir()
+        Put(Path.Combine(dest, "kept.txt"), "kept")
+        Call New FileServices().copyFolder(Path.Combine(NewDir(), "gone"), dest)
+        Assert.True(IO.File.Exists(Path.Combine(dest, "kept.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub CopyOfASourceItsFilterExcludesCopiesNothing()
+        Dim src = Path.Combine(NewDir(), "skipme"), dest = NewDir()
+        Put(Path.Combine(src, "a.txt"), "a")
+        Put(Path.Combine(src, "filters.json"), "[{""name"":""skipme"",""path"":"""",""action"":2}]")
+        Call New FileServices(src, "filters.json").copyFolder(src, dest, False, False)
+        Assert.False(IO.File.Exists(Path.Combine(dest, "a.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub FoldersAboveTheSourceAndTheCurrentDirectoryExcludeNothing()
+        Dim kit = Path.Combine(NewDir(), "kit"), dest = NewDir()
+        Dim src = Path.Combine(kit, "app")
+        Put(Path.Combine(src, "top.txt"), "top")
+        Put(Path.Combine(src, "sub", "deep.txt"), "deep")
+        Put(Path.Combine(src, "filters.json"), "[{""name"":""kit"",""path"":"""",""action"":2}]")
+        Dim cwd = Environment.CurrentDirectory
+        Environment.CurrentDirectory = kit
+        Try
+            Call New FileServices(src, "filters.json").copyFolder(src, dest, False, False)
+        Finally
+            Environment.CurrentDirectory = cwd
+        End Try
+        Assert.True(IO.File.Exists(Path.Combine(dest, "top.txt")))
+        Assert.True(IO.File.Exists(Path.Combine(dest, "sub", "deep.txt")))
     End Sub
 
 End Class

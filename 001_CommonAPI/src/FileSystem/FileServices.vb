@@ -432,6 +432,7 @@ Public Class FileServices
         If Me.ValidatePathAction(justFile, fileDir) Then
             Dim skip As Boolean = True
             Debugger.Log("Excluding file (ACTION): " & src)
+            Exit Sub
         ElseIf src = dest Then
             Debugger.Log("Src doesnt exist: " + src)
             Exit Sub
@@ -442,9 +443,8 @@ Public Class FileServices
         Me.Progress = 0
         Me.Total = 0
 
-        ' This runs before the source is checked, so dest is emptied even when src turns out to be
-        ' missing.
-        If CleanDesinationFolder Then deleteAllFilesAndSubfolders(dest)
+        ' A missing src leaves dest as it is.
+        If CleanDesinationFolder And Directory.Exists(src) Then deleteAllFilesAndSubfolders(dest)
         If Directory.Exists(src) Then
 
             Dim allObjs() As String = GetFiles(src, "*.*")
@@ -482,7 +482,7 @@ Public Class FileServices
                         End If
 
                         srcFile = src & subFolder & "\" & IO.Path.GetFileName(obj)
-                        destfile = dest & subFolder & "\" & IO.Path.GetFileName(obj)
+                        destfile = Path.Combine(dest, subFolder) & "\" & IO.Path.GetFileName(obj)
                         Dim skipFile2 As Boolean = ValidatePathAction(IO.Path.GetFileName(obj), IO.Path.GetDirectoryName(obj))
                         If Not validateFiles(srcFile, destfile) Then
 
@@ -510,8 +510,8 @@ Public Class FileServices
                         End If
 
 
-                        ' With src "C:\s\", a file in "C:\s\a\b" gives "a\b".
-                        resolvedPath = objFullPath.Replace(src, "")
+                        ' With src "C:\s\", a file in "C:\s\a\b" gives "a\b", and a top-level file gives "".
+                        resolvedPath = subFolder.TrimEnd(IO.Path.DirectorySeparatorChar)
 
                         ' Get just the directory name
                         Dim objDirName = objDir.Name
@@ -523,9 +523,9 @@ Public Class FileServices
                         If resolvedPath <> "" Then
                             skipFolder = ValidatePathAction("*", resolvedPath)
                             If Not skipFolder Then skipFolder = ValidatePathAction(resolvedPath.TrimStart("\"c), "")
-                            ' A relative path resolves against the current directory, so the walk
-                            ' below also tests the names of the folders above that directory.
-                            Dim thisFolder As New DirectoryInfo(resolvedPath)
+                            ' Rooted, the relative path keeps the walk below to the folders under
+                            ' src, not those above the current directory.
+                            Dim thisFolder As New DirectoryInfo(IO.Path.DirectorySeparatorChar & resolvedPath)
                             If Not skipFolder And thisFolder.Parent IsNot Nothing Then
                                 skipFolder = ValidatePathAction(thisFolder.Parent.Name, "")
                                 Dim parentDir As DirectoryInfo = New DirectoryInfo(thisFolder.Parent.FullName)
