@@ -153,4 +153,16 @@ Public Class FileTests
         Assert.True(IO.File.Exists(Path.Combine(dest, "sub", "deep.txt")))
     End Sub
 
+    <Fact>
+    Public Sub SettingPermissionsDoesNotWaitForConsoleInput()
+        Dim input = Console.In
+        Console.SetIn(New StringReader("typed" & vbLf))
+        Try
+            PermissionSetter.setPermissions(NewDir(), "Users", Security.AccessControl.AccessControlType.Allow)
+            Assert.Equal("typed", Console.In.ReadLine())
+        Finally
+            Console.SetIn(input)
+        End Try
+    End Sub
+
 End Class

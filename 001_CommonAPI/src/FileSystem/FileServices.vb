@@ -664,8 +664,7 @@ End Class
 Public Class PermissionSetter
 
     ''' <summary>
-    ''' Exceptions are only written to the console. The call then waits for a line of console input,
-    ''' even on success.
+    ''' Exceptions are only written to the console.
     ''' </summary>
     Shared Sub setPermissions(directoryName As String, account As String, level As AccessControlType)
         Try
@@ -675,12 +674,10 @@ Public Class PermissionSetter
         Catch ex As Exception
             Console.WriteLine(ex)
         End Try
-
-        Console.ReadLine()
     End Sub
 
     ''' <summary>
-    ''' Asks to remove only ReadData for the account and control type given.
+    ''' Removes every rule of the account with the control type given, whatever its rights.
     ''' </summary>
     Shared Sub removePermissions(directoryName As String, account As String, level As AccessControlType)
         RemoveDirectorySecurity(directoryName, account, FileSystemRights.ReadData, level)
@@ -747,8 +744,8 @@ Public Class PermissionSetter
         ' current security settings.
         Dim security As DirectorySecurity = dInfo.GetAccessControl()
 
-        ' Remove the FileSystemAccessRule from the security settings.
-        security.RemoveAccessRule(
+        ' Remove the account's FileSystemAccessRules from the security settings.
+        security.RemoveAccessRuleAll(
             New FileSystemAccessRule(Account, Rights, ControlType))
         ' Set the new access settings.
         dInfo.SetAccessControl(security)
