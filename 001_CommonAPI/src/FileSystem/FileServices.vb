@@ -299,7 +299,7 @@ Public Class FileServices
 
     Shared Function getNEtworkFile()
 
-        Dim request As WebRequest = WebRequest.Create("\\10.30.50.24\Windev\Stranke\WMS Transfer\Latest Version")
+        Dim request As WebRequest = WebRequest.Create("ftp://10.30.50.24/Windev/Stranke/WMS Transfer/Latest Version")
         request.Method = WebRequestMethods.Ftp.ListDirectory
         request.Credentials = New NetworkCredential("example\jdoe", "<password>", "example")
         Dim response As FtpWebResponse = DirectCast(request.GetResponse(), FtpWebResponse)
