@@ -71,6 +71,7 @@ Public Class Compression
                 zip.Dispose()
             End Using
         Catch ex As Exception
+            Return Nothing
         End Try
 
 
@@ -112,6 +113,7 @@ Public Class Compression
             Dim zip As Ionic.Zip.ZipFile = Ionic.Zip.ZipFile.Read(dir.FullName & "\" & file)
             zip.ExtractAll(GetBaseDirectory() & "files\extracted")
         Catch ex As Exception
+            Return Nothing
         End Try
 
         Progress = Progress + 10
