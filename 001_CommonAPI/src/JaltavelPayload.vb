@@ -105,26 +105,28 @@ Public Class JaltavelPayload
     End Sub
 
     ''' <summary>
-    ''' The counter starts at 1 for each site or service and also counts apps whose config file is
-    ''' missing. So the third app maps to "web_3" even when the second app had no config.
+    ''' The counter starts at 1 and runs on over all sites (and all services) and also counts apps
+    ''' whose config file is missing. So the third app maps to "web_3" even when the second app had
+    ''' no config. Config files are read from ProjectPath, or from its folder when it names the file.
     ''' </summary>
     Public Sub loadConfigMaps()
         ConfigMaps.Clear()
+        Dim folder = If(System.IO.File.Exists(ProjectPath), System.IO.Path.GetDirectoryName(ProjectPath), ProjectPath)
+        Dim i As Integer = 1
         For Each site In Sites
-            Dim i As Integer = 1
             For Each AppOnSite In site.Applications
-                Dim config As PayloadConfig = AppOnSite.loadConfig(ProjectPath)
+                Dim config As PayloadConfig = AppOnSite.loadConfig(folder)
                 If config IsNot Nothing Then
                     ConfigMaps.Add("web_" & i, config)
                 End If
                 i += 1
             Next
         Next
+        Dim a As Integer = 1
         For Each service In Services
-            Dim a As Integer = 1
 
             For Each AppOnService In service.Applications
-                Dim config As PayloadConfig = AppOnService.loadConfig(ProjectPath)
+                Dim config As PayloadConfig = AppOnService.loadConfig(folder)
                 If config IsNot Nothing Then
                     ConfigMaps.Add("win_" & a, config)
                 End If

@@ -71,6 +71,34 @@ Public Class PayloadTests
     End Sub
 
     <Fact>
+    Public Sub ConfigMapsOfAPayloadFileWithTwoSitesAndTwoServicesLoadEveryAppsConfig()
+        AppFolder()
+        Dim dir = NewDir()
+        Dim pld As New JaltavelPayload With {.Name = "Shop"}
+        Dim parser As New PayloadParser
+        For Each n In {"a", "b"}
+            Dim site As New JaltavelSite With {.Name = "Site" & n}
+            site.Applications.Add(New JaltavelWebApp With {.Name = "web" & n, .Config = "web" & n & ".config.json"})
+            pld.Sites.Add(site)
+            Dim srv As New JaltavelService With {.Name = "Workers" & n}
+            srv.Applications.Add(New JaltavelServiceApp With {.Name = "win" & n, .Config = "win" & n & ".config.json"})
+            pld.Services.Add(srv)
+            For Each app In {"web" & n, "win" & n}
+                Dim cfg As New PayloadConfig With {.Name = app}
+                cfg.addMap("appSettings", "Mode", app)
+                parser.saveConfig(cfg, Path.Combine(dir, app & ".config.json"))
+            Next
+        Next
+        parser.savePayload(pld, dir)
+
+        Dim loaded = JaltavelPayload.Load(Path.Combine(dir, "data.json"))
+        loaded.loadConfigMaps()
+
+        Dim apps = loaded.Sites.SelectMany(Function(s) s.Applications).Cast(Of JaltavelApp).Concat(loaded.Services.SelectMany(Function(s) s.Applications))
+        Assert.Equal({"weba", "webb", "wina", "winb"}, apps.Select(Function(a) a.getConfig()?.GetMap("appSettings", "Mode").Value).ToArray())
+    End Sub
+
+    <Fact>
     Public Sub SavedGlobalsAreReadBackFromTheirEncryptedCopyBeforeThePlainFile()
         AppFolder()
         WriteGlobals("Shop", "old")
