@@ -195,6 +195,8 @@ Public Class PayloadParser
                     End With
                 End If
             Catch ex As Exception
+                If Not NoLog Then Debugger.Log("Error while loading project: " & ex.Message)
+                payload = Nothing
             End Try
         End If
         If Not NoLog Then Debugger.Log("------------")

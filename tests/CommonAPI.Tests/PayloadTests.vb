@@ -28,6 +28,18 @@ Public Class PayloadTests
         Assert.Equal(JaltavelServiceApp.StartMode.Manual, srvApp.ServiceStartMode)
     End Sub
 
+    <Fact>
+    Public Sub AMalformedPayloadLoadsAsNothingNotAsThePayloadLoadedBefore()
+        Dim good = NewDir()
+        Dim parser As New PayloadParser
+        parser.savePayload(New JaltavelPayload With {.Name = "Shop"}, good)
+        Dim bad = Path.Combine(NewDir(), "data.json")
+        File.WriteAllText(bad, "{""Name"": ""Till"", ""Sites"": [")
+
+        Assert.Equal("Shop", parser.Load(Path.Combine(good, "data.json"), False, True).Name)
+        Assert.Null(parser.Load(bad, False, True))
+    End Sub
+
     Private Shared Sub WriteGlobals(ParamArray pairs As String())
         Dim g As New JaltavelGlobals With {.Name = "globals"}
         For i = 0 To pairs.Length - 1 Step 2
