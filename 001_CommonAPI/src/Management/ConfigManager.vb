@@ -521,7 +521,8 @@ Namespace Management
 
                 Dim asm = Assembly.LoadFile(fullPath)
                 ' GetType with ignoreCase only finds a namespace-qualified name. The loop below
-                ' falls back to the simple type name, and the last matching type wins.
+                ' falls back to the simple type name, and the last matching type wins. A plug-in
+                ' without that type is treated like a missing plug-in.
                 Dim parserType = asm.GetType(parser, False, True)
                 If parserType Is Nothing Then
                     For Each ty In asm.DefinedTypes
@@ -530,6 +531,7 @@ Namespace Management
                         End If
                     Next
                 End If
+                If parserType Is Nothing Then Return False
 
 
                 ' The type must implement IInstallScript, or the assignment fails.
@@ -546,7 +548,7 @@ Namespace Management
 
         ''' <summary>
         ''' Resolves the plug-in the same way as invokeParser. Returns Nothing when the plug-in DLL
-        ''' is missing.
+        ''' is missing or has no such type.
         ''' </summary>
         Public Shared Function invokeParserGetConfig(sourceFile As String, parser As String) As PayloadConfig
 
@@ -578,6 +580,7 @@ Namespace Management
                     Next
 
                 End If
+                If parserType Is Nothing Then Return Nothing
 
 
                 Dim script As IInstallScript = asm.CreateInstance(parserType.FullName)
