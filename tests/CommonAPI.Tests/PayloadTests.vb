@@ -40,6 +40,17 @@ Public Class PayloadTests
         Assert.Null(parser.Load(bad, False, True))
     End Sub
 
+    <Fact>
+    Public Sub ACloudWebServiceConvertsToAPayloadWithItsSiteAndApp()
+        Dim service As New CloudService With {.Name = "api", .Site = "ShopSite", .Port = 8080, .Endpoint = "api", .AppPool = "ShopPool"}
+
+        Dim pld As JaltavelPayload = New Management.Converter().ConvertToSite(service)
+
+        Dim site = pld.Sites.Single()
+        Assert.Equal({"ShopSite", "8080"}, {site.Name, site.HttpPort.ToString()})
+        Assert.Equal({"api", "api", "ShopPool"}, site.Applications.Select(Function(a) {a.Name, a.Path, a.AppPool}).Single())
+    End Sub
+
     Private Shared Sub WriteGlobals(ParamArray pairs As String())
         Dim g As New JaltavelGlobals With {.Name = "globals"}
         For i = 0 To pairs.Length - 1 Step 2

@@ -152,6 +152,7 @@ Public Class Converter
         Dim Site As New JaltavelSite With {.HttpPort = Service.Port.Value, .Name = Service.Site}
 
         Site.Applications.Add(Me.ConvertToWebApp(Service))
+        Payload.Sites.Add(Site)
 
         Dim Config As New CommonAPI.PayloadConfigMap
 
