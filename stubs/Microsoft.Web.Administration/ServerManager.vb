@@ -414,7 +414,11 @@ Namespace Microsoft.Web.Administration
     Public Class ScheduleCollection
         Inherits List(Of Schedule)
 
+        ''' <summary>A time that the schedule already holds is refused, as IIS refuses it.</summary>
         Public Overloads Function Add(time As TimeSpan) As Schedule
+            If Exists(Function(s) s.Time = time) Then
+                Throw New ArgumentException("Cannot add duplicate collection entry with value " & time.ToString())
+            End If
             Dim item As New Schedule With {.Time = time}
             Add(item)
             Return item

@@ -50,4 +50,34 @@ Public Class IisTests
         Assert.True(wm.doesSiteExists(site.Name))
     End Sub
 
+    <Fact>
+    Public Sub AddingABindingTheSiteAlreadyHasKeepsIt()
+        GlobalConfiguration.AppState.saveLogTo = ""
+        Dim site As JaltavelSite = Nothing
+        NewPayload(site).Install()
+        Dim sm As New ServerManager
+        Dim iis = sm.Sites(site.Name)
+
+        Call New WebManager().AddSiteBinding(iis, "http", "8081")
+        sm.CommitChanges()
+
+        Assert.Equal({"http *:8081:", "https *:8443:"}, New ServerManager().Sites(site.Name).Bindings.Select(Function(b) b.Protocol & " " & b.BindingInformation).OrderBy(Function(b) b).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub ConfiguringAPoolAgainKeepsOneEntryForEachScheduledRestartTime()
+        GlobalConfiguration.AppState.saveLogTo = ""
+        Dim site As JaltavelSite = Nothing
+        NewPayload(site).Install()
+        Dim pool As New JaltavelAppPool With {.Name = site.Applications(0).AppPool, .ScheduledRestart = New List(Of TimeSpan) From {TimeSpan.FromHours(3)}}
+
+        pool.Configure()
+        pool.ScheduledRestart.Add(TimeSpan.FromHours(15))
+        WebManager.ApplicationPool.Configure(pool)
+        pool.Configure()
+
+        Dim schedule = New ServerManager().ApplicationPools(pool.Name).Recycling.PeriodicRestart.Schedule
+        Assert.Equal({TimeSpan.FromHours(3), TimeSpan.FromHours(15)}, schedule.Select(Function(s) s.Time).ToArray())
+    End Sub
+
 End Class

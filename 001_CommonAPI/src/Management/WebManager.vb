@@ -95,9 +95,9 @@ Namespace Management
         End Sub
 
         ''' <summary>
-        ''' If adding throws, any binding with the same binding information is removed instead, so
-        ''' calling this for a binding that is already there takes it off the site. Nothing is
-        ''' committed here. The caller must commit through the ServerManager that owns siteToModify.
+        ''' If adding throws, a binding with the same binding information is replaced by the one
+        ''' asked for, so a binding that is already there stays on the site. Nothing is committed
+        ''' here. The caller must commit through the ServerManager that owns siteToModify.
         ''' </summary>
         Public Function AddSiteBinding(ByRef siteToModify As Site, protocol As String, port As String) As Site
             Dim serverManager As New Microsoft.Web.Administration.ServerManager
@@ -109,7 +109,7 @@ Namespace Management
                     siteToModify.Bindings.Add(bindingInfo, protocol)
                 Catch
                     ' The protocol is not compared, so a matching "*:port:" binding of any
-                    ' protocol is the one removed. If several match, the last one found wins.
+                    ' protocol is the one replaced. If several match, the last one found wins.
                     For Each binding As Binding In siteToModify.Bindings
                         If binding.BindingInformation = bindingInfo Then
                             position = siteToModify.Bindings.IndexOf(binding)
@@ -118,6 +118,7 @@ Namespace Management
 
                     If Not position = -1 Then
                         siteToModify.Bindings.RemoveAt(position)
+                        siteToModify.Bindings.Add(bindingInfo, protocol)
                     End If
                 End Try
                 Return siteToModify
@@ -646,8 +647,8 @@ Namespace Management
             End Function
 
             ''' <summary>
-            ''' Scheduled restart times are appended to the existing schedule, not replacing it. An
-            ''' unknown name still commits and returns True.
+            ''' Scheduled restart times not yet in the existing schedule are appended to it, not
+            ''' replacing it. An unknown name still commits and returns True.
             ''' </summary>
             Public Shared Function Configure(ap As JaltavelAppPool)
                 If ap Is Nothing Then
@@ -671,7 +672,7 @@ Namespace Management
 
                         If ap.ScheduledRestart IsNot Nothing Then
                             For Each r In ap.ScheduledRestart
-                                applicationPool.Recycling.PeriodicRestart.Schedule.Add(r)
+                                If Not applicationPool.Recycling.PeriodicRestart.Schedule.Any(Function(x) x.Time = r) Then applicationPool.Recycling.PeriodicRestart.Schedule.Add(r)
                             Next
                         End If
 
@@ -708,7 +709,7 @@ Namespace Management
                         applicationPool.Recycling.PeriodicRestart.Requests = requestsLimit
                         If scheduledRestart IsNot Nothing Then
                             For Each r In scheduledRestart
-                                applicationPool.Recycling.PeriodicRestart.Schedule.Add(r)
+                                If Not applicationPool.Recycling.PeriodicRestart.Schedule.Any(Function(x) x.Time = r) Then applicationPool.Recycling.PeriodicRestart.Schedule.Add(r)
                             Next
                         End If
 
