@@ -60,9 +60,7 @@ Partial Public Class GlobalConfiguration
                     If p IsNot Nothing Then
                         If args.ContainsKey(JALTAVELClients.GetClientCode(p.Client)) Then
                             If Not args(JALTAVELClients.GetClientCode(p.Client)).ContainsKey(p.Name.ToLower) Then
-                                ' Removes the scanned root from the file path. For example, root
-                                ' C:\p and file C:\p\A\data.json give \A\data.json.
-                                args(JALTAVELClients.GetClientCode(p.Client)).Add(p.Name.ToLower, pt.Replace(path, ""))
+                                args(JALTAVELClients.GetClientCode(p.Client)).Add(p.Name.ToLower, p.Version)
                             End If
                         Else
                             args.Add(JALTAVELClients.GetClientCode(p.Client), New Dictionary(Of String, String))
@@ -83,14 +81,14 @@ Partial Public Class GlobalConfiguration
 
             If Items.ContainsKey(ClientCode) Then
                 If Not Items(ClientCode).ContainsKey(ProjectName.ToLower) Then
-                    Items(ClientCode).Add(ProjectName, Payload)
+                    Items(ClientCode).Add(ProjectName.ToLower, Payload)
                 Else
 
                     'exception already exists
                 End If
             Else
                 Items.Add(ClientCode, New Dictionary(Of String, JaltavelPayload))
-                Items(ClientCode).Add(ProjectName, Payload)
+                Items(ClientCode).Add(ProjectName.ToLower, Payload)
             End If
         End Sub
 

@@ -51,6 +51,27 @@ Public Class PayloadTests
         Assert.Equal({"api", "api", "ShopPool"}, site.Applications.Select(Function(a) {a.Name, a.Path, a.AppPool}).Single())
     End Sub
 
+    <Fact>
+    Public Sub TheRepositoryHoldsEachProjectOfAClientOnceWithItsVersion()
+        Dim root = NewDir()
+        Dim parser As New PayloadParser
+        For Each p In {"Shop=1.0.0", "Till=2.1.0"}
+            Dim dir = Path.Combine(root, p.Split("="c)(0))
+            Directory.CreateDirectory(dir)
+            parser.savePayload(New JaltavelPayload With {.Name = p.Split("="c)(0), .Client = "Teltaza", .Version = p.Split("="c)(1)}, dir)
+        Next
+        Dim repo As New GlobalConfiguration.ProjectsRepository
+        repo.AddProjectArea(root)
+        Assert.Equal({"shop=1.0.0", "till=2.1.0"}, repo.ProjectAreas.Single().Items("85").Select(Function(kv) kv.Key & "=" & kv.Value).OrderBy(Function(s) s).ToArray())
+
+        Dim client = "T" & Guid.NewGuid().ToString("N")
+        Dim first As New JaltavelPayload With {.Name = "Shop"}
+        GlobalConfiguration.ProjectsRepository.AddPayload(client, "Shop", first)
+        GlobalConfiguration.ProjectsRepository.AddPayload(client, "Shop", New JaltavelPayload With {.Name = "Shop"})
+        Assert.Same(first, GlobalConfiguration.ProjectsRepository.Items(client).Values.Single())
+        GlobalConfiguration.ProjectsRepository.Items.Remove(client)
+    End Sub
+
     Private Shared Sub WriteGlobals(ParamArray pairs As String())
         Dim g As New JaltavelGlobals With {.Name = "globals"}
         For i = 0 To pairs.Length - 1 Step 2
