@@ -158,6 +158,7 @@ Public Class UpdatePayload
 
   Sub setPassword(ByVal password As String)
     _pass = password
+    Me.Password = Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(password))
   End Sub
 
   ''' <summary>

@@ -72,6 +72,14 @@ Public Class PayloadTests
         GlobalConfiguration.ProjectsRepository.Items.Remove(client)
     End Sub
 
+    <Fact>
+    Public Sub APasswordSetOnAnUpdateIsSentAndReadBack()
+        Dim update As New UpdatePayload("Teltaza", "Shop")
+        update.setPassword("s3cret")
+
+        Assert.Equal("s3cret", UpdatePayload.Deserialize(update.Serialize()).getPassword())
+    End Sub
+
     Private Shared Sub WriteGlobals(ParamArray pairs As String())
         Dim g As New JaltavelGlobals With {.Name = "globals"}
         For i = 0 To pairs.Length - 1 Step 2
