@@ -1,3 +1,4 @@
+Imports CommonAPI.Helpers
 Imports Newtonsoft.Json
 
 Public Class PayloadTests
@@ -78,6 +79,32 @@ Public Class PayloadTests
         update.setPassword("s3cret")
 
         Assert.Equal("s3cret", UpdatePayload.Deserialize(update.Serialize()).getPassword())
+    End Sub
+
+    Private Shared Function WebPayload(ParamArray apps As JaltavelWebApp()) As JaltavelPayload
+        Dim site As New JaltavelSite With {.Name = "Shop"}
+        site.Applications.AddRange(apps)
+        Dim pld As New JaltavelPayload With {.Version = "2.0.0"}
+        pld.Sites.Add(site)
+        Return pld
+    End Function
+
+    <Fact>
+    Public Sub SourcesAreUpdatedPastAWebAppWithNoPathAndNoMatch()
+        Dim src = WebPayload(New JaltavelWebApp With {.Name = "api", .Path = "api", .Source = "api-src"})
+        Dim dst = WebPayload(New JaltavelWebApp With {.Name = "admin"}, New JaltavelWebApp With {.Name = "shop-api", .Path = "api"})
+
+        src.UpdateSources(dst, "drop")
+
+        Assert.Equal({Nothing, Path.Combine("drop", "api-src")}, dst.Sites(0).Applications.Select(Function(a) a.Source).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub ACopyThatFailsForAWebAppMatchedByNameReachesTheCaller()
+        Dim src = WebPayload(New JaltavelWebApp With {.Name = "api", .Path = "api"})
+        Dim dst = WebPayload(New JaltavelWebApp With {.Name = "api", .Path = "api", .Source = NewDir()})
+
+        Assert.Throws(Of ArgumentNullException)(Sub() src.UpdateSources(dst, NewDir(), "", True))
     End Sub
 
     Private Shared Sub WriteGlobals(ParamArray pairs As String())

@@ -133,14 +133,14 @@ Public Module PayloadExtensions
                     If c Then
                         If srcDict.ContainsKey(a.Name.ToLower) Then
                             If CopyData Then
-                                ' Copy failures on a name match are swallowed, and the loop goes
-                                ' on to the next app.
+                                ' Copy failures on a name match reach the caller, as on a path
+                                ' match.
                                 Try
                                     Dim fs As New FileSystem.FileServices(a.Source, "webFilters.json", False, False)
                                     fs.copyFolder(IO.Path.Combine(appendToPath, srcDict(a.Name.ToLower).Source), a.Source, False, True)
                                     Debugger.DevLog("Copying to >> {0} in WebApp {1}", a.Source, a.Name)
                                 Catch ex As Exception
-
+                                    Throw
                                 End Try
 
                             Else
@@ -151,7 +151,7 @@ Public Module PayloadExtensions
                                 Debugger.DevLog("Updating source >> {0} in WebApp {1}", a.Source, a.Name)
                             End If
 
-                        ElseIf srcDict2.ContainsKey(a.Path.ToLower) Then
+                        ElseIf a.Path IsNot Nothing AndAlso srcDict2.ContainsKey(a.Path.ToLower) Then
                             If CopyData Then
 
                                 ' Not wrapped in Try, so a copy failure on a path match reaches
@@ -184,7 +184,7 @@ Public Module PayloadExtensions
                                     fs.copyFolder(IO.Path.Combine(appendToPath, srcDict(a.Name.ToLower).Source), a.PhysicalPath, False, True)
                                     Debugger.DevLog("Copying to >> {0} in SrvApp {1}", a.Source, a.Name)
                                 Catch ex As Exception
-
+                                    Throw
                                 End Try
 
                             Else
