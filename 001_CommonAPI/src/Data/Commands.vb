@@ -57,9 +57,7 @@ Namespace Data
         ''' status and modified are not set here.
         ''' </summary>
         Public Sub addCommand(srv As CloudCommand)
-            Dim sqlConnection1 As New SqlConnection("Data Source=localhost\sqlexpress;
-            Initial Catalog=DEV;
-            Integrated Security=true;")
+            Dim sqlConnection1 As New SqlConnection(db.SQL_CNN)
 
             Dim cmd As SqlCommand = Nothing
             cmd = New SqlCommand("insert into commands 
@@ -85,9 +83,7 @@ Namespace Data
         ''' Only status changes. An unknown id updates zero rows and raises no error.
         ''' </summary>
         Public Sub updateCommand(id As Integer, status As Integer)
-            Dim sqlConnection1 As New SqlConnection("Data Source=localhost\sqlexpress;
-            Initial Catalog=DEV;
-            Integrated Security=true;")
+            Dim sqlConnection1 As New SqlConnection(db.SQL_CNN)
             Dim cmd As SqlCommand = New SqlCommand("update commands 
                        SET status=@status
                        WHERE id=@id", sqlConnection1)

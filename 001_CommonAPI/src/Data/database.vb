@@ -8,7 +8,7 @@ Public Class Database
     ''' only when an empty string or Nothing is passed.
     ''' </summary>
     Sub New(Optional DbConnection As String = "Data Source = localhost\sqlexpress;Initial Catalog = DEV;Integrated Security = True;")
-        reader = New ProjectsReader()
+        reader = New ProjectsReader(Me)
         Commands = New Commands(Me)
         ' Every query method connects through db.SQL_CNN, so the connection string of this
         ' instance applies to them.
@@ -111,7 +111,7 @@ Public Class Database
             and name=@name and [key]=@key " + If(String.IsNullOrEmpty(srv.Section),
                                     " and section is null", "and section=@section ") +
                                     If(Not String.IsNullOrEmpty(srv.File), " and [file]=@file",
-                                         "and [file] is null") +
+                                         " and [file] is null") +
                         If(Not String.IsNullOrEmpty(srv.Parser), " and parser=@parser ", "") +
                         " order by modified desc", cnnConnection)
 
@@ -287,14 +287,11 @@ Public Class Database
         Return result
     End Function
     ''' <summary>
-    ''' Connects to the fixed local SQL Express DEV database, not to SQL_CNN. Unlike getService it
-    ''' does not read endpoint, protocol, version, computerID or Modified, so those stay at their
-    ''' defaults.
+    ''' Unlike getService it does not read endpoint, protocol, version, computerID or Modified, so
+    ''' those stay at their defaults.
     ''' </summary>
     Function getServices() As List(Of CloudService)
-        Dim cnnConnection As New SqlClient.SqlConnection("Data Source=localhost\sqlexpress;
-            Initial Catalog=DEV;
-            Integrated Security=true;")
+        Dim cnnConnection As New SqlClient.SqlConnection(db.SQL_CNN)
         Dim cmdComand As New SqlClient.SqlCommand("select * from services order by modified desc", cnnConnection)
         cnnConnection.Open()
         Dim sdrServices As SqlClient.SqlDataReader = cmdComand.ExecuteReader()
@@ -494,10 +491,13 @@ Public Class Database
         Property Name As String
     End Class
     ''' <summary>
-    ''' Every method here uses the fixed local SQL Express DEV connection string and ignores the
-    ''' SQL_CNN of the owning Database.
+    ''' Every method here connects through the SQL_CNN of the owning Database.
     ''' </summary>
     Class ProjectsReader
+        Property db As Database
+        Sub New(db As Database)
+            Me.db = db
+        End Sub
 
         ''' <summary>
         ''' A project matches only when name, client and GUID are all equal, so the same name and
@@ -506,9 +506,7 @@ Public Class Database
         Function doesProjectExists(srv As Project) As Boolean
             Dim projectExists As Boolean = False
 
-            Dim cnnConnection As New SqlClient.SqlConnection("Data Source=localhost\sqlexpress;
-            Initial Catalog=DEV;
-            Integrated Security=true;")
+            Dim cnnConnection As New SqlClient.SqlConnection(db.SQL_CNN)
             Dim cmdComand As New SqlClient.SqlCommand("select * from projects where 
             name=@name 
             and clientid=@client 
@@ -530,9 +528,7 @@ Public Class Database
             Return projectExists
         End Function
         Function getProjects() As List(Of Project)
-            Dim cnnConnection As New SqlClient.SqlConnection("Data Source=localhost\sqlexpress;
-            Initial Catalog=DEV;
-            Integrated Security=true;")
+            Dim cnnConnection As New SqlClient.SqlConnection(db.SQL_CNN)
             Dim cmdComand As New SqlClient.SqlCommand("select * from projects order by modified desc", cnnConnection)
             cnnConnection.Open()
             Dim sdrServices As SqlClient.SqlDataReader = cmdComand.ExecuteReader()
@@ -558,9 +554,7 @@ Public Class Database
         ''' block, database exceptions reach the caller.
         ''' </summary>
         Sub updateProject(srv As Project)
-            Dim cnnConnection As New SqlClient.SqlConnection("Data Source=localhost\sqlexpress;
-            Initial Catalog=DEV;
-            Integrated Security=true;")
+            Dim cnnConnection As New SqlClient.SqlConnection(db.SQL_CNN)
             Dim cmdComand As SqlClient.SqlCommand = Nothing
 
             If (doesProjectExists(srv)) Then
@@ -569,11 +563,11 @@ Public Class Database
                        SET name=@name,
                        clientID=@client,
                        GUID=@GUID 
-                       WHERE client=@client AND name=@name and GUID=@GUID", cnnConnection)
+                       WHERE clientID=@client AND name=@name and GUID=@GUID", cnnConnection)
 
             Else
                 cmdComand = New SqlClient.SqlCommand("insert into projects 
-                (name,client,GUID)
+                (name,clientID,GUID)
                 values (@name,@client,@GUID)", cnnConnection)
 
             End If
