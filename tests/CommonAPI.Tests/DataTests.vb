@@ -1,6 +1,7 @@
 Imports System.Net
 Imports System.Net.Sockets
 Imports CommonAPI.Data
+Imports CommonAPI.Models.Configuration
 
 Public Class DataTests
 
@@ -29,6 +30,25 @@ Public Class DataTests
         Finally
             listener.Stop()
         End Try
+    End Sub
+
+    <Fact>
+    Public Sub CustomSectionTakesValuesWithinItsLimitsAndRejectsOthers()
+        ' Late bound: the section's base type is in System.Configuration, which this project does
+        ' not reference.
+        Dim section As Object = Activator.CreateInstance(GetType(CustomSection))
+        section.FileName = "till.txt"
+        section.MaxUsers = 50L
+        section.MaxIdleTime = TimeSpan.FromMinutes(10)
+        Assert.Equal(50L, section.MaxUsers)
+
+        For Each setInvalid As Action In {
+                Sub() section.FileName = New String("a"c, 61),
+                Sub() section.MaxUsers = 0L,
+                Sub() section.MaxIdleTime = TimeSpan.FromHours(6)}
+            ' The validator's ArgumentException comes wrapped in a ConfigurationErrorsException.
+            Assert.IsType(Of ArgumentException)(Assert.ThrowsAny(Of Exception)(setInvalid).InnerException)
+        Next
     End Sub
 
 End Class

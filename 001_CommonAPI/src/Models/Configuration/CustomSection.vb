@@ -10,7 +10,8 @@ Namespace Models.Configuration
         Private Shared _Properties As ConfigurationPropertyCollection
         Private Shared ReadOnly _FileName As _
                 ConfigurationProperty = New ConfigurationProperty(
-            "fileName", GetType(String), "default.txt",
+            "fileName", GetType(String), "default.txt", Nothing,
+            New StringValidator(1, 60, " ~!@#$%^&*()[]{}/;'""|\"),
             ConfigurationPropertyOptions.IsRequired)
 
         ''' <summary>
@@ -18,12 +19,15 @@ Namespace Models.Configuration
         ''' </summary>
         Private Shared ReadOnly _MaxUsers As _
             ConfigurationProperty = New ConfigurationProperty(
-            "maxUsers", GetType(Long), 1000L, ConfigurationPropertyOptions.None)
+            "maxUsers", GetType(Long), 1000L, Nothing,
+            New LongValidator(1, 1000000, False), ConfigurationPropertyOptions.None)
 
         Private Shared ReadOnly _MaxIdleTime As _
                ConfigurationProperty = New ConfigurationProperty(
                 "maxIdleTime", GetType(TimeSpan),
-                TimeSpan.FromMinutes(5), ConfigurationPropertyOptions.IsRequired)
+                TimeSpan.FromMinutes(5), Nothing,
+                New TimeSpanValidator(TimeSpan.FromSeconds(30), TimeSpan.FromHours(5), False),
+                ConfigurationPropertyOptions.IsRequired)
         Property Settings As KeyValueConfigurationCollection
         Public Sub New()
             ' Each new instance replaces the shared collection, so Properties returns the one
