@@ -34,6 +34,11 @@ Public Class Debugger
 
     Private Shared Property nextSaveAt As Integer = 0
 
+    ''' <summary>
+    ''' Taken by Log to add an entry and by the flush to copy and clear the buffer.
+    ''' </summary>
+    Private Shared ReadOnly logLock As New Object
+
     Private Shared WithEvents tmr As Timer = New Timer
 
     Private Property LogDataToFlush As String
@@ -52,7 +57,7 @@ Public Class Debugger
     End Sub
 
     Public Sub LogDebug(e As Object)
-        Log(CStr(e))
+        Log(Convert.ToString(e))
     End Sub
 
     Public Sub LogDebug(e As Integer)
@@ -90,7 +95,7 @@ Public Class Debugger
     End Sub
 
     Public Shared Sub Log(e As Object)
-        Log(CStr(e))
+        Log(Convert.ToString(e))
     End Sub
 
     ''' <summary>
@@ -98,9 +103,11 @@ Public Class Debugger
     ''' timer is restarted here so a stopped timer resumes on the next entry.
     ''' </summary>
     Public Shared Sub Log(e As String)
-        publicLog.Add(Now.ToString & " >> " & e)
-        privateLog.Add(Now.ToString & " >> " & e)
-        _tempLog.Add(Now.ToString & " >> " & e)
+        SyncLock logLock
+            publicLog.Add(Now.ToString & " >> " & e)
+            privateLog.Add(Now.ToString & " >> " & e)
+            _tempLog.Add(Now.ToString & " >> " & e)
+        End SyncLock
         If tmr.Enabled = False Then
             tmr.Interval = 5000
             tmr.Enabled = True
@@ -112,8 +119,8 @@ Public Class Debugger
 
     ''' <summary>
     ''' Removes from dataToSend every item whose ID matches a sentData entry with Status 1. All of
-    ''' sentData is then cleared, whatever the status. The new STATUS message takes the current
-    ''' count as its ID, e.g. 2 when two items remain.
+    ''' sentData is then cleared, whatever the status. The new STATUS message takes one more than
+    ''' the highest ID still queued as its ID, e.g. 5 when items 1 and 4 remain, and 0 when none do.
     ''' </summary>
     Public Shared Sub pushToPipe(e As String)
         Dim removableData As List(Of PipeServer.PipeData) = New List(Of PipeServer.PipeData)
@@ -137,7 +144,7 @@ Public Class Debugger
             End If
         Next
         PipeServer.sentData.Clear()
-        PipeServer.dataToSend.Add(New PipeServer.PipeData(PipeServer.dataToSend.Count, e, PipeServer.Deployment.CommandsEnum.STATUS))
+        PipeServer.dataToSend.Add(New PipeServer.PipeData(If(PipeServer.dataToSend.Count = 0, 0, PipeServer.dataToSend.Max(Function(d) d.ID) + 1), e, PipeServer.Deployment.CommandsEnum.STATUS))
     End Sub
 
     ''' <summary>
@@ -167,14 +174,14 @@ Public Class Debugger
     Private Shared Property isFlushing As Boolean = False
 
     ''' <summary>
-    ''' Returns True if any tracked thread is Running. When none is running, the list is cleared.
+    ''' Returns True if any tracked thread is still alive. When none is, the list is cleared.
     ''' </summary>
     Private Function isFlushingToDisk() As Boolean
         Dim returnValue As Boolean = False
         If fileWriterThreads.Count > 0 Then
             For Each thr As System.Threading.Thread In fileWriterThreads
                 If Not thr Is Nothing Then
-                    If System.Threading.ThreadState.Running = thr.ThreadState Then
+                    If thr.IsAlive Then
                         returnValue = True
                     Else
 
@@ -188,11 +195,17 @@ Public Class Debugger
 
     Public Sub flushToFile()
         If isFlushingToDisk() = True Then Exit Sub
+        ' The writer gets a copy of its own, as the timer clears _logToFlush.
+        Dim lines As List(Of String)
+        SyncLock logLock
+            lines = _logToFlush.ToList
+        End SyncLock
         Dim thrdStart As New System.Threading.ThreadStart(Sub()
-                                                              If checkFolder() Then IO.File.AppendAllLines(FileServices.GetBaseDirectory & "logs\Debug_" & Now.ToString("MM_dd_yyyy") & ".txt", _logToFlush)
+                                                              If checkFolder() Then IO.File.AppendAllLines(FileServices.GetBaseDirectory & "logs\Debug_" & Now.ToString("MM_dd_yyyy") & ".txt", lines)
                                                           End Sub)
         Dim thr As New System.Threading.Thread(thrdStart)
         thr.IsBackground = True
+        fileWriterThreads.Add(thr)
         thr.Start()
     End Sub
 
@@ -212,28 +225,31 @@ Public Class Debugger
     End Sub
 
     ''' <summary>
-    ''' System.Timers.Timer raises Elapsed on pool threads, so calls can overlap. isFlushing makes a
-    ''' call that overlaps a running flush return at once.
+    ''' System.Timers.Timer raises Elapsed on pool threads, so calls can overlap. isFlushing, tested
+    ''' and set under logLock, makes a call that overlaps a running flush return at once.
     ''' </summary>
     Private Shared Sub tmr_Elapsed(sender As Object, e As ElapsedEventArgs) Handles tmr.Elapsed
         If isFlushing = True Then Exit Sub
         If _tempLog.Count > 0 Then
-            If (isFlushing = False) Then
+            SyncLock logLock
+                If isFlushing = True Then Exit Sub
                 ' ToList copies the entries, so clearing _tempLog leaves the snapshot intact and
-                ' new entries go to the emptied buffer.
+                ' new entries, which wait for the lock, go to the emptied buffer.
                 _logToFlush = _tempLog.ToList
                 _tempLog.Clear()
-            End If
+                isFlushing = True
+            End SyncLock
 
-            isFlushing = True
             Dim sb As System.Text.StringBuilder = New System.Text.StringBuilder
             Dim aD As String = ""
             For Each item As String In _logToFlush
                 sb.AppendLine(item)
             Next
             LogToFile(sb.ToString)
-            _logToFlush.Clear()
-            isFlushing = False
+            SyncLock logLock
+                _logToFlush.Clear()
+                isFlushing = False
+            End SyncLock
         End If
     End Sub
 

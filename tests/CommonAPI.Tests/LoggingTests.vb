@@ -12,10 +12,12 @@ Public Class LoggingTests
         Try
             Debugger.Log("Copied {0} of {1}", "3", "10")
             Debugger.DevLog("only for developers")
+            Debugger.Log(New Uri("http://till.local/"))
         Finally
             RemoveHandler Debugger.Logged, listener
         End Try
         Assert.Contains(heard, Function(l) l.StartsWith("public|") AndAlso l.EndsWith(" >> Copied 3 of 10"))
+        Assert.Contains(heard, Function(l) l.StartsWith("public|") AndAlso l.EndsWith(" >> http://till.local/"))
         Assert.Contains(heard, Function(l) l.StartsWith("private|") AndAlso l.EndsWith(" >> only for developers"))
 
         Dim mark = Guid.NewGuid().ToString()
@@ -23,6 +25,65 @@ Public Class LoggingTests
 
         Dim logFile = CommonAPI.FileSystem.FileServices.GetBaseDirectory() & "logs\Debug_" & AppDomain.CurrentDomain.FriendlyName.Replace(".", "_") & "_" & Now.ToString("MM_dd_yyyy") & ".txt"
         Assert.Contains(mark, File.ReadAllText(logFile))
+    End Sub
+
+    ''' <summary>A log buffer that, once, has another thread log a line while the flush copies it.</summary>
+    Private Class BufferLoggedToWhileCopied
+        Inherits List(Of String)
+        Implements ICollection(Of String)
+
+        Public Property Line As String
+
+        Public Shadows Sub CopyTo(array() As String, arrayIndex As Integer) Implements ICollection(Of String).CopyTo
+            MyBase.CopyTo(array, arrayIndex)
+            If Line Is Nothing Then Return
+            Dim text = Line
+            Line = Nothing
+            Dim other As New Threading.Thread(Sub() Debugger.Log(text))
+            other.Start()
+            ' A Log that waits for the flush to let go of the buffer is not waited for.
+            other.Join(200)
+        End Sub
+    End Class
+
+    <Fact>
+    Public Sub LineLoggedWhileTheTimerFlushesReachesTheLogFileWithTheNextFlush()
+        Dim mark = Guid.NewGuid().ToString("N")
+        Dim buffer As New BufferLoggedToWhileCopied With {.Line = mark & " during the flush"}
+        buffer.AddRange(Debugger._tempLog.ToList())
+        Debugger._tempLog = buffer
+        Debugger.Log(mark & " before the flush")
+
+        Dim logFile = CommonAPI.FileSystem.FileServices.GetBaseDirectory() & "logs\Debug_" & AppDomain.CurrentDomain.FriendlyName.Replace(".", "_") & "_" & Now.ToString("MM_dd_yyyy") & ".txt"
+        Dim written As String() = {}
+        ' The timer flushes every five seconds.
+        For wait = 1 To 12
+            Threading.Thread.Sleep(1000)
+            ' Shared for writing, so that the timer can go on appending.
+            Using reader As New StreamReader(New FileStream(logFile, FileMode.Open, FileAccess.Read, FileShare.ReadWrite))
+                written = reader.ReadToEnd().Split({vbLf}, StringSplitOptions.None).Where(Function(l) l.Contains(mark)).ToArray()
+            End Using
+            If written.Length = 2 Then Exit For
+        Next
+        Assert.Equal({" before the flush", " during the flush"}, written.Select(Function(l) l.Substring(l.IndexOf(mark) + mark.Length)))
+    End Sub
+
+    <Fact>
+    Public Sub PipeMessagesKeepDistinctIDsAfterASentOneIsTakenOff()
+        ' PipeServer is internal to CommonAPI: its queues are reached through reflection.
+        Dim pipe = GetType(Debugger).Assembly.GetType("CommonAPI.PipeServer")
+        Dim queue = CType(pipe.GetField("dataToSend").GetValue(Nothing), IList)
+        Dim sent = CType(pipe.GetField("sentData").GetValue(Nothing), IList)
+        Debugger.pushToPipe("copying")
+        Debugger.pushToPipe("copied")
+        Dim received = queue(queue.Count - 2)
+        received.Status = 1
+        sent.Add(received)
+
+        Debugger.pushToPipe("done")
+
+        Dim ids = queue.Cast(Of Object).Select(Function(d) CInt(d.ID)).ToList()
+        Assert.Equal(ids.Count, ids.Distinct().Count())
     End Sub
 
     ' Under Mono a pipe is a Unix socket whose listener takes a client while the server still
