@@ -36,31 +36,34 @@ Class PipeServer
     End Sub
 
     Public Shared Sub Main()
-        If server Is Nothing Then
-            server = New NamedPipeServerStream("Test")
-        End If
+        ' One round of the loop for each client, so serving many adds nothing to the stack.
+        Do
+            If server Is Nothing Then
+                server = New NamedPipeServerStream("Test")
+            End If
 
-        Try
-            server.WaitForConnection()
-
-            Dim sr As New StreamReader(server)
-            Dim sw As New StreamWriter(server)
-            ' Send the current time and the sync command to the client process.
-            sw.WriteLine(Now.ToString)
-            sw.WriteLine("SYNC")
-            ' Send line to client
-            sw.Flush()
-            server.Close()
             Try
-                server.Dispose()
-            Catch ex As Exception
+                server.WaitForConnection()
 
+                Dim sr As New StreamReader(server)
+                Dim sw As New StreamWriter(server)
+                ' Send the current time and the sync command to the client process.
+                sw.WriteLine(Now.ToString)
+                sw.WriteLine("SYNC")
+                ' Send line to client
+                sw.Flush()
+                server.Close()
+                Try
+                    server.Dispose()
+                Catch ex As Exception
+
+                End Try
+                server = Nothing
+            Catch e As IOException
+                Console.WriteLine("[SERVER] Error: {0}", e.Message)
+                Exit Do
             End Try
-            server = Nothing
-            Main()
-        Catch e As IOException
-            Console.WriteLine("[SERVER] Error: {0}", e.Message)
-        End Try
+        Loop
 
         Console.WriteLine("[SERVER] Client quit. Server terminating.")
     End Sub

@@ -108,7 +108,9 @@ Public Class LoggingTests
     <Fact>
     Public Sub PipeServerSendsTheTimeAndSyncToEachClient()
         Debugging.Pipes.testPipes()
-        For Each round In {1, 2}
+        ' Many clients one after another: a server that took a stack frame for each (some 700 bytes
+        ' under Mono) would overflow an 8 MB thread stack.
+        For Each round In Enumerable.Range(1, 15000)
             Dim lines = ConnectAndRead(Now.AddSeconds(5))
             Assert.True(Date.TryParse(lines(0), New Date))
             Assert.Equal("SYNC", lines(1))
