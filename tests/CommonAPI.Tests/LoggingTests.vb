@@ -69,6 +69,18 @@ Public Class LoggingTests
     End Sub
 
     <Fact>
+    Public Sub LatestNLogFileIsFoundThroughTheConfigsFileTarget()
+        Dim dir = NewDir()
+        Dim config = Path.Combine(dir, "NLog.config")
+        File.WriteAllText(config, "<nlog xmlns=""http://www.nlog-project.org/schemas/NLog.xsd""><targets><target name=""file"" type=""File"" fileName=""" & Path.Combine(dir, "till-${shortdate}.log") & """/></targets></nlog>")
+        File.WriteAllText(Path.Combine(dir, "till-" & Now.ToString("yyyy-MM-dd") & ".log"), "started")
+        Dim nlog As New CommonAPI.Configuration.NLogConfig
+
+        Assert.Equal("started", nlog.GetLatestLog(config))
+        Assert.Equal("", nlog.GetLatestLog(Path.Combine(dir, "missing.config")))
+    End Sub
+
+    <Fact>
     Public Sub PipeMessagesKeepDistinctIDsAfterASentOneIsTakenOff()
         ' PipeServer is internal to CommonAPI: its queues are reached through reflection.
         Dim pipe = GetType(Debugger).Assembly.GetType("CommonAPI.PipeServer")

@@ -38,7 +38,10 @@ Namespace Configuration
             Return Nothing
         End Function
         Public Function GetLatestLog(name As String) As Object
-            Dim tmp As String = getNLogConfig(name)
+            ' The file name of the first target that names one; Nothing when the config file is
+            ' missing or no target does.
+            Dim tmp As String = CType(getNLogConfig(name), System.Xml.XmlDocument)?.SelectSingleNode("//*[@fileName]")?.Attributes("fileName").Value
+            If tmp Is Nothing Then Return ""
             ' The untouched template file name means no log path was set, so no log file is read.
             If tmp = "c:/Logs/ChangeThisLogName-${shortdate}.log" Then
                 Debugger.Log("Your NLOG settings is wrong. @ " & name)
@@ -46,9 +49,8 @@ Namespace Configuration
 
                 Return ""
             End If
-            ' ${shortdate} becomes today's date as yyyy-M-dd, with no leading zero on the month
-            ' but one on the day, so March 5 gives -3-05.
-            tmp = tmp.Replace("${shortdate}", Now.ToString("yyyy-M-dd"))
+            ' ${shortdate} becomes today's date as NLog writes it, yyyy-MM-dd, so March 5 gives -03-05.
+            tmp = tmp.Replace("${shortdate}", Now.ToString("yyyy-MM-dd"))
             If File.Exists(tmp) Then
 
                 Debugger.Log("Found NLOG file @ " & tmp)
