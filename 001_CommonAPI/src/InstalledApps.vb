@@ -15,6 +15,7 @@ Public Class InstalledService
     Public Property Globals As JaltavelGlobals
     Public Property Status As JaltavelServiceInstallStatus
 
+    <JsonConstructor>
     Public Sub New(name As String, dataPath As String, guid As String, status As JaltavelServiceInstallStatus)
         Me.Name = name
         PayloadPath = dataPath
@@ -25,7 +26,7 @@ Public Class InstalledService
     End Sub
 
     Public Sub New(payload As JaltavelPayload, globals As JaltavelGlobals, status As JaltavelServiceInstallStatus)
-        Name = Name
+        Name = payload.Name
         PayloadPath = payload.getProjectPath
         Me.Status = status
         UpdateTime = Now
@@ -45,8 +46,10 @@ End Class
 Public Class RclInstallerHistory
 
     ''' <summary>
-    ''' Shared, so every caller sees one list for the life of the process.
+    ''' Shared, so every caller sees one list for the life of the process. Marked so that Save
+    ''' writes it and Load puts the saved list in its place.
     ''' </summary>
+    <JsonProperty(ObjectCreationHandling:=ObjectCreationHandling.Replace)>
     Public Shared Installations As New List(Of InstalledService)
 
     Public Shared Sub addInstallation(app As InstalledService)

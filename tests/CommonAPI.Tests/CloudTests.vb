@@ -144,6 +144,16 @@ Public Class CloudTests
         InstallManager.Load()
 
         Assert.Equal("2.0.0", InstallManager.InstalledItems("7").Single().Version)
+
+        Dim historyFile = Path.Combine(NewDir(), "history.json")
+        RclInstallerHistory.Installations.Clear()
+        RclInstallerHistory.addInstallation(New InstalledService(New JaltavelPayload With {.Name = "Till"}, Nothing, JaltavelServiceInstallStatus.Installed))
+        Call New RclInstallerHistory().Save(historyFile)
+        RclInstallerHistory.Installations.Clear()
+
+        RclInstallerHistory.Load(historyFile)
+
+        Assert.Equal("Till", RclInstallerHistory.Installations.Single().Name)
     End Sub
 
 End Class
