@@ -49,6 +49,8 @@ Public Class ServiceInstaller
             myInstaller.Install(New Hashtable())
         Catch ex As Exception
             Debugger.Log(ex.Message)
+            ' The caller must not go on as if the service were installed.
+            Throw
         End Try
     End Sub
 

@@ -89,7 +89,7 @@ Partial Public Class WindowsManager
                 If s.CanStop Then
                     ' WaitForStatus without a timeout blocks until the service reports Stopped, so
                     ' Start never runs against a service that is still stopping.
-                    s.ExecuteCommand(128)
+                    s.Stop()
                     s.WaitForStatus(ServiceControllerStatus.Stopped)
                     s.Start()
                 End If
