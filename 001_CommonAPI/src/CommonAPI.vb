@@ -18,9 +18,10 @@ Public Module Enums
 End Module
 
 ''' <summary>
-''' The service type a CloudService record reports (web is 2, after com and windows).
+''' The service type a CloudService record reports (windows is 1 and web is 2, after com).
 ''' </summary>
 Public Enum AppTypes
+    Windows = 1
     Web = 2
 End Enum
 

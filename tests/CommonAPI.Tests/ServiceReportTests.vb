@@ -45,6 +45,36 @@ Public Class ServiceReportTests
     End Sub
 
     <Fact>
+    Public Sub ServiceAndDesktopAppsAreReportedAsWindowsApps()
+        Dim csm As New CloudServiceManager("web")
+
+        csm.updateApplicationStatus("Expo", "Shop", "1.0", New JaltavelService With {.Name = "ShopService"}, New JaltavelServiceApp With {.Name = "worker"}, JaltavelServiceInstallStatus.Installed)
+        csm.updateDesktopApplicationStatus("Expo", "Shop", "1.0", New JaltavelDesktopInstallation, New JaltavelApp With {.Name = "till"}, JaltavelServiceInstallStatus.Installed)
+
+        For i = 1 To 50
+            If server.Services.Count = 2 Then Exit For
+            Threading.Thread.Sleep(100)
+        Next
+        Assert.Equal({CInt(AppTypes.Windows), CInt(AppTypes.Windows)}, server.Services.Select(Function(s) CInt(s("Type"))))
+    End Sub
+
+    <Fact>
+    Public Sub ConfigIsNotSentWhenTheSettingNamesNoStore()
+        Dim was = GlobalConfiguration.AppState.saveLogTo
+        GlobalConfiguration.AppState.saveLogTo = "NONE"
+        Try
+            Dim csm As New CloudServiceManager
+
+            csm.updateConfig("Expo", "Shop", "api", New PayloadConfigMap("appSettings", "Mode", "live"))
+            csm.updateConfigMulti("Expo", "Shop", "api", New List(Of PayloadConfigMap) From {New PayloadConfigMap("appSettings", "Mode", "live")})
+
+            Assert.Empty(server.Configs)
+        Finally
+            GlobalConfiguration.AppState.saveLogTo = was
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub DeletedServiceIsNoLongerListed()
         Dim csm As New CloudServiceManager("web")
         Dim srv As New CloudService("Shop", "137", "worker", My.Computer.Name) With {.Version = "1.0"}

@@ -62,6 +62,7 @@ Namespace Management
             appCfg.Parser = parser
             appCfg.File = file
             appCfg.Client = JALTAVELClients.GetClientCode(client)
+            If Exporter Is Nothing Then : Return : End If
             Exporter.updateConfig(appCfg, My.Computer.Name)
         End Sub
 
@@ -85,6 +86,7 @@ Namespace Management
                 configs.Add(appCfg)
             Next
 
+            If Exporter Is Nothing Then : Return : End If
             Exporter.updateConfigMulti(configs, My.Computer.Name)
         End Sub
 
@@ -128,7 +130,7 @@ Namespace Management
             Dim asm As New CloudService(project, JALTAVELClients.GetClientCode(client), iq.Name, My.Computer.Name)
             asm.Status = Status
             asm.Source = iq.Source
-            asm.Type = AppTypes.Web
+            asm.Type = AppTypes.Windows
             asm.Destination = iq.PhysicalPath
             asm.Executable = iq.Executable
             asm.Version = version
@@ -145,7 +147,7 @@ Namespace Management
             Dim asm As New CloudService(project, JALTAVELClients.GetClientCode(client), iq.Name, My.Computer.Name)
             asm.Status = Status
             asm.Source = iq.Source
-            asm.Type = AppTypes.Web
+            asm.Type = AppTypes.Windows
             asm.Destination = iq.PhysicalPath
             asm.Executable = iq.Executable
             asm.Version = version
