@@ -578,6 +578,7 @@ Public Class CloudManager
             Await client2.StartDownload()
         Catch ex As Exception
             Debugger.Log("Error while trying to download file.")
+            RaiseEvent OnError("Error while trying to download file", "SyncProjectEx")
         End Try
 
     End Sub

@@ -148,7 +148,7 @@ Public Class ProjectManager
             Debugger.Log("Using filter: " & CurrentUpdate.Filters)
             Dim zp As New Compression
             Current = zp.ExtractProjectToFolder(ppath, CurrentUpdate.Destination, CurrentUpdate.Filters)
-            GlobalConfiguration.ProjectPath = Path.GetDirectoryName(Current.ProjectPath)
+            If Current IsNot Nothing Then GlobalConfiguration.ProjectPath = Path.GetDirectoryName(Current.ProjectPath)
         Else
             Current = Compression.ExtractAndValidateProject(ppath, Nothing, False, False)
         End If

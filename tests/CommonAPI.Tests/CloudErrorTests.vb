@@ -1,0 +1,55 @@
+Imports System.Threading.Tasks
+Imports CommonAPI.FileSystem
+Imports CommonAPI.Management
+
+''' <summary>What the update client tells its caller when the cloud refuses, lacks or cannot give what it asks for.</summary>
+Public Class CloudErrorTests
+    Implements IDisposable
+
+    Private ReadOnly server As New UpdateServer.Server
+
+    Public Sub New()
+        server.AddUser("updater", "s3cret")
+        server.Start()
+        UpdaterGlobals.URL_WEB = server.Url
+        CloudManager.Token = ""
+        GlobalConfiguration.AppState.saveLogTo = ""
+        AppFolder()
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        server.Stop()
+    End Sub
+
+    Private Shared Function Await(Of T)(tcs As TaskCompletionSource(Of T)) As T
+        Assert.True(tcs.Task.Wait(30000), "no answer")
+        Return tcs.Task.Result
+    End Function
+
+    ''' <summary>Downloads a release as ProjectManager's callers do and gives its error, or "complete".</summary>
+    Private Shared Function Downloaded(version As String) As String
+        Dim pm As New ProjectManager("7", "Till", NewDir())
+        Dim ended As New TaskCompletionSource(Of String)
+        AddHandler pm.OnError, Sub(e) ended.TrySetResult(e)
+        AddHandler pm.OnComplete, Sub(f) ended.TrySetResult("complete")
+        pm.Download(New CloudFile With {.ClientCode = "7", .Project = "Till", .Version = version, .FileName = "/7/Till/" & version & "/data.zip"})
+        Return Await(ended)
+    End Function
+
+    <Fact>
+    Public Sub DownloadOfAReleaseTheServerDoesNotHaveEndsInAnError()
+        Assert.Equal("Error while trying to download file", Downloaded("9.0.0"))
+    End Sub
+
+    <Fact>
+    Public Sub DownloadedPackageWithoutAProjectEndsInAnError()
+        Dim folder = NewDir()
+        File.WriteAllText(Path.Combine(folder, "readme.txt"), "no project here")
+        Dim zip = Path.Combine(NewDir(), "data.zip")
+        Compression.CompressFolder(folder, zip)
+        server.AddFile("7", "Till", "3.0.0", "Till", "data.zip", File.ReadAllBytes(zip))
+
+        Assert.Equal("Project could not be loaded", Downloaded("3.0.0"))
+    End Sub
+
+End Class
