@@ -52,4 +52,20 @@ Public Class CloudErrorTests
         Assert.Equal("Project could not be loaded", Downloaded("3.0.0"))
     End Sub
 
+    <Fact>
+    Public Sub ListedFileTheServerNoLongerHasEndsInAnErrorAndStaysOutOfTheHistory()
+        server.AddFile("7", "Shop", "1.0.0", "Shop", "data.zip", {7})
+        File.Delete(Path.Combine(server.FilesRoot, "7", "Shop", "1.0.0", "data.zip"))
+        DownloadHistoryManager.DownloadedItems.Clear()
+        Dim cloud As New CloudManager
+        SignIn(cloud, "updater", "s3cret", "7")
+        Dim failed As New TaskCompletionSource(Of String)
+        AddHandler cloud.OnError, Sub(e, source) failed.TrySetResult(e)
+
+        cloud.syncProject("7", "Shop")
+
+        Assert.Equal("Error while trying to download file", Await(failed))
+        Assert.Empty(DownloadHistoryManager.DownloadedItems)
+    End Sub
+
 End Class

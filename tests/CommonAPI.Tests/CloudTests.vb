@@ -123,6 +123,21 @@ Public Class CloudTests
     End Sub
 
     <Fact>
+    Public Sub ListedFileGivenByItsFullAddressIsDownloaded()
+        Dim listed = server.AddFile("7", "Shop", "1.0.0", "Shop", "data.zip", {7})
+        listed("FileName") = server.Url & "/files/7/Shop/1.0.0/data.zip"
+        Dim cloud As New CloudManager
+        SignIn(cloud, "updater", "s3cret", "7")
+        Dim done As New TaskCompletionSource(Of CloudFile)
+        AddHandler cloud.downloadFileComplete, Sub(s, f) done.TrySetResult(f)
+
+        cloud.syncProject("7", "Shop")
+
+        Assert.Equal("1.0.0", Await(done).Version)
+        Assert.Equal({CByte(7)}, File.ReadAllBytes(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "files", "downloads", "7", "Shop", "1.0.0", "data.zip")))
+    End Sub
+
+    <Fact>
     Public Sub SavedAuthorizationLoadsBackItsToken()
         SignIn(New CloudManager, "updater", "s3cret", "7")
         Dim token = CloudManager.Token

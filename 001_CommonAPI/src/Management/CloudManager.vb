@@ -446,7 +446,7 @@ Public Class CloudManager
                                     fileId = True
                                     Debug.WriteLine(a.id & ": " & a.FileName)
                                     a.DownloadTime = Now()
-                                    Dim uriS2 = New Uri(UpdaterGlobals.URL_WEB & a.FileName)
+                                    Dim uriS2 = New Uri(path)
 
                                     Dim path1 = uriS2.PathAndQuery
 
@@ -455,17 +455,17 @@ Public Class CloudManager
                                     Debugger.Log("Downloading file @" & fileName)
                                     Dim htt = New HttpClient
 
-                                    DownloadHistoryManager.addItem(clientCode, a, CloudTransactionStatus.OK)
-                                    DownloadHistoryManager.Save()
-
                                     htt.GetByteArrayAsync(path).ContinueWith(Sub(h)
                                             If h.IsFaulted Then
+                                                RaiseEvent OnError("Error while trying to download file", "syncProject")
                                                 Return
                                             End If
                                             Dim appPath As String = CommonAPI.FileSystem.Utilities.GetDownloadPath(a)
 
                                             ByteExtensions.SaveToDirectory(h.Result, appPath)
                                             Debugger.Log("Downloaded bytes: " & h.Result.Length)
+                                            DownloadHistoryManager.addItem(clientCode, a, CloudTransactionStatus.OK)
+                                            DownloadHistoryManager.Save()
                                             RaiseEvent downloadFileComplete(CloudTransactionStatus.OK, a)
                                             RaiseEvent updateComplete("syncProject", CloudTransactionStatus.OK, Nothing)
 
@@ -497,8 +497,6 @@ Public Class CloudManager
             file.DownloadTime = Now()
             Dim fileNameD = System.Net.WebUtility.UrlDecode(uriS.Segments.Last)
             Debugger.Log("Downloading file @" + fileNameD)
-            DownloadHistoryManager.addItem(file.ClientCode, file, CloudTransactionStatus.OK)
-            DownloadHistoryManager.Save()
             Client.GetByteArrayAsync(uriS.ToString).ContinueWith(Sub(g)
                     If g.IsFaulted Then
                         RaiseEvent checkComplete("syncProject", CloudTransactionStatus.Failed, Nothing)
@@ -522,6 +520,8 @@ Public Class CloudManager
                             ByteExtensions.SaveToDirectory(g.Result, filePath)
                         End If
                         Debugger.Log("Downloaded bytes: " & g.Result.Length)
+                        DownloadHistoryManager.addItem(file.ClientCode, file, CloudTransactionStatus.OK)
+                        DownloadHistoryManager.Save()
                         RaiseEvent updateComplete("syncProject", CloudTransactionStatus.OK, Nothing)
                         RaiseEvent downloadFileComplete(CloudTransactionStatus.OK, file)
                     End If
