@@ -68,4 +68,19 @@ Public Class CloudErrorTests
         Assert.Empty(DownloadHistoryManager.DownloadedItems)
     End Sub
 
+    <Fact>
+    Public Sub GlobalsTheServerRefusesAreReportedAsFailed()
+        Dim g As New JaltavelGlobals With {.ClientCode = "7", .Project = "Shop"}
+        ' not signed in: the stand-in answers 401
+        For Each send As Action(Of CloudManager) In {Sub(c) c.updateGlobalsEx(g), Sub(c) c.updateGlobals(g), Sub(c) c.deleteGlobals(g)}
+            Dim cloud As New CloudManager
+            Dim answered As New TaskCompletionSource(Of CloudManager.CloudTransactionStatus)
+            AddHandler cloud.updateComplete, Sub(m, s, e) answered.TrySetResult(s)
+
+            send(cloud)
+
+            Assert.Equal(CloudManager.CloudTransactionStatus.Failed, Await(answered))
+        Next
+    End Sub
+
 End Class

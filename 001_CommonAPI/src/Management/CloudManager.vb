@@ -233,12 +233,12 @@ Public Class CloudManager
         ClientHandler.CookieContainer.Add(New Uri(UpdaterGlobals.URL_WEB), New Cookie("SessionCode", System.Web.HttpUtility.UrlEncode(Token)))
 
         Client.PostAsync(UpdaterGlobals.URL_WEB + "/api/globals2/project/" & CurrentGlobals.Project, New StringContent(serialized, System.Text.Encoding.UTF8, "application/json")).ContinueWith(Sub(g)
-                If g.Status = TaskStatus.RanToCompletion Then
+                If g.Status = TaskStatus.RanToCompletion AndAlso g.Result.IsSuccessStatusCode Then
                     Debugger.Log("Successfully uploaded globals to cloud...")
                     RaiseEvent updateComplete("updateGlobals", CloudTransactionStatus.OK, CurrentGlobals)
                 Else
                     Dim aggrEx = g.Exception
-                    Dim errMsg As String = If(g.Exception.InnerException IsNot Nothing, g.Exception.InnerException.Message, "Server error")
+                    Dim errMsg As String = If(g.Exception?.InnerException IsNot Nothing, g.Exception.InnerException.Message, "Server error")
                     Debugger.Log("Syncing with server failed. Error: " & errMsg)
                     RaiseEvent updateComplete("updateGlobals", CloudTransactionStatus.Failed, Nothing)
                     RaiseEvent OnError("Error while trying to updateGlobals", "updateGlobalsEx")
@@ -258,12 +258,12 @@ Public Class CloudManager
         ClientHandler.CookieContainer.Add(New Uri(UpdaterGlobals.URL_WEB), New Cookie("SessionCode", System.Web.HttpUtility.UrlEncode(Token)))
 
         Client.PostAsync(UpdaterGlobals.URL_WEB + "/api/globals/update", New StringContent(serialized, System.Text.Encoding.UTF8, "application/json")).ContinueWith(Sub(g)
-                If g.Status = TaskStatus.RanToCompletion Then
+                If g.Status = TaskStatus.RanToCompletion AndAlso g.Result.IsSuccessStatusCode Then
                     Debugger.Log("Successfully uploaded globals to cloud...")
                     RaiseEvent updateComplete("updateGlobals", CloudTransactionStatus.OK, CurrentGlobals)
                 Else
                     Dim aggrEx = g.Exception
-                    Dim errMsg As String = If(g.Exception.InnerException IsNot Nothing, g.Exception.InnerException.Message, "Server error")
+                    Dim errMsg As String = If(g.Exception?.InnerException IsNot Nothing, g.Exception.InnerException.Message, "Server error")
                     Debugger.Log("Syncing with server failed. Error: " & errMsg)
                     RaiseEvent updateComplete("updateGlobals", CloudTransactionStatus.Failed, Nothing)
                     RaiseEvent OnError("Error while trying to updateGlobals", "updateGlobals")
@@ -368,12 +368,12 @@ Public Class CloudManager
             strURL = UpdaterGlobals.URL_WEB + "/api/globals/delete" & "?project=" & CurrentGlobals.Project
         End If
         Client.PostAsync(strURL, New StringContent(serialized, System.Text.Encoding.UTF8, "application/json")).ContinueWith(Sub(g)
-                If g.Status = TaskStatus.RanToCompletion Then
+                If g.Status = TaskStatus.RanToCompletion AndAlso g.Result.IsSuccessStatusCode Then
                     Debugger.Log("Successfully deleted globals on cloud...")
                     RaiseEvent updateComplete("updateGlobals", CloudTransactionStatus.OK, CurrentGlobals)
                 Else
                     Dim aggrEx = g.Exception
-                    Dim errMsg As String = If(g.Exception.InnerException IsNot Nothing, g.Exception.InnerException.Message, "Server error")
+                    Dim errMsg As String = If(g.Exception?.InnerException IsNot Nothing, g.Exception.InnerException.Message, "Server error")
                     Debugger.Log("Syncing with server failed. Error: " & errMsg)
                     RaiseEvent updateComplete("deleteGlobals", CloudTransactionStatus.Failed, Nothing)
                     RaiseEvent OnError("Error while trying to deleteGlobals", "deleteGlobals")
