@@ -248,7 +248,7 @@ Public Class Server
         Dim expires = Date.Now.AddHours(1).ToString("MM\/d\/yyyy hh:mm:ss tt", CultureInfo.InvariantCulture)
         Dim token = Convert.ToBase64String(Encoding.UTF8.GetBytes("UserName:" & user & ",Expires:" & expires & "," & Guid.NewGuid().ToString("N")))
         sessions(token) = user
-        ctx.Response.Headers.Add("Set-Cookie", "SessionCode=" & HttpUtility.UrlEncode(token))
+        ctx.Response.Headers.Add("Set-Cookie", "SessionCode=" & HttpUtility.UrlEncode(token) & "; path=/")
         Answer(ctx, 200, """Logged in""")
     End Sub
 

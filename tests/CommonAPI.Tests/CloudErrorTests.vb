@@ -83,4 +83,23 @@ Public Class CloudErrorTests
         Next
     End Sub
 
+    <Fact>
+    Public Sub CachedSignInFromAnEmptyAuthorizationFileFailsAndASignInStillWorks()
+        Dim saved = "data/" & AppDomain.CurrentDomain.FriendlyName & ".authorization"
+        File.WriteAllText(saved, "")
+        Try
+            CloudManager.LoadAuthorization()
+            Dim cloud As New CloudManager
+            Dim answered As New TaskCompletionSource(Of CloudManager.CloudTransactionStatus)
+            AddHandler cloud.OnAuthorizeComplete, Sub(t, s) answered.TrySetResult(s)
+
+            cloud.AuthorizeCached()
+
+            Assert.Equal(CloudManager.CloudTransactionStatus.Failed, Await(answered))
+            Assert.Equal(CloudManager.CloudTransactionStatus.OK, SignIn(New CloudManager, "updater", "s3cret", "7"))
+        Finally
+            File.Delete(saved)
+        End Try
+    End Sub
+
 End Class

@@ -107,8 +107,8 @@ Public Class CloudManager
 
                         Dim headers = response.Headers
                         Dim cook = headers.SingleOrDefault(Function(k) k.Key = "Set-Cookie").Value
-                        If cook.Count > 0 Then
-                            Dim tokSp = cook(0).Split("=")
+                        If cook IsNot Nothing AndAlso cook.Count > 0 Then
+                            Dim tokSp = cook(0).Split(";"c)(0).Split(New Char() {"="c}, 2)
                             If tokSp.Length = 2 Then
                                 Token = System.Web.HttpUtility.UrlDecode(tokSp(1))
                                 Debugger.Log("Got token.")
@@ -118,6 +118,8 @@ Public Class CloudManager
                                 AuthorizationHeader.Client = clientCode
                                 RaiseEvent OnAuthorizeComplete(Token, CloudTransactionStatus.OK)
                             End If
+                        Else
+                            RaiseEvent OnAuthorizeComplete(Token, CloudTransactionStatus.Failed)
                         End If
 
                         response.Content.ReadAsStringAsync().ContinueWith(Sub(j)
@@ -173,7 +175,7 @@ Public Class CloudManager
                         Dim cook = headers.SingleOrDefault(Function(k) k.Key = "Set-Cookie").Value
                         If cook IsNot Nothing Then
                             If cook.Count > 0 Then
-                                Dim tokSp = cook(0).Split("=")
+                                Dim tokSp = cook(0).Split(";"c)(0).Split(New Char() {"="c}, 2)
                                 If tokSp.Length = 2 Then
                                     Token = System.Web.HttpUtility.UrlDecode(tokSp(1))
                                     Debugger.Log("Got token.")
@@ -191,6 +193,8 @@ Public Class CloudManager
                             response.Content.ReadAsStringAsync().ContinueWith(Sub(j)
                                     Debugger.Log(j.Result)
                                 End Sub)
+                        Else
+                            RaiseEvent OnAuthorizeComplete(Token, CloudTransactionStatus.Failed)
                         End If
                     Else
                         Debugger.Log("Login failed. Error: " & response.StatusCode.ToString())
@@ -607,6 +611,8 @@ Public Class CloudManager
             AuthorizationHeader = Helpers.JSONHelper.Deserialize(Of RclAuthorization)(authDecrypt)
             If AuthorizationHeader IsNot Nothing Then
                 Token = AuthorizationHeader.Token
+            Else
+                AuthorizationHeader = New RclAuthorization
             End If
 
         End If
