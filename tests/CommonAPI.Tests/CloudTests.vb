@@ -68,6 +68,28 @@ Public Class CloudTests
     End Sub
 
     <Fact>
+    Public Sub AppliedUpdateIsNotMatchedAgainAfterARestart()
+        For Each f In {"update.json", "lastupdate.json"}
+            File.Delete(AppDomain.CurrentDomain.BaseDirectory & "data\" & f)
+        Next
+        Dim matched = Function(pm As ProjectManager)
+                          Dim found As New TaskCompletionSource(Of CloudFile)
+                          AddHandler pm.OnGotMatch, Sub(f) found.TrySetResult(f)
+                          pm.CurrentUpdate.setCredentials("updater", "s3cret")
+                          pm.CheckUpdatesNow()
+                          Return Await(found)
+                      End Function
+        Dim first As New ProjectManager("7", "Till", NewDir())
+        Threading.Thread.Sleep(20)
+        server.AddFile("7", "Till", "1.0.0", "Till", "data.zip", Package("1.0.0"))
+        Assert.Equal("1.0.0", matched(first).Version)
+        ' kept as Update keeps it once the files are copied
+        first.SaveUpdate()
+
+        Assert.Null(matched(New ProjectManager("7", "Till", NewDir())))
+    End Sub
+
+    <Fact>
     Public Sub TokenIsValidOnlyUntilItExpires()
         Dim token = Function(expires As Date) Convert.ToBase64String(Text.Encoding.UTF8.GetBytes("UserName:a,Expires:" & expires.ToString("MM\/d\/yyyy hh:mm:ss tt", CultureInfo.InvariantCulture)))
         Assert.True(CloudManager.ValidateToken(token(Date.Now.AddMinutes(5))))

@@ -199,6 +199,7 @@ Public Class ProjectManager
         If File.Exists(cd & "data\update.json") Then
             Dim strpayload As String = File.ReadAllText(cd & "data\update.json")
             File.WriteAllText(cd & "data\update.json", Serialize())
+            File.WriteAllText(cd & "data\lastupdate.json", CurrentUpdate.Serialize())
         End If
     End Sub
 
