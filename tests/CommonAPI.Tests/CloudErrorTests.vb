@@ -102,4 +102,29 @@ Public Class CloudErrorTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub DownloadAndInstallHistoriesStartEmptyOnAFreshInstall()
+        ' no downloads folder beside the program yet (the one the other tests made waits aside)
+        Dim downloads = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "files", "downloads")
+        Dim aside = downloads & "-" & Guid.NewGuid().ToString("N")
+        If Directory.Exists(downloads) Then Directory.Move(downloads, aside)
+        Try
+            DownloadHistoryManager.Rebuild()
+
+            Assert.Empty(DownloadHistoryManager.DownloadedItems)
+            Assert.Equal("[]", File.ReadAllText(Path.Combine(downloads, "history.json")))
+        Finally
+            If Directory.Exists(downloads) Then Directory.Delete(downloads, True)
+            If Directory.Exists(aside) Then Directory.Move(aside, downloads)
+        End Try
+        ' a downloads folder, but nothing installed yet
+        Environment.CurrentDirectory = NewDir()
+        Directory.CreateDirectory(Path.Combine("files", "downloads"))
+        InstallManager.InstalledItems.Clear()
+
+        InstallManager.Load()
+
+        Assert.Empty(InstallManager.InstalledItems)
+    End Sub
+
 End Class

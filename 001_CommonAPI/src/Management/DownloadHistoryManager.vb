@@ -23,6 +23,7 @@ Public Class DownloadHistoryManager
     Public Shared Sub Rebuild()
         DownloadedItems.Clear()
 
+        IO.Directory.CreateDirectory(AppDomain.CurrentDomain.BaseDirectory & "\files\downloads")
         Dim dbs = IO.Directory.GetDirectories(AppDomain.CurrentDomain.BaseDirectory & "\files\downloads")
 
 

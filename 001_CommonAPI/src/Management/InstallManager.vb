@@ -50,9 +50,8 @@ Public Class InstallManager
 
     Public Shared Sub Load()
 
-        ' Once the folder exists, installation_history.json must exist too, because ReadAllText
-        ' throws when it is missing.
-        If IO.Directory.Exists("files/downloads/") Then
+        ' Nothing is loaded until Save has written installation_history.json.
+        If IO.File.Exists("files/downloads/installation_history.json") Then
 
             Dim content = IO.File.ReadAllText("files/downloads/installation_history.json")
             Dim tmp = JsonConvert.DeserializeObject(Of List(Of InstallHistory))(content)
