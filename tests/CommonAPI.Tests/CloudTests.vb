@@ -160,6 +160,19 @@ Public Class CloudTests
     End Sub
 
     <Fact>
+    Public Sub GlobalsRepositoryIsKeptBesideTheProgramFromAnyWorkingFolder()
+        Dim gm As New GlobalsManager
+        gm.SetGlobal("137", "Shop", "Host", "db.main")
+        Environment.CurrentDirectory = NewDir()
+
+        gm.Export()
+        gm.Clear()
+        gm.Import()
+
+        Assert.Equal("db.main", gm.GetGlobal("137", "shop", "host"))
+    End Sub
+
+    <Fact>
     Public Sub SavedAuthorizationLoadsBackItsToken()
         SignIn(New CloudManager, "updater", "s3cret", "7")
         Dim token = CloudManager.Token

@@ -163,9 +163,9 @@ Public Class GlobalsManager
     End Function
 
     ''' <summary>
-    ''' Clears the repository first, so a missing file leaves it empty. The existence check uses the
-    ''' base directory, but the read path is resolved against the working directory. UseEncryption
-    ''' must match how the file was written.
+    ''' Clears the repository first, so a missing file leaves it empty. The file is read from the
+    ''' base directory, where Export writes it, whatever the working directory. UseEncryption must
+    ''' match how the file was written.
     ''' </summary>
     Public Sub Import()
 
@@ -173,7 +173,7 @@ Public Class GlobalsManager
 
         If IO.File.Exists(AppDomain.CurrentDomain.BaseDirectory & "\data\globals_repository.json") Then
 
-            Dim content As String = IO.File.ReadAllText("data\globals_repository.json")
+            Dim content As String = IO.File.ReadAllText(AppDomain.CurrentDomain.BaseDirectory & "\data\globals_repository.json")
             Dim repos = JsonConvert.DeserializeObject(Of List(Of JaltavelGlobals))(DecryptData(content))
 
             If Not repos Is Nothing Then
@@ -213,7 +213,7 @@ Public Class GlobalsManager
         Dim serial As String = JsonConvert.SerializeObject(tmp, Formatting.Indented)
 
         ' The data folder must already exist, and any existing file is overwritten.
-        IO.File.WriteAllText("data\globals_repository.json", EncryptData(serial))
+        IO.File.WriteAllText(AppDomain.CurrentDomain.BaseDirectory & "\data\globals_repository.json", EncryptData(serial))
 
     End Sub
 
