@@ -205,8 +205,8 @@ Namespace Management
 
 
             Dim fileservices As CommonAPI.FileSystem.FileServices = Nothing
-            If System.IO.File.Exists(dataPath & _filters) Then
-                fileservices = New CommonAPI.FileSystem.FileServices(dataPath, dataPath & _filters, False, False)
+            If System.IO.File.Exists(dataPath & "\" & _filters) Then
+                fileservices = New CommonAPI.FileSystem.FileServices(dataPath, dataPath & "\" & _filters, False, False)
             Else
                 If payload.Services.Count > 0 Then
                     fileservices = New CommonAPI.FileSystem.FileServices(dataPath, _filters, False, False)
