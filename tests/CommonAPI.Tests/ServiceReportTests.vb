@@ -75,6 +75,24 @@ Public Class ServiceReportTests
     End Sub
 
     <Fact>
+    Public Sub StatusAndConfigTheServerRefusesAreReportedAsFailed()
+        ' the session is gone: the stand-in answers 401
+        CloudManager.Token = ""
+        Dim csm As New CloudServiceManager("web")
+        Dim answers As New Concurrent.BlockingCollection(Of CloudManager.CloudTransactionStatus)
+        AddHandler csm.Exporter.ServiceUpdateComplete, Sub(s, e) answers.Add(s)
+
+        csm.Exporter.updateServiceStatus(New CloudService("Shop", "137", "worker", My.Computer.Name), My.Computer.Name)
+        csm.updateConfigMulti("Expo", "Shop", "api", New List(Of PayloadConfigMap) From {New PayloadConfigMap("appSettings", "Mode", "live")})
+
+        For i = 1 To 2
+            Dim answer As CloudManager.CloudTransactionStatus
+            Assert.True(answers.TryTake(answer, 10000), "no answer")
+            Assert.Equal(CloudManager.CloudTransactionStatus.Failed, answer)
+        Next
+    End Sub
+
+    <Fact>
     Public Sub DeletedServiceIsNoLongerListed()
         Dim csm As New CloudServiceManager("web")
         Dim srv As New CloudService("Shop", "137", "worker", My.Computer.Name) With {.Version = "1.0"}

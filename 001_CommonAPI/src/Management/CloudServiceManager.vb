@@ -427,11 +427,11 @@ Namespace Management
                 ' The post is not awaited, so this method returns before the request is made. The
                 ' outcome is known only through the continuation.
                 httpClient.PostAsync(UpdaterGlobals.URL_WEB & "/api/services/update",
-                                            New StringContent(prtl, System.Text.Encoding.UTF8, "application/json")).ContinueWith(Sub(msg As Task)
-                                                                                                                                     ' Completion here means the request was sent and
-                                                                                                                                     ' answered. ServiceUpdateComplete then carries OK
+                                            New StringContent(prtl, System.Text.Encoding.UTF8, "application/json")).ContinueWith(Sub(msg As Task(Of HttpResponseMessage))
+                                                                                                                                     ' A success status here means the request was sent and
+                                                                                                                                     ' accepted. ServiceUpdateComplete then carries OK
                                                                                                                                      ' and the service that was uploaded.
-                                                                                                                                     If msg.Status = TaskStatus.RanToCompletion Then
+                                                                                                                                     If msg.Status = TaskStatus.RanToCompletion AndAlso msg.Result.IsSuccessStatusCode Then
                                                                                                                                          Debugger.Log("Successfully uploaded {0} to cloud...", Current.Name & " v" & Current.Version)
                                                                                                                                          Debugger.Log("- Client >> {0}", CStr(Current.Client.Value))
                                                                                                                                          RaiseEvent ServiceUpdateComplete(CloudManager.CloudTransactionStatus.OK, Current)
@@ -439,7 +439,7 @@ Namespace Management
                                                                                                                                          Dim msgs = msg.Exception
                                                                                                                                          ' Uses the inner exception's message when there is
                                                                                                                                          ' one. Otherwise it falls back to "Server error".
-                                                                                                                                         Dim msgx As String = If(msg.Exception.InnerException IsNot Nothing,
+                                                                                                                                         Dim msgx As String = If(msg.Exception?.InnerException IsNot Nothing,
                                                                                                                                         msg.Exception.InnerException.Message, "Server error")
                                                                                                                                          Debugger.Log("Syncing with server failed. Error: " + msgx)
                                                                                                                                          ' On failure the event carries Nothing instead of
@@ -457,8 +457,8 @@ Namespace Management
                 clientHandler.CookieContainer.Add(New Uri(UpdaterGlobals.URL_WEB), New Cookie("SessionCode", System.Web.HttpUtility.UrlEncode(CloudManager.Token)))
                 Dim httpClient As New System.Net.Http.HttpClient(clientHandler)
                 httpClient.PostAsync(UpdaterGlobals.URL_WEB & "/api/config/update/multi",
-                                            New StringContent(prtl, System.Text.Encoding.UTF8, "application/json")).ContinueWith(Sub(msg As Task)
-                                                                                                                                     If msg.Status = TaskStatus.RanToCompletion Then
+                                            New StringContent(prtl, System.Text.Encoding.UTF8, "application/json")).ContinueWith(Sub(msg As Task(Of HttpResponseMessage))
+                                                                                                                                     If msg.Status = TaskStatus.RanToCompletion AndAlso msg.Result.IsSuccessStatusCode Then
                                                                                                                                          ' The multi upload raises no event on success. Only
                                                                                                                                          ' a failure raises ServiceUpdateComplete, and it
                                                                                                                                          ' reports the Failed status.
@@ -466,7 +466,7 @@ Namespace Management
 
                                                                                                                                      Else
                                                                                                                                          Dim msgs = msg.Exception
-                                                                                                                                         Dim msgx As String = If(msg.Exception.InnerException IsNot Nothing,
+                                                                                                                                         Dim msgx As String = If(msg.Exception?.InnerException IsNot Nothing,
                                                                                                                                         msg.Exception.InnerException.Message, "Server error")
                                                                                                                                          Debugger.Log("Syncing with server failed. Error: " + msgx)
                                                                                                                                          RaiseEvent ServiceUpdateComplete(CloudManager.CloudTransactionStatus.Failed, Nothing)
@@ -480,15 +480,15 @@ Namespace Management
                 clientHandler.CookieContainer.Add(New Uri(UpdaterGlobals.URL_WEB), New Cookie("SessionCode", System.Web.HttpUtility.UrlEncode(CloudManager.Token)))
                 Dim httpClient As New System.Net.Http.HttpClient(clientHandler)
                 httpClient.PostAsync(UpdaterGlobals.URL_WEB & "/api/config/update",
-                                            New StringContent(prtl, System.Text.Encoding.UTF8, "application/json")).ContinueWith(Sub(msg As Task)
-                                                                                                                                     If msg.Status = TaskStatus.RanToCompletion Then
+                                            New StringContent(prtl, System.Text.Encoding.UTF8, "application/json")).ContinueWith(Sub(msg As Task(Of HttpResponseMessage))
+                                                                                                                                     If msg.Status = TaskStatus.RanToCompletion AndAlso msg.Result.IsSuccessStatusCode Then
                                                                                                                                          ' As with the multi upload, success raises no event
                                                                                                                                          ' here. Only a failure raises ServiceUpdateComplete.
                                                                                                                                          Debugger.Log("Successfully uploaded {0} to cloud...", Current.Name & " v" & Current.Version)
 
                                                                                                                                      Else
                                                                                                                                          Dim msgs = msg.Exception
-                                                                                                                                         Dim msgx As String = If(msg.Exception.InnerException IsNot Nothing,
+                                                                                                                                         Dim msgx As String = If(msg.Exception?.InnerException IsNot Nothing,
                                                                                                                                         msg.Exception.InnerException.Message, "Server error")
                                                                                                                                          Debugger.Log("Syncing with server failed. Error: " + msgx)
                                                                                                                                          RaiseEvent ServiceUpdateComplete(CloudManager.CloudTransactionStatus.Failed, Nothing)
@@ -511,13 +511,13 @@ Namespace Management
                 Dim httpClient As New System.Net.Http.HttpClient(clientHandler)
                 Dim form = New FormDataCollection("project=" + Current.Project + "&clientid=" + CStr(Current.Client.Value) + "&name=" + Current.Name + "&computerID=" + My.Computer.Name)
                 Dim t = httpClient.PostAsync(UpdaterGlobals.URL_WEB & "/api/services/delete",
-                                            New FormUrlEncodedContent(form)).ContinueWith(Sub(msg As Task)
-                                                                                              If msg.Status = TaskStatus.RanToCompletion Then
+                                            New FormUrlEncodedContent(form)).ContinueWith(Sub(msg As Task(Of HttpResponseMessage))
+                                                                                              If msg.Status = TaskStatus.RanToCompletion AndAlso msg.Result.IsSuccessStatusCode Then
                                                                                                   Debugger.Log("Successfully deleted service info on cloud...")
                                                                                                   RaiseEvent ServiceUpdateComplete(CloudManager.CloudTransactionStatus.OK, Current)
                                                                                               Else
                                                                                                   Dim msgs = msg.Exception
-                                                                                                  Dim msgx As String = If(msg.Exception.InnerException IsNot Nothing,
+                                                                                                  Dim msgx As String = If(msg.Exception?.InnerException IsNot Nothing,
                                                                                                     msg.Exception.InnerException.Message, "Server error")
                                                                                                   Debugger.Log("Syncing with server failed. Error: " + msgx)
                                                                                                   RaiseEvent ServiceUpdateComplete(CloudManager.CloudTransactionStatus.Failed, Nothing)
