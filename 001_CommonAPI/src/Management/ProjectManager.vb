@@ -345,7 +345,7 @@ Public Class ProjectManager
     End Sub
 
     ''' <summary>
-    ''' A failed download is dropped without raising OnError.
+    ''' A failed status is dropped here; a download that fails raises OnError through Cloud_OnError.
     ''' </summary>
     Private Sub downloadFileComplete(ByVal status As CloudManager.CloudTransactionStatus, ByVal e As CloudFile)
         If status <> CloudManager.CloudTransactionStatus.OK Then
