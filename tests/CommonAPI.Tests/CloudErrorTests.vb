@@ -3,28 +3,7 @@ Imports CommonAPI.FileSystem
 Imports CommonAPI.Management
 
 ''' <summary>What the update client tells its caller when the cloud refuses, lacks or cannot give what it asks for.</summary>
-Public Class CloudErrorTests
-    Implements IDisposable
-
-    Private ReadOnly server As New UpdateServer.Server
-
-    Public Sub New()
-        server.AddUser("updater", "s3cret")
-        server.Start()
-        UpdaterGlobals.URL_WEB = server.Url
-        CloudManager.Token = ""
-        GlobalConfiguration.AppState.saveLogTo = ""
-        AppFolder()
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        server.Stop()
-    End Sub
-
-    Private Shared Function Await(Of T)(tcs As TaskCompletionSource(Of T)) As T
-        Assert.True(tcs.Task.Wait(30000), "no answer")
-        Return tcs.Task.Result
-    End Function
+Partial Public Class CloudTests
 
     ''' <summary>Downloads a release as ProjectManager's callers do and gives its error, or "complete".</summary>
     Private Shared Function Downloaded(version As String) As String

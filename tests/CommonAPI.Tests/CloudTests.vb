@@ -3,7 +3,7 @@ Imports System.Threading.Tasks
 Imports CommonAPI.FileSystem
 Imports CommonAPI.Management
 
-Public Class CloudTests
+Partial Public Class CloudTests
     Implements IDisposable
 
     Private ReadOnly server As New UpdateServer.Server

@@ -43,12 +43,16 @@ Public Class FtpTests
         Call New PayloadParser().savePayload(pld, project)
         Directory.CreateDirectory(Path.Combine(project, "web"))
         File.WriteAllText(Path.Combine(project, "web", "index.html"), "<pos/>")
+        File.WriteAllText(Path.Combine(project, "web", "trace.log"), "noise")
+        File.WriteAllText(Path.Combine(project, "filters.json"), "[{""name"":""*.log"",""path"":"""",""action"":2}]")
 
         Call New FTPManager().PackAndUpload(FTPManager.UploadType.Project, "137", project, "upload.zip", "")
 
         Dim uploaded = Path.Combine(FtpFolder, "Expo", name, Convert.ToBase64String(Text.Encoding.UTF8.GetBytes("4.1.0")), "data.zip")
         Using zip = Ionic.Zip.ZipFile.Read(uploaded)
             Assert.Equal("<pos/>", New StreamReader(zip("data/api/index.html").OpenReader()).ReadToEnd())
+            ' the project's filters.json leaves out what it excludes
+            Assert.False(zip.ContainsEntry("data/api/trace.log"))
             Dim packed = Newtonsoft.Json.JsonConvert.DeserializeObject(Of JaltavelPayload)(New StreamReader(zip("data.json").OpenReader()).ReadToEnd())
             Assert.Equal("data\api", packed.Sites(0).Applications(0).PhysicalPath)
         End Using
@@ -76,29 +80,6 @@ Public Class FtpTests
 
         Using zip = Ionic.Zip.ZipFile.Read(Path.Combine(FtpFolder, "Expo", name, Convert.ToBase64String(Text.Encoding.UTF8.GetBytes("4.1.0")), "data.zip"))
             Assert.Equal("binary", New StreamReader(zip("data/worker/worker.exe").OpenReader()).ReadToEnd())
-        End Using
-    End Sub
-
-    <Fact>
-    Public Sub PackedProjectLeavesOutWhatTheProjectFilterExcludes()
-        Dim project = NewDir()
-        Dim name = "Pos" & Guid.NewGuid().ToString("N").Substring(0, 6)
-        Dim site As New JaltavelSite With {.Name = "PosSite"}
-        site.Applications.Add(New JaltavelWebApp With {.Name = "api", .Source = Path.Combine(project, "web")})
-        Dim pld As New JaltavelPayload With {.Name = name, .Version = "4.2.0"}
-        pld.Sites.Add(site)
-        Call New PayloadParser().savePayload(pld, project)
-        Directory.CreateDirectory(Path.Combine(project, "web"))
-        File.WriteAllText(Path.Combine(project, "web", "index.html"), "<pos/>")
-        File.WriteAllText(Path.Combine(project, "web", "trace.log"), "noise")
-        File.WriteAllText(Path.Combine(project, "filters.json"), "[{""name"":""*.log"",""path"":"""",""action"":2}]")
-
-        Call New FTPManager().PackAndUpload(FTPManager.UploadType.Project, "137", project, "upload.zip", "")
-        Recorded()
-
-        Using zip = Ionic.Zip.ZipFile.Read(Path.Combine(FtpFolder, "Expo", name, Convert.ToBase64String(Text.Encoding.UTF8.GetBytes("4.2.0")), "data.zip"))
-            Assert.True(zip.ContainsEntry("data/api/index.html"))
-            Assert.False(zip.ContainsEntry("data/api/trace.log"))
         End Using
     End Sub
 
