@@ -59,7 +59,8 @@ Public Class LoggingTests
         ' The timer flushes every five seconds.
         For wait = 1 To 12
             Threading.Thread.Sleep(1000)
-            ' Shared for writing, so that the timer can go on appending.
+            ' The first flush makes the file; shared for writing, so that the timer can go on appending.
+            If Not File.Exists(logFile) Then Continue For
             Using reader As New StreamReader(New FileStream(logFile, FileMode.Open, FileAccess.Read, FileShare.ReadWrite))
                 written = reader.ReadToEnd().Split({vbLf}, StringSplitOptions.None).Where(Function(l) l.Contains(mark)).ToArray()
             End Using
