@@ -111,11 +111,11 @@ Partial Public Class CloudTests
         SignIn(cloud, "updater", "s3cret", "7")
 
         cloud.markFileForDelete(CInt(dropped("id")))
-        Threading.Thread.Sleep(500)
+        WaitFor(Function() Listed(cloud).Count = 1)
         Assert.Equal("1.0.0", Listed(cloud).Single().Version)
 
         cloud.Logout()
-        Threading.Thread.Sleep(500)
+        WaitFor(Function() Listed(New CloudManager) Is Nothing)
         Assert.Null(Listed(New CloudManager))
     End Sub
 
@@ -140,7 +140,7 @@ Partial Public Class CloudTests
         Assert.Equal("X=Main street", New PayloadParser().replaceGlobals("X={{Shop}}"))
 
         cloud.deleteGlobals(g)
-        Threading.Thread.Sleep(500)
+        WaitFor(Function() server.Globals.Count = 0)
         Assert.Empty(server.Globals)
     End Sub
 

@@ -25,4 +25,12 @@ Module Place
         Assert.True(signedIn.Task.Wait(30000), "no answer")
         Return signedIn.Task.Result
     End Function
+
+    ''' <summary>Waits up to ten seconds for a call made without an answer event to reach the stand-in.</summary>
+    Sub WaitFor(reached As Func(Of Boolean))
+        For i = 1 To 100
+            If reached() Then Return
+            Threading.Thread.Sleep(100)
+        Next
+    End Sub
 End Module

@@ -39,7 +39,7 @@ Public Class ServiceReportTests
         Assert.Equal(8081, pld.Sites.Single().HttpPort)
         Dim back = pld.Sites.Single().Applications.Single()
         Assert.Equal({"api", "ShopPool", "C:\shop\api"}, {back.Path, back.AppPool, back.PhysicalPath})
-        Threading.Thread.Sleep(300)
+        WaitFor(Function() server.Configs.Count = 1)
         Dim cfg = server.Configs.Single()
         Assert.Equal({"137", "Mode", "live", "Web.config"}, {CStr(cfg("Client")), CStr(cfg("Key")), CStr(cfg("Value")), CStr(cfg("File"))})
     End Sub
