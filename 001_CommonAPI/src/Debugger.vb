@@ -144,7 +144,7 @@ Public Class Debugger
             End If
         Next
         PipeServer.sentData.Clear()
-        PipeServer.dataToSend.Add(New PipeServer.PipeData(If(PipeServer.dataToSend.Count = 0, 0, PipeServer.dataToSend.Max(Function(d) d.ID) + 1), e, PipeServer.Deployment.CommandsEnum.STATUS))
+        PipeServer.dataToSend.Add(New PipeServer.PipeData(PipeServer.NextID(), e, PipeServer.Deployment.CommandsEnum.STATUS))
     End Sub
 
     ''' <summary>

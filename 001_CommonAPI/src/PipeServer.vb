@@ -27,6 +27,13 @@ Class PipeServer
     Public Shared dataToSend As New List(Of PipeData)
     Public Shared sentData As New List(Of PipeData)
 
+    ''' <summary>
+    ''' The ID for the next queued item: one more than the highest ID still queued, 0 when none is.
+    ''' </summary>
+    Public Shared Function NextID() As Integer
+        Return If(dataToSend.Count = 0, 0, dataToSend.Max(Function(d) d.ID) + 1)
+    End Function
+
     Shared Sub AddDataToSend()
 
     End Sub

@@ -10,9 +10,8 @@ Namespace Debugging
             ' open at exit.
             Dim t As New Thread(Sub(state)
 
-                                    ' Queued before Main runs. The first argument is one more
-                                    ' than the highest ID still queued, as pushToPipe numbers.
-                                    PipeServer.dataToSend.Add(New PipeServer.PipeData(If(PipeServer.dataToSend.Count = 0, 0, PipeServer.dataToSend.Max(Function(d) d.ID) + 1), "SYNC", 1))
+                                    ' Queued before Main runs, numbered as pushToPipe numbers.
+                                    PipeServer.dataToSend.Add(New PipeServer.PipeData(PipeServer.NextID(), "SYNC", 1))
 
                                     PipeServer.Main()
 
