@@ -25,10 +25,7 @@ Public Class FtpTests
 
     ''' <summary>The cloud's record of the upload, which PackAndUpload sends without waiting for it.</summary>
     Private Function Recorded() As Newtonsoft.Json.Linq.JObject
-        For i = 1 To 50
-            If server.Files.Count > 0 Then Exit For
-            Threading.Thread.Sleep(100)
-        Next
+        WaitFor(Function() server.Files.Count > 0)
         Return server.Files.Single()
     End Function
 

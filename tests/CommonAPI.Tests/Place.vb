@@ -26,9 +26,9 @@ Module Place
         Return signedIn.Task.Result
     End Function
 
-    ''' <summary>Waits up to ten seconds for a call made without an answer event to reach the stand-in.</summary>
+    ''' <summary>Waits up to five seconds for a call made without an answer event to reach the stand-in.</summary>
     Sub WaitFor(reached As Func(Of Boolean))
-        For i = 1 To 100
+        For i = 1 To 50
             If reached() Then Return
             Threading.Thread.Sleep(100)
         Next

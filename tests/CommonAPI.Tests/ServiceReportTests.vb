@@ -51,10 +51,7 @@ Public Class ServiceReportTests
         csm.updateApplicationStatus("Expo", "Shop", "1.0", New JaltavelService With {.Name = "ShopService"}, New JaltavelServiceApp With {.Name = "worker"}, JaltavelServiceInstallStatus.Installed)
         csm.updateDesktopApplicationStatus("Expo", "Shop", "1.0", New JaltavelDesktopInstallation, New JaltavelApp With {.Name = "till"}, JaltavelServiceInstallStatus.Installed)
 
-        For i = 1 To 50
-            If server.Services.Count = 2 Then Exit For
-            Threading.Thread.Sleep(100)
-        Next
+        WaitFor(Function() server.Services.Count = 2)
         Assert.Equal({CInt(AppTypes.Windows), CInt(AppTypes.Windows)}, server.Services.Select(Function(s) CInt(s("Type"))))
     End Sub
 
