@@ -91,7 +91,19 @@ Public Class ControlPanelControllerTests
             NewController(Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing).ToggleOwinManager(False)
             Assert.Equal(ServiceStatus.Stopped, host.Status)
             Assert.False(host.IsServiceRunning())
+
+            ' started with Debugging on, the host runs with the status Debugging: Start SDC leaves it
+            ' running, Stop SDC stops it
+            cfg.Debugging = True
+            NewController(Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing).ToggleOwinManager(True)
+            Assert.Equal(ServiceStatus.Debugging, host.Status)
+            NewController(Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing).ToggleOwinManager(True)
+            Assert.Equal(ServiceStatus.Debugging, host.Status)
+            NewController(Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing).ToggleOwinManager(False)
+            Assert.Equal(ServiceStatus.Stopped, host.Status)
+            Assert.False(host.IsServiceRunning())
         Finally
+            cfg.Debugging = False
             If host.IsServiceRunning() Then host.Stop()
             Directory.Delete(folder, True)
         End Try
