@@ -48,6 +48,29 @@ Partial Public Class CloudTests
     End Sub
 
     <Fact>
+    Public Sub CallsToACloudThatNeverAnswersEndInAnErrorOnceTheyTimeOut()
+        ' takes connections (the listen queue) and answers none
+        Dim silent As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        silent.Start()
+        UpdaterGlobals.URL_WEB = "http://127.0.0.1:" & CType(silent.LocalEndpoint, Net.IPEndPoint).Port
+        Try
+            For Each send As Action(Of CloudManager) In {Sub(c) c.AuthorizeEx("updater", "s3cret", "7"), Sub(c) c.checkUpdates("7", "Shop"), Sub(c) c.downloadGlobals("7"), Sub(c) c.Logout(),
+                                                         Sub(c) c.syncProject(New CloudFile With {.ClientCode = "7", .Project = "Shop", .Version = "1.0.0", .FileName = "/7/Shop/1.0.0/data.zip"})}
+                Dim cloud As New CloudManager
+                cloud.Client.Timeout = TimeSpan.FromMilliseconds(300)
+                Dim failed As New TaskCompletionSource(Of String)
+                AddHandler cloud.OnError, Sub(e, source) failed.TrySetResult(source)
+
+                send(cloud)
+
+                Await(failed)
+            Next
+        Finally
+            silent.Stop()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub GlobalsTheServerRefusesAreReportedAsFailed()
         Dim g As New JaltavelGlobals With {.ClientCode = "7", .Project = "Shop"}
         ' not signed in: the stand-in answers 401

@@ -165,7 +165,7 @@ Public Class CloudManager
             Return
         End If
         Client.PostAsync(UpdaterGlobals.URL_WEB + "/api/LoginEx", New FormUrlEncodedContent(formData)).ContinueWith(Sub(g)
-                If g.IsFaulted Then
+                If g.IsCanceled Or g.IsFaulted Then
                     Debugger.Log("Error while trying to login")
                     RaiseEvent OnError("Error while trying to login", "AuthorizeEx")
                 Else
@@ -220,7 +220,7 @@ Public Class CloudManager
                     Debugger.Log(g.Result)
                 Else
                     Dim aggrEx = g.Exception
-                    Dim errMsg As String = If(g.Exception.InnerException IsNot Nothing, g.Exception.InnerException.Message, "Server error")
+                    Dim errMsg As String = If(g.Exception?.InnerException IsNot Nothing, g.Exception.InnerException.Message, "Server error")
                     Debugger.Log("Syncing with server failed. Error: " & errMsg)
                     RaiseEvent updateComplete("downloadGlobals", CloudTransactionStatus.Failed, Nothing)
                     RaiseEvent OnError("Error while trying to logout", "Logout")
@@ -305,7 +305,7 @@ Public Class CloudManager
                         End If
                     Else
                         Dim aggrEx = g.Exception
-                        Dim errMsg As String = If(g.Exception.InnerException IsNot Nothing, g.Exception.InnerException.Message, "Server error")
+                        Dim errMsg As String = If(g.Exception?.InnerException IsNot Nothing, g.Exception.InnerException.Message, "Server error")
                         Debugger.Log("Syncing with server failed. Error: " & errMsg)
                         RaiseEvent checkComplete("checkUpdates", CloudTransactionStatus.Failed, Nothing)
                         RaiseEvent OnCheckUpdateComplete(CloudTransactionStatus.Failed, Nothing)
@@ -349,7 +349,7 @@ Public Class CloudManager
                     End If
                 Else
                     Dim aggrEx = g.Exception
-                    Dim errMsg As String = If(g.Exception.InnerException IsNot Nothing, g.Exception.InnerException.Message, "Server error")
+                    Dim errMsg As String = If(g.Exception?.InnerException IsNot Nothing, g.Exception.InnerException.Message, "Server error")
                     Debugger.Log("Syncing with server failed. Error: " & errMsg)
                     RaiseEvent updateComplete("downloadGlobals", CloudTransactionStatus.Failed, Nothing)
                     RaiseEvent downloadGlobalsComplete(CloudTransactionStatus.Failed, Nothing)
@@ -460,7 +460,7 @@ Public Class CloudManager
                                     Dim htt = New HttpClient
 
                                     htt.GetByteArrayAsync(path).ContinueWith(Sub(h)
-                                            If h.IsFaulted Then
+                                            If h.IsCanceled Or h.IsFaulted Then
                                                 RaiseEvent OnError("Error while trying to download file", "syncProject")
                                                 Return
                                             End If
@@ -502,7 +502,7 @@ Public Class CloudManager
             Dim fileNameD = System.Net.WebUtility.UrlDecode(uriS.Segments.Last)
             Debugger.Log("Downloading file @" + fileNameD)
             Client.GetByteArrayAsync(uriS.ToString).ContinueWith(Sub(g)
-                    If g.IsFaulted Then
+                    If g.IsCanceled Or g.IsFaulted Then
                         RaiseEvent checkComplete("syncProject", CloudTransactionStatus.Failed, Nothing)
                         RaiseEvent OnCheckUpdateComplete(CloudTransactionStatus.Failed, Nothing)
                         RaiseEvent OnError("Failed syncing with server. Unauthorized.", "syncProject")
