@@ -28,13 +28,20 @@ Public Class OwinManager
         End Try
     End Function
 
+    ''' <summary>The status is Running or Debugging: the host was started and not stopped since.</summary>
+    Public ReadOnly Property Started As Boolean
+        Get
+            Return Status = ServiceStatus.Running OrElse Status = ServiceStatus.Debugging
+        End Get
+    End Property
+
     ''' <summary>
     ''' Stops the host when its status is Running or Debugging (Stopped after), else starts it and
     ''' waits until it answers on its port. False, with the status Error or UnInstalled, when it
     ''' does not start or the port is taken.
     ''' </summary>
     Public Function Toggle() As Boolean
-        If Status = ServiceStatus.Running OrElse Status = ServiceStatus.Debugging Then
+        If Started Then
             [Stop]()
             Status = ServiceStatus.Stopped
             Return True

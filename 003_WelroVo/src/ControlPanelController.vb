@@ -109,16 +109,16 @@ Friend Class ControlPanelController
         Dim transformConfig As Boolean = False
 
         If (state IsNot Nothing) Then
-            If state = True AndAlso (CommonAPIGlobals.OwinManager.Status = ServiceStatus.Running Or CommonAPIGlobals.OwinManager.Status = ServiceStatus.Debugging) Then
+            If state = True AndAlso CommonAPIGlobals.OwinManager.Started Then
                 Return
-            ElseIf state = False AndAlso Not (CommonAPIGlobals.OwinManager.Status = ServiceStatus.Running Or CommonAPIGlobals.OwinManager.Status = ServiceStatus.Debugging) Then
+            ElseIf state = False AndAlso Not CommonAPIGlobals.OwinManager.Started Then
                 Return
             End If
         End If
 
         ' The configuration is transformed only when the service is not running, which is the case
         ' where it is about to start.
-        If Not (CommonAPIGlobals.OwinManager.Status = ServiceStatus.Running Or CommonAPIGlobals.OwinManager.Status = ServiceStatus.Debugging) Then
+        If Not CommonAPIGlobals.OwinManager.Started Then
             BuildProjectLogic.TransformConfiguration()
             transformConfig = True
         End If

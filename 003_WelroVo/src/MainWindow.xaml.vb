@@ -185,7 +185,7 @@ Public Class MainWindow
             NotificationsController.Dispose()
 
             If Not CommonAPIGlobals.OwinManager Is Nothing Then
-                If CommonAPIGlobals.OwinManager.Status = ServiceStatus.Running Or CommonAPIGlobals.OwinManager.Status = ServiceStatus.Debugging Then
+                If CommonAPIGlobals.OwinManager.Started Then
                     CommonAPIGlobals.OwinManager.Stop()
 
                 Else
@@ -406,7 +406,7 @@ Public Class MainWindow
                 If (CommonAPIGlobals.NotificationManager.Status <> ServiceStatus.Running) Then
                     CommonAPIGlobals.NotificationManager.Toggle()
                 End If
-                If (CommonAPIGlobals.OwinManager.Status <> ServiceStatus.Running And CommonAPIGlobals.OwinManager.Status <> ServiceStatus.Debugging) Then
+                If Not CommonAPIGlobals.OwinManager.Started Then
                     CommonAPIGlobals.OwinManager.Toggle()
                 End If
                 If (CommonAPIGlobals.ServiceManager.Status <> ServiceStatus.Running) Then
