@@ -27,7 +27,7 @@ Public Class ErrorController
 
     <HttpGet>
     <Route("api/v3/status")>
-    Function GetTes2t() As StatusESDC
+    Function GetStatus() As StatusESDC
         For Each _asem As Reflection.Assembly In AppDomain.CurrentDomain.GetAssemblies()
             ' маєм такий асембілер в папочці бін
             If _asem.FullName.Contains("WelroVo") Then
