@@ -31,8 +31,6 @@ Public Class ErrorController
         For Each _asem As Reflection.Assembly In AppDomain.CurrentDomain.GetAssemblies()
             ' маєм такий асембілер в папочці бін
             If _asem.FullName.Contains("WelroVo") Then
-                Dim _result As New ErrorsModel.ModelStateDictionary
-                _result.Message = "All ok."
                 Return StatusHelper.GetStatus
             End If
         Next
