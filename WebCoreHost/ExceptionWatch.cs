@@ -58,9 +58,8 @@ using WelroVo;
                
 				var res = new HttpResponseMessage(HttpStatusCode.InternalServerError);
 				res.Content = new StringContent(JsonConvert.SerializeObject(logWrapper, Formatting.Indented), Encoding.UTF8, "application/json");
-				IHttpActionResult r = new ResponseMessageResult(res);
 
-				context.Result = r;
+				context.Result = new ResponseMessageResult(res);
 				
 				string path = "";
 
