@@ -67,11 +67,11 @@ public class ExceptionLog : ExceptionLogger
                 // receives non-null text.
                 string innerMessage = context.Exception.InnerException != null ? context.Exception.InnerException.Message : "";
                 string innerStackTrace = context.Exception.InnerException != null ? context.Exception.InnerException.StackTrace : "";
-                dbReader.InsertHttpStatusDetails( timeStamp.ToString(),
-                                             userAgent.ToString(),
+                dbReader.InsertHttpStatusDetails( timeStamp,
+                                             userAgent,
                                              context.Exception.Message.ToString(),
                                              context.Exception.StackTrace.ToString(),
-                                             context.Exception.TargetSite.Name.ToString(),
+                                             context.Exception.TargetSite.Name,
                                              innerMessage.ToString(),
                                              innerStackTrace.ToString(),
                                              context.Request.Content.Headers.ContentLength);

@@ -41,10 +41,10 @@ using WelroVo;
 				}
 				else
 				{
-					logObject.Source = context.Exception.TargetSite.Name.ToString();
+					logObject.Source = context.Exception.TargetSite.Name;
 				}
 
-				logObject.TargetSite = context.Exception.TargetSite.Name.ToString();
+				logObject.TargetSite = context.Exception.TargetSite.Name;
 				// Request details are echoed back to the caller together with the exception
 				// message.
 				logObject.requestURI = context.Request.RequestUri.AbsoluteUri;
