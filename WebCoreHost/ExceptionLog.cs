@@ -37,10 +37,10 @@ public class ExceptionLog : ExceptionLogger
             // The optional database component is found by assembly name and called through
             // dynamic. This keeps the host free of a compile-time reference, so logging still
             // works when that assembly is not loaded.
-            var call = AppDomain.CurrentDomain.GetAssemblies().FirstOrDefault(a => a.GetName().Name == "WelroVo");
-            if (call != null && call.GetType("JALTAVEL.DatabaseReader") != null)
+            var welroVoAssembly = AppDomain.CurrentDomain.GetAssemblies().FirstOrDefault(a => a.GetName().Name == "WelroVo");
+            if (welroVoAssembly != null && welroVoAssembly.GetType("JALTAVEL.DatabaseReader") != null)
             {
-                dynamic dbReader = call.CreateInstance("JALTAVEL.DatabaseReader");
+                dynamic dbReader = welroVoAssembly.CreateInstance("JALTAVEL.DatabaseReader");
                 string uid = ConfigurationManager.AppSettings["UID"];
                 // GetValues throws when the request has no "timeStamp" header. The catch below
                 // then ends logging, so neither database insert runs, but the file entry has
