@@ -17,15 +17,15 @@ namespace WelroVo
     public static class IHeaderDictionaryExtensions
     {
         /// <summary>
-        /// Duplicate keys cannot occur because the header keys are unique, and e.Get joins
+        /// Duplicate keys cannot occur because the header keys are unique, and headers.Get joins
         /// multi-value headers into one string.
         /// </summary>
-        public static Dictionary<string, string> ToDictionary(this IHeaderDictionary e)
+        public static Dictionary<string, string> ToDictionary(this IHeaderDictionary headers)
         {
             Dictionary<string, string> dict = new Dictionary<string, string>();
-            foreach (var key in e.Keys)
+            foreach (var key in headers.Keys)
             {
-                dict.Add(key, e.Get(key));
+                dict.Add(key, headers.Get(key));
             }
             return dict;
         }
