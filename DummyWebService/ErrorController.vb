@@ -27,12 +27,10 @@ Public Class ErrorController
 
     <HttpGet>
     <Route("api/v3/status")>
-    Function GetTes2t() As StatusESDC
+    Function GetStatus() As StatusESDC
         For Each _asem As Reflection.Assembly In AppDomain.CurrentDomain.GetAssemblies()
             ' маєм такий асембілер в папочці бін
             If _asem.FullName.Contains("WelroVo") Then
-                Dim _result As New ErrorsModel.ModelStateDictionary
-                _result.Message = "All ok."
                 Return StatusHelper.GetStatus
             End If
         Next

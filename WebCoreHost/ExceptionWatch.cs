@@ -41,10 +41,10 @@ using WelroVo;
 				}
 				else
 				{
-					logObject.Source = context.Exception.TargetSite.Name.ToString();
+					logObject.Source = context.Exception.TargetSite.Name;
 				}
 
-				logObject.TargetSite = context.Exception.TargetSite.Name.ToString();
+				logObject.TargetSite = context.Exception.TargetSite.Name;
 				// Request details are echoed back to the caller together with the exception
 				// message.
 				logObject.requestURI = context.Request.RequestUri.AbsoluteUri;
@@ -58,9 +58,8 @@ using WelroVo;
                
 				var res = new HttpResponseMessage(HttpStatusCode.InternalServerError);
 				res.Content = new StringContent(JsonConvert.SerializeObject(logWrapper, Formatting.Indented), Encoding.UTF8, "application/json");
-				IHttpActionResult r = new ResponseMessageResult(res);
 
-				context.Result = r;
+				context.Result = new ResponseMessageResult(res);
 				
 				string path = "";
 
