@@ -342,7 +342,7 @@ Public Module FlowHelper
 
         If showInvoies Then
             AddInlineWithBoldTextAndLineBreak(f, "Promet po računima")
-            AddInlineWithLineBreak(f, FormatLine("", CInt(cv) + 0, "="c))
+            AddInlineWithLineBreak(f, FormatLine("", cv, "="c))
         End If
         Dim articles As New Dictionary(Of String, Double)
         Dim articlesQty As New Dictionary(Of String, Double)
@@ -434,7 +434,7 @@ Public Module FlowHelper
             End If
         Next
         If showInvoies Then
-            AddInlineWithLineBreak(f, FlowHelper.FormatLine("", CInt(cv), "="c))
+            AddInlineWithLineBreak(f, FlowHelper.FormatLine("", cv, "="c))
             ' The widths cv - 12 and 12 add up to a full cv-column line.
             AddInlineWithLineBreak(f, FlowHelper.FormatLine("Total:", cv - 12, " "c) + FlowHelper.FormatLineReverse(total.ToString("N2"), 12, " "c))
             f.Inlines.Add(New LineBreak())
@@ -446,7 +446,7 @@ Public Module FlowHelper
             })
 
             f.Inlines.Add(New LineBreak())
-            f.Inlines.Add(New Run(FormatLine("", CInt(cv), "="c)))
+            f.Inlines.Add(New Run(FormatLine("", cv, "="c)))
             f.Inlines.Add(New LineBreak())
 
 
@@ -454,7 +454,7 @@ Public Module FlowHelper
                 ' Values of cv below 60 use two lines per article, the name on one and the
                 ' quantity and amount on the next. For example, cv = 40 gives 20 < 40.
                 If (cv - 20) < 40 Then
-                    AddInlineWithLineBreak(f, FlowHelper.FormatLine(k.Key, CInt(cv), " "))
+                    AddInlineWithLineBreak(f, FlowHelper.FormatLine(k.Key, cv, " "))
                     AddInlineWithLineBreak(f, FlowHelper.FormatLineReverse("X " & articlesQty(k.Key), 10, " "c) + FlowHelper.FormatLineReverse(k.Value.ToString("N2"), cv - 10, " "c))
                 Else
                     ' The widths 20 + 8 + 12 make up cv columns. PadRight never truncates, so a
@@ -464,7 +464,7 @@ Public Module FlowHelper
                 End If
             Next
 
-            AddInlineWithLineBreak(f, FlowHelper.FormatLine("", CInt(cv), "="c))
+            AddInlineWithLineBreak(f, FlowHelper.FormatLine("", cv, "="c))
 
             If FontName = "Unifont" Then
                 ' For Unifont the amount is padded to 19 rather than 20, so this line is one
@@ -964,7 +964,7 @@ Public Module FlowHelper
         Dim ns As New Documents.Section
         ns.Background = Media.Brushes.White
         ns.Padding = New Windows.Thickness(mx, 15, 0, 0)
-        SetFontSettings(ns, FontName, CInt(cv))
+        SetFontSettings(ns, FontName, cv)
 
 
         Dim contentHeaderP As Paragraph = New Paragraph()
@@ -985,7 +985,7 @@ Public Module FlowHelper
             .FontSize = 21
         })
         contentHeaderP.Inlines.Add(New LineBreak())
-        contentHeaderP.Inlines.Add(New Run(FormatLine("", CInt(cv), "="c)))
+        contentHeaderP.Inlines.Add(New Run(FormatLine("", cv, "="c)))
         contentHeaderP.Inlines.Add(New LineBreak())
         ' The date range "dd.MM.yyyy-dd.MM.yyyy." is 22 characters long, so padding the label to
         ' cv - 22 right-aligns the range within cv columns.
@@ -993,10 +993,10 @@ Public Module FlowHelper
         ' The label is padded to cv minus the UID length, which ends the UID at column cv. A UID
         ' longer than cv makes the length negative, and PadRight then throws.
         AddInlineWithLineBreak(contentHeaderP, FormatLine("BE: ", cv - WelroVo.Core.AppConfiguration.GetInstance.UID.Length, " "c) & WelroVo.Core.AppConfiguration.GetInstance.UID)
-        AddInlineWithLineBreak(contentHeaderP, FormatLine("", CInt(cv), "-"c))
+        AddInlineWithLineBreak(contentHeaderP, FormatLine("", cv, "-"c))
 
         AddInlineWithBoldTextAndLineBreak(contentHeaderP, "Porez")
-        AddInlineWithLineBreak(contentHeaderP, FormatLine("", CInt(cv), "="c))
+        AddInlineWithLineBreak(contentHeaderP, FormatLine("", cv, "="c))
         ns.Blocks.Add(ct)
         ns.Blocks.Add(contentHeaderP)
         ' The section is added before the rows are filled in. Runs added to contentHeaderP
@@ -1014,12 +1014,12 @@ Public Module FlowHelper
         Next
 
 
-        AddInlineWithLineBreak(contentHeaderP, FormatLine("", CInt(cv), "="c))
+        AddInlineWithLineBreak(contentHeaderP, FormatLine("", cv, "="c))
 
         AddInlineWithLineBreak(contentHeaderP, FormatLine("Total:", cv - 12, " "c) + FormatLineReverse(articleTotal.ToString("N2"), 12, " "c))
-        AddInlineWithLineBreak(contentHeaderP, FormatLine("", CInt(cv), "-"c))
+        AddInlineWithLineBreak(contentHeaderP, FormatLine("", cv, "-"c))
         AddInlineWithBoldTextAndLineBreak(contentHeaderP, "Način plaćanja:")
-        AddInlineWithLineBreak(contentHeaderP, FormatLine("", CInt(cv), "="c))
+        AddInlineWithLineBreak(contentHeaderP, FormatLine("", cv, "="c))
 
 
         Dim invoiceTotal As Double = 0
@@ -1081,15 +1081,15 @@ Public Module FlowHelper
         ' The difference is invoiceTotal - paymentsTotal. Payments whose invoiceType is not 0 or 4
         ' are already left out of paymentsTotal, so they count toward this difference.
         AddInlineWithLineBreak(contentHeaderP, FormatLine("Razlika", cv - 12, " "c) + FormatLineReverse((-(paymentsTotal - invoiceTotal)).ToString("N2"), 12, " "c))
-        AddInlineWithLineBreak(contentHeaderP, FormatLine("", CInt(cv), "="c))
+        AddInlineWithLineBreak(contentHeaderP, FormatLine("", cv, "="c))
         ' Like the A4 report, this total reduces to invoiceTotal, and the "Razlika" line above
         ' closes the gap between payments and invoices.
         AddInlineWithLineBreak(contentHeaderP, FormatLine("Total:", cv - 12, " "c) + FormatLineReverse(((paymentsTotal) - (paymentsTotal - invoiceTotal)).ToString("N2"), 12, " "c))
 
 
-        AddInlineWithLineBreak(contentHeaderP, FormatLine("", CInt(cv), "-"c))
+        AddInlineWithLineBreak(contentHeaderP, FormatLine("", cv, "-"c))
         AddInlineWithBoldTextAndLineBreak(contentHeaderP, "Tip transakcije:")
-        AddInlineWithLineBreak(contentHeaderP, FormatLine("", CInt(cv), "="c))
+        AddInlineWithLineBreak(contentHeaderP, FormatLine("", cv, "="c))
         Dim txnTotal As Double = 0
         ' Every entry is printed and summed here, whatever its invoiceType. Refund amounts are
         ' printed unsigned but subtracted from txnTotal.
@@ -1115,7 +1115,7 @@ Public Module FlowHelper
 
 
         Next
-        AddInlineWithLineBreak(contentHeaderP, FormatLine("", CInt(cv), "="c))
+        AddInlineWithLineBreak(contentHeaderP, FormatLine("", cv, "="c))
         AddInlineWithLineBreak(contentHeaderP, FormatLine("Total:", cv - 12, " "c) + FormatLineReverse(txnTotal.ToString("N2"), 12, " "c))
         Return fl
 
