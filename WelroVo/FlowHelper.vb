@@ -331,8 +331,6 @@ Public Module FlowHelper
                                 Optional ByVal showArticles As Boolean = False,
                                 Optional ByVal showInvoies As Boolean = False)
 
-        Dim data As Object = e
-
         ' The conversion to pixels and back returns PageWidth again, give or take floating-point
         ' rounding. Ten millimetres are taken off as the margin.
         Dim cv As Integer = GetColumnsFromMillimeters(GetMillimetersFromPixels(GetPixelsFromMillimeters(PageWidth)), 10)
