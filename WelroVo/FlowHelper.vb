@@ -329,7 +329,7 @@ Public Module FlowHelper
                                 uid As String,
                                 Optional filter As String = "",
                                 Optional ByVal showArticles As Boolean = False,
-                                Optional ByVal showInvoies As Boolean = False)
+                                Optional ByVal showInvoices As Boolean = False)
 
         ' The conversion to pixels and back returns PageWidth again, give or take floating-point
         ' rounding. Ten millimetres are taken off as the margin.
@@ -338,7 +338,7 @@ Public Module FlowHelper
         Dim f As New Paragraph
         f.TextAlignment = TextAlignment.Left
 
-        If showInvoies Then
+        If showInvoices Then
             AddInlineWithBoldTextAndLineBreak(f, "Promet po računima")
             AddInlineWithLineBreak(f, FormatLine("", cv, "="c))
         End If
@@ -383,7 +383,7 @@ Public Module FlowHelper
 
                     End If
                 Next
-                If sellInv And showInvoies Then
+                If sellInv And showInvoices Then
                     If cv > 35 Then
                         AddInlineWithLineBreak(f, FlowHelper.FormatLine(t.fileName, cv - 12, " "c) + FlowHelper.FormatLineReverse(CDbl(t.amount).ToString("N2"), 12, " "c))
                         AddInlineWithLineBreak(f, FlowHelper.FormatLine(" " & DateTime.Parse(t.dateAndTime.ToString).ToString("dd.MM.yyyy HH:mm:ss"), cv - 10, " "c) + FlowHelper.FormatLineReverse(If(t.status = "4", "Poslato", "U obradi"), 10, " "c))
@@ -412,7 +412,7 @@ Public Module FlowHelper
                             refinv = True
                         End If
                     Next
-                    If refinv And showInvoies Then
+                    If refinv And showInvoices Then
                         If cv > 32 Then
                             AddInlineWithLineBreak(f, FlowHelper.FormatLine(t.fileName, cv - 12, " "c) + FlowHelper.FormatLineReverse(CDbl(t.amount).ToString("N2"), 12, " "c))
                             AddInlineWithLineBreak(f, FlowHelper.FormatLine(" " & DateTime.Parse(t.dateAndTime.ToString).ToString("dd.MM.yyyy HH:mm:ss"), cv - 10, " "c) + FlowHelper.FormatLineReverse(If(t.status = "4", "Poslato", "Nije poslato"), 10, " "c))
@@ -431,7 +431,7 @@ Public Module FlowHelper
                 End If
             End If
         Next
-        If showInvoies Then
+        If showInvoices Then
             AddInlineWithLineBreak(f, FlowHelper.FormatLine("", cv, "="c))
             ' The widths cv - 12 and 12 add up to a full cv-column line.
             AddInlineWithLineBreak(f, FlowHelper.FormatLine("Total:", cv - 12, " "c) + FlowHelper.FormatLineReverse(total.ToString("N2"), 12, " "c))
