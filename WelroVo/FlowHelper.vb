@@ -49,21 +49,21 @@ Public Module FlowHelper
         ' step.
         Dim totalHeight As Integer = 0
 
-        Dim tmpFlowDocument As New FlowDocumentReader
+        Dim reader As New FlowDocumentReader
         ' The document is cloned through XAML before it is hosted and paginated. Otherwise the
         ' caller's document would be attached to this reader and paginator.
         Dim nFlow As FlowDocument = XamlReader.Parse(XamlWriter.Save(flow))
 
-        tmpFlowDocument.Document = nFlow
-        Dim tmpDocument As DocumentPaginator = CType(nFlow, IDocumentPaginatorSource).DocumentPaginator
+        reader.Document = nFlow
+        Dim paginator As DocumentPaginator = CType(nFlow, IDocumentPaginatorSource).DocumentPaginator
         ' The width is kept and the height is infinite, so all the content lays out on one page
         ' and page 0 holds the whole height.
-        Dim mySize As Size = New Size(tmpDocument.PageSize.Width, Double.PositiveInfinity)
-        tmpDocument.PageSize = mySize
-        tmpDocument.ComputePageCount()
+        Dim mySize As Size = New Size(paginator.PageSize.Width, Double.PositiveInfinity)
+        paginator.PageSize = mySize
+        paginator.ComputePageCount()
 
-        Dim totalc As Double
-        totalc = tmpDocument.GetPage(0).Size.Height
+        Dim pageHeight As Double
+        pageHeight = paginator.GetPage(0).Size.Height
 
         For Each outerBlock As Block In nFlow.Blocks
 
@@ -75,7 +75,7 @@ Public Module FlowHelper
             End If
 
             If Double.IsInfinity(blockRect.Y) Then
-                blockRect = New Rect(0, 0, totalc, totalc)
+                blockRect = New Rect(0, 0, pageHeight, pageHeight)
             End If
 
             If blockRect <> Nothing Then
