@@ -574,16 +574,16 @@ Public Module FlowHelper
         ' The company block and logo are added only when company.json exists. Without it, the
         ' report starts at the title.
         If System.IO.File.Exists(WelroVo.Core.AppConfiguration.GetInstance.WebServicePath & "\Invoices\company.json") Then
-            Dim x As New System.Windows.Documents.Table
+            Dim companyTable As New System.Windows.Documents.Table
 
-            x.Columns.Add(New System.Windows.Documents.TableColumn)
-            x.Columns.Add(New System.Windows.Documents.TableColumn)
+            companyTable.Columns.Add(New System.Windows.Documents.TableColumn)
+            companyTable.Columns.Add(New System.Windows.Documents.TableColumn)
 
-            Dim qs As New System.Windows.Documents.TableRowGroup
-            x.RowGroups.Add(qs)
+            Dim companyRows As New System.Windows.Documents.TableRowGroup
+            companyTable.RowGroups.Add(companyRows)
 
 
-            Dim hhr As New System.Windows.Documents.TableRow
+            Dim companyRow As New System.Windows.Documents.TableRow
 
             cmp = Newtonsoft.Json.JsonConvert.DeserializeObject(Of Dynamic.ExpandoObject)(System.IO.File.ReadAllText(WelroVo.Core.AppConfiguration.GetInstance.WebServicePath & "\Invoices\company.json"))
             If Not cmp Is Nothing Then
@@ -609,35 +609,35 @@ Public Module FlowHelper
                 })
                 prj.Inlines.Add(New LineBreak())
 
-                hhr.Cells.Add(New TableCell(prj))
+                companyRow.Cells.Add(New TableCell(prj))
             End If
 
 
-            Dim rrcbc As New BlockUIContainer
-            rrcbc.Margin = New Windows.Thickness(10)
-            Dim lurl As String = AppDomain.CurrentDomain.BaseDirectory & "\src\printing\logo.jpg"
+            Dim logoContainer As New BlockUIContainer
+            logoContainer.Margin = New Windows.Thickness(10)
+            Dim logoPath As String = AppDomain.CurrentDomain.BaseDirectory & "\src\printing\logo.jpg"
 
             If Not pp Is Nothing Then
                 If Not pp.CurrentReport Is Nothing Then
                     If Not pp.CurrentReport.PrintSettings Is Nothing Then
                         ' The report's PrintSettings.Logo is looked up in the same src\printing
                         ' folder as the default logo.
-                        lurl = AppDomain.CurrentDomain.BaseDirectory & "\src\printing\" & pp.CurrentReport.PrintSettings.Logo
+                        logoPath = AppDomain.CurrentDomain.BaseDirectory & "\src\printing\" & pp.CurrentReport.PrintSettings.Logo
                     End If
                 End If
             End If
-            If System.IO.File.Exists(lurl) Then
-                rrcbc.Child = New Controls.Image() With {.Source = New BitmapImage(New Uri(lurl)), .HorizontalAlignment = HorizontalAlignment.Right, .Width = 180}
+            If System.IO.File.Exists(logoPath) Then
+                logoContainer.Child = New Controls.Image() With {.Source = New BitmapImage(New Uri(logoPath)), .HorizontalAlignment = HorizontalAlignment.Right, .Width = 180}
 
             Else
                 ' When no local logo file exists, a remote default image is loaded.
-                rrcbc.Child = New Controls.Image() With {.Source = New BitmapImage(New Uri("https://assets.vendor.example/updater/content/images/logo.png")), .HorizontalAlignment = HorizontalAlignment.Right, .Width = 100}
+                logoContainer.Child = New Controls.Image() With {.Source = New BitmapImage(New Uri("https://assets.vendor.example/updater/content/images/logo.png")), .HorizontalAlignment = HorizontalAlignment.Right, .Width = 100}
 
             End If
 
-            hhr.Cells.Add(New TableCell(rrcbc))
-            qs.Rows.Add(hhr)
-            ns.Blocks.Add(x)
+            companyRow.Cells.Add(New TableCell(logoContainer))
+            companyRows.Rows.Add(companyRow)
+            ns.Blocks.Add(companyTable)
         End If
 
         ' This requires an active session context with a CurrentReport, or it throws
