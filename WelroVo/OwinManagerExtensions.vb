@@ -32,8 +32,7 @@ Public Module OwinManagerExtensions
             Dim serviceResponse As String
             serviceResponse = hc.GetStringAsync("/api/v3/status").Result
             If Not serviceResponse Is Nothing Then
-                Dim status = JsonConvert.DeserializeObject(Of ExpandoObject)(serviceResponse)
-                Return status
+                Return JsonConvert.DeserializeObject(Of ExpandoObject)(serviceResponse)
             End If
         Catch ex As Exception
 
@@ -55,8 +54,7 @@ Public Module OwinManagerExtensions
             Dim serviceResponse As String
             serviceResponse = hc.GetStringAsync(url).Result
             If Not serviceResponse Is Nothing Then
-                Dim status = JsonConvert.DeserializeObject(Of ExpandoObject)(serviceResponse)
-                Return status
+                Return JsonConvert.DeserializeObject(Of ExpandoObject)(serviceResponse)
             End If
         Catch ex As Exception
 
@@ -75,8 +73,7 @@ Public Module OwinManagerExtensions
             Dim serviceResponse As String
             serviceResponse = hc.GetStringAsync("/api/v3/debug").Result
             If Not serviceResponse Is Nothing Then
-                Dim status = JsonConvert.DeserializeObject(Of ExpandoObject)(serviceResponse)
-                Return status
+                Return JsonConvert.DeserializeObject(Of ExpandoObject)(serviceResponse)
             End If
         Catch ex As Exception
 
@@ -115,8 +112,7 @@ Public Module OwinManagerExtensions
             Dim serviceResponse As String
             serviceResponse = hc.GetStringAsync("/api/v3/total").Result
             If Not serviceResponse Is Nothing Then
-                Dim status As ExpandoObject = JsonConvert.DeserializeObject(Of ExpandoObject)(serviceResponse)
-                Return status
+                Return JsonConvert.DeserializeObject(Of ExpandoObject)(serviceResponse)
             End If
         Catch ex As Exception
 
@@ -134,8 +130,7 @@ Public Module OwinManagerExtensions
                 serviceResponse = hc.GetStringAsync("/api/v3/db/stats?uid=" & AppConfiguration.GetInstance().UID).Result
 
                 If Not serviceResponse Is Nothing Then
-                    Dim status As ExpandoObject = JsonConvert.DeserializeObject(Of ExpandoObject)(serviceResponse)
-                    Return status
+                    Return JsonConvert.DeserializeObject(Of ExpandoObject)(serviceResponse)
                 End If
             End Using
 
@@ -156,8 +151,7 @@ Public Module OwinManagerExtensions
                 serviceResponse = hc.GetStringAsync("/api/v3/db/stats/all?UID=" & AppConfiguration.GetInstance().UID & "&fromDate=" & dateFrom.ToString("o") & "&toDate=" & dateTo.ToString("o")).Result
 
                 If Not serviceResponse Is Nothing Then
-                    Dim status As ExpandoObject = JsonConvert.DeserializeObject(Of ExpandoObject)(serviceResponse)
-                    Return status
+                    Return JsonConvert.DeserializeObject(Of ExpandoObject)(serviceResponse)
                 End If
             End Using
 
@@ -220,8 +214,7 @@ Public Module OwinManagerExtensions
             Dim serviceResponse As String
             serviceResponse = hc.GetStringAsync("/api/v3/invoices/" & requestId).Result
             If Not serviceResponse Is Nothing Then
-                Dim status = JsonConvert.DeserializeObject(Of ExpandoObject)(serviceResponse)
-                Return status
+                Return JsonConvert.DeserializeObject(Of ExpandoObject)(serviceResponse)
             End If
         Catch ex As Exception
 
@@ -590,8 +583,7 @@ Public Module OwinManagerExtensions
                 Dim res As HttpResponseMessage = hc.GetAsync(url).Result
                 serviceResponse = res.Content.ReadAsStringAsync.Result
                 If Not String.IsNullOrEmpty(serviceResponse) And res.StatusCode = HttpStatusCode.OK Then
-                    Dim cpCommands = JsonConvert.DeserializeObject(Of List(Of ExpandoObject))(serviceResponse)
-                    Return cpCommands
+                    Return JsonConvert.DeserializeObject(Of List(Of ExpandoObject))(serviceResponse)
                 Else
                     If Not res.StatusCode = HttpStatusCode.OK Then
                         CloudServiceFailCount += 1
@@ -627,8 +619,7 @@ Public Module OwinManagerExtensions
                 Dim serviceResponse As String
                 serviceResponse = GetStringAndLogStatusCode(hc.PostAsync(url, Nothing).Result)
                 If Not String.IsNullOrEmpty(serviceResponse) Then
-                    Dim cmd = JsonConvert.DeserializeObject(Of List(Of ExpandoObject))(serviceResponse)
-                    Return cmd
+                    Return JsonConvert.DeserializeObject(Of List(Of ExpandoObject))(serviceResponse)
                 Else
 
                     Return New List(Of ExpandoObject)
@@ -661,8 +652,7 @@ Public Module OwinManagerExtensions
                 Dim serviceResponse As String
                 serviceResponse = GetStringAndLogStatusCode(hc.GetAsync(url).Result)
                 If Not String.IsNullOrEmpty(serviceResponse) Then
-                    Dim cpCommands = JsonConvert.DeserializeObject(Of List(Of ExpandoObject))(serviceResponse)
-                    Return cpCommands
+                    Return JsonConvert.DeserializeObject(Of List(Of ExpandoObject))(serviceResponse)
                 Else
                     Return New List(Of ExpandoObject)
                 End If
@@ -763,8 +753,7 @@ Public Module OwinManagerExtensions
                 Dim serviceResponse As String
                 serviceResponse = GetStringAndLogStatusCode(hc.PostAsync(url, New StringContent(JsonConvert.SerializeObject((New ExpandoObject() {cmd}).ToList(), Formatting.Indented), Encoding.UTF8, "application/json")).Result)
                 If Not String.IsNullOrEmpty(serviceResponse) Then
-                    Dim cps = JsonConvert.DeserializeObject(Of List(Of ExpandoObject))(serviceResponse)
-                    Return cps
+                    Return JsonConvert.DeserializeObject(Of List(Of ExpandoObject))(serviceResponse)
                 Else
 
                     Return New List(Of ExpandoObject)
