@@ -710,11 +710,9 @@ Public Module OwinManagerExtensions
         Try
             Debug.WriteLine(ext.GetType().ToString())
             If ext.GetType() = GetType(HttpRequestException) Then
-                Dim ex = DirectCast(ext, HttpRequestException)
                 CloudServiceFailCount += 1
             ElseIf ext.GetType() = GetType(AggregateException) Then
                 Dim ae = DirectCast(ext, AggregateException)
-                Dim source = ae.Source
                 Dim t = ae.Flatten()
                 Debug.WriteLine(t.Message)
                 If Not ae.InnerException Is Nothing Then
