@@ -11,10 +11,10 @@ Public Class ReportTypeToBoolConverter
 		' Parameter 1 pairs with Periodic (0) and parameter 2 with Daily (1); ConvertBack uses the
 		' same pairing.
 		If value.GetType = GetType(ReportsConfiguration.Report.ReportTypes) Then
-			If CInt(value) = 0 And parameter = 1 Then
+			If CInt(value) = ReportsConfiguration.Report.ReportTypes.Periodic And parameter = 1 Then
 				Return True
 			End If
-			If CInt(value) = 1 And parameter = 2 Then
+			If CInt(value) = ReportsConfiguration.Report.ReportTypes.Daily And parameter = 2 Then
 				Return True
 			End If
 
