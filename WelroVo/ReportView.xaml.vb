@@ -310,7 +310,7 @@ Public Class ReportView
         WelroVo.Core.Debug.WriteLine("Report successfully saved")
     End Sub
 
-    Private Sub btnEnableServices_Copy2_Click(sender As Object, e As RoutedEventArgs) Handles btnEnableServices_Copy2.Click
+    Private Sub btnShow_Click(sender As Object, e As RoutedEventArgs) Handles btnShow.Click
         ' Any failure while saving or starting the fetch is swallowed, and the preview stays as it
         ' was.
         Try
@@ -497,17 +497,17 @@ Public Class ReportView
         End Sub)
     End Sub
 
-    Private Sub btnEnableServices_Copy5_Click(sender As Object, e As RoutedEventArgs) Handles btnEnableServices_Copy5.Click
+    Private Sub btnBack_Click(sender As Object, e As RoutedEventArgs) Handles btnBack.Click
         Me.Host.GoBack()
     End Sub
 
-    Private Sub btnEnableServices_Copy3_Click(sender As Object, e As RoutedEventArgs) Handles btnEnableServices_Copy3.Click
+    Private Sub btnPrint_Click(sender As Object, e As RoutedEventArgs) Handles btnPrint.Click
 
         ' VB converts the width text to a number before subtracting, so 80 gives 75.
         FlowHelper.PrintDocument(OptionsPrinterName.Text, Flow.Document, TextWidth.Text - 5)
     End Sub
 
-    Private Sub btnEnableServices_Copy4_Click(sender As Object, e As RoutedEventArgs) Handles btnEnableServices_Copy4.Click
+    Private Sub btnCalculateHeight_Click(sender As Object, e As RoutedEventArgs) Handles btnCalculateHeight.Click
         Flow.Document.PageHeight = FlowHelper.CalculateFlowHeight(Flow.Document)
     End Sub
 
