@@ -135,17 +135,17 @@ Public Class ReportView
     End Sub
 
     Sub FillTaxGroups()
-        Dim tx As Object = CommonAPIGlobals.OwinManager.GetStatus
+        Dim status As Object = CommonAPIGlobals.OwinManager.GetStatus
         Dim lista = New List(Of ComboCheckboxItem)
         ' Without a status the tax group list is left unfilled.
-        If Not (tx Is Nothing) Then
-            If tx.currentTaxRates IsNot Nothing Then
-                For Each c In tx.currentTaxRates.taxCategories
+        If Not (status Is Nothing) Then
+            If status.currentTaxRates IsNot Nothing Then
+                For Each c In status.currentTaxRates.taxCategories
                     Dim cl As New ComboCheckboxItem
                     cl.Header = c.name
                     ' The value is the category's position in the status list, not an id, and it
                     ' is stored as the report's TaxGroup.
-                    cl.Value = tx.currentTaxRates.taxCategories.IndexOf(c)
+                    cl.Value = status.currentTaxRates.taxCategories.IndexOf(c)
                     lista.Add(cl)
                     For Each x In c.taxRates
                         ' Each rate label is registered under its category name so that
@@ -195,9 +195,9 @@ Public Class ReportView
 
     Function GetDateTimeFrom() As DateTime
         Dim val = DatePicker1.DateValue
-        Dim xx = DatePicker1.DataContext
-        If Not xx Is Nothing Then
-            Return xx.dt
+        Dim picked = DatePicker1.DataContext
+        If Not picked Is Nothing Then
+            Return picked.dt
         Else
             Return Now
         End If
@@ -206,12 +206,12 @@ Public Class ReportView
 
     Function GetDateTimeTo() As DateTime
         Dim val = DatePicker2.DateValue
-        Dim xx = DatePicker2.DataContext
-        If Not xx Is Nothing Then
-            Dim dv As DateTime = xx.dt
+        Dim picked = DatePicker2.DataContext
+        If Not picked Is Nothing Then
+            Dim dv As DateTime = picked.dt
             ' Seconds are set to 59 so the end minute is inclusive, for example 23:59 becomes
             ' 23:59:59.
-            Return New DateTime(dv.Year, dv.Month, dv.Day, xx.hour, xx.minute, 59)
+            Return New DateTime(dv.Year, dv.Month, dv.Day, picked.hour, picked.minute, 59)
         Else
             Return Now
         End If
@@ -487,11 +487,11 @@ Public Class ReportView
         ' WPF objects belong to the thread that created them, so the document built in the worker
         ' is written to XAML here. It is parsed back on the UI thread as a fresh copy, and the
         ' PageWidth read from the source is set again on that copy.
-        Dim z = Markup.XamlWriter.Save(fl)
+        Dim xaml = Markup.XamlWriter.Save(fl)
         Dim pageWidth As Double = fl.PageWidth
         Dispatcher.Invoke(
         Sub()
-            Flow.Document = Windows.Markup.XamlReader.Parse(z)
+            Flow.Document = Windows.Markup.XamlReader.Parse(xaml)
             Flow.Document.PageWidth = pageWidth
             GlobalGUI._MainWindow.Animate(0, 100, 100)
         End Sub)
