@@ -194,7 +194,6 @@ Public Class ReportView
     End Function
 
     Function GetDateTimeFrom() As DateTime
-        Dim val = DatePicker1.DateValue
         Dim picked = DatePicker1.DataContext
         If Not picked Is Nothing Then
             Return picked.dt
@@ -205,7 +204,6 @@ Public Class ReportView
     End Function
 
     Function GetDateTimeTo() As DateTime
-        Dim val = DatePicker2.DateValue
         Dim picked = DatePicker2.DataContext
         If Not picked Is Nothing Then
             Dim dv As DateTime = picked.dt
@@ -318,8 +316,6 @@ Public Class ReportView
             ' SaveReport has just rebuilt and reselected the list, so this sets the freshly saved
             ' report as the context GenerateFlow reads.
             PrintingSessionManager.SetSessionContext(reportName.SelectedItem)
-
-            Dim flowDoc As FlowDocument = Nothing
 
             ' The control values are read here on the UI thread, because the delegate below cannot
             ' touch WPF controls.
