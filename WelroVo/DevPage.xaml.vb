@@ -197,15 +197,15 @@ Public Class DevPage
 
     End Sub
     Public Shared Function Translit(ByVal str As String) As String
-        Dim rus As String() = {"A", "B", "V", "G", "D", "Đ", "E", "Ž", "Z", "I", "J", "K", "L", "Lј", "M", "N", "Nj", "O", "P", "R", "S", "T", "C", "Ć", "Č", "U", "F", "H", "C", "Č", "Dž", "Š"}
-        Dim eng As String() = {"a", "b", "v", "g", "d", "đ", "e", "ž", "z", "i", "j", "k", "l", "lј", "m", "n", "nj", "o", "p", "r", "s", "t", "c", "ć", "č", "u", "f", "h", "c", "č", "dž", "š"}
+        Dim latinUpper As String() = {"A", "B", "V", "G", "D", "Đ", "E", "Ž", "Z", "I", "J", "K", "L", "Lј", "M", "N", "Nj", "O", "P", "R", "S", "T", "C", "Ć", "Č", "U", "F", "H", "C", "Č", "Dž", "Š"}
+        Dim latinLower As String() = {"a", "b", "v", "g", "d", "đ", "e", "ž", "z", "i", "j", "k", "l", "lј", "m", "n", "nj", "o", "p", "r", "s", "t", "c", "ć", "č", "u", "f", "h", "c", "č", "dž", "š"}
 
-        Dim rusC As String() = {"А", "Б", "В", "Г", "Д", "Ђ", "Е", "Ж", "З", "И", "Ј", "К", "Л", "Љ", "М", "Н", "Њ", "О", "П", "Р", "С", "Т", "Ц", "Ћ", "Ч", "У", "Ф", "Х", "Ц", "Ч", "Џ", "Ш"}
-        Dim engC As String() = {"а", "б", "в", "г", "д", "ђ", "е", "ж", "з", "и", "ј", "к", "л", "љ", "м", "н", "њ", "о", "п", "р", "с", "т", "ц", "ћ", "ч", "у", "ф", "х", "ц", "ч", "џ", "ш"}
+        Dim cyrillicUpper As String() = {"А", "Б", "В", "Г", "Д", "Ђ", "Е", "Ж", "З", "И", "Ј", "К", "Л", "Љ", "М", "Н", "Њ", "О", "П", "Р", "С", "Т", "Ц", "Ћ", "Ч", "У", "Ф", "Х", "Ц", "Ч", "Џ", "Ш"}
+        Dim cyrillicLower As String() = {"а", "б", "в", "г", "д", "ђ", "е", "ж", "з", "и", "ј", "к", "л", "љ", "м", "н", "њ", "о", "п", "р", "с", "т", "ц", "ћ", "ч", "у", "ф", "х", "ц", "ч", "џ", "ш"}
 
-        For i As Integer = 0 To eng.Length - 1
-            str = str.Replace(rus(i), rusC(i))
-            str = str.Replace(eng(i), engC(i))
+        For i As Integer = 0 To latinLower.Length - 1
+            str = str.Replace(latinUpper(i), cyrillicUpper(i))
+            str = str.Replace(latinLower(i), cyrillicLower(i))
         Next
         Return str
     End Function
