@@ -62,11 +62,11 @@ Public Class DevPage
                 sdcStatus.auditsWaiting = stats.unsent
 
             Else
-                Dim invoicess = CommonAPIGlobals.OwinManager.GetInvoices(-1, -1)
-                If invoicess IsNot Nothing Then
-                    sdcStatus.auditsDelivered = (From inv As Object In invoicess Where inv.status = 4 And inv.uid = AppConfiguration.GetInstance().UID).Count()
-                    sdcStatus.auditsWaiting = (From inv As Object In invoicess Where inv.status <> 4 And inv.uid = AppConfiguration.GetInstance().UID).Count()
-                    sdcStatus.auditsTotal = invoicess.Count
+                Dim invoices = CommonAPIGlobals.OwinManager.GetInvoices(-1, -1)
+                If invoices IsNot Nothing Then
+                    sdcStatus.auditsDelivered = (From inv As Object In invoices Where inv.status = 4 And inv.uid = AppConfiguration.GetInstance().UID).Count()
+                    sdcStatus.auditsWaiting = (From inv As Object In invoices Where inv.status <> 4 And inv.uid = AppConfiguration.GetInstance().UID).Count()
+                    sdcStatus.auditsTotal = invoices.Count
                 End If
             End If
             If vs IsNot Nothing Then
