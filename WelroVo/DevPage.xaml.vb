@@ -136,7 +136,6 @@ Public Class DevPage
             CommonAPIGlobals.LoadConfig("")
 
             AppConfiguration.GetInstance().SmartCardClass = If(cardClass.SelectedIndex = 0, "Custom", "")
-            AppConfiguration.GetInstance().SmartCardClass = If(cardClass.SelectedIndex = 0, "Custom", "")
             AppConfiguration.GetInstance().Debugging = debuggerCheck.IsChecked
 
             If Not String.IsNullOrEmpty(cloudUri.Text) Then
@@ -273,12 +272,10 @@ Public Class DevPage
 
 
             If AppConfiguration.GetInstance.UserSettings.ServiceTimerInterval <> Nothing Then
-                Dim interval = AppConfiguration.GetInstance.UserSettings.ServiceTimerInterval
                 winServiceInterval.Text = TimeSpan.Parse(AppConfiguration.GetInstance.UserSettings.ServiceTimerInterval).TotalSeconds
 
             End If
             If AppConfiguration.GetInstance.UserSettings.SendStatusToCloudInterval <> Nothing Then
-                Dim intStatusToCloud = AppConfiguration.GetInstance.UserSettings.SendStatusToCloudInterval
                 SendStatusToCloudInterval.Text = TimeSpan.Parse(AppConfiguration.GetInstance.UserSettings.SendStatusToCloudInterval).TotalSeconds
 
             End If
