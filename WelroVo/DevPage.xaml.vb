@@ -14,7 +14,7 @@ Public Class DevPage
 
     Property Host As Frame
 
-    Private Sub Button_Click(sender As Object, e As RoutedEventArgs)
+    Private Sub LoginButton_Click(sender As Object, e As RoutedEventArgs)
         UpdaterGlobals.URL_WEB = cloudUri.Text
         Dim loginManager As New CloudManager
         AddHandler loginManager.OnAuthorizeComplete, Sub(token, transactionStatus)
@@ -123,7 +123,7 @@ Public Class DevPage
         model.fileName = IO.Path.GetFileName(app)
         Return model
     End Function
-    Private Sub Button_Click_1(sender As Object, e As RoutedEventArgs)
+    Private Sub SaveButton_Click(sender As Object, e As RoutedEventArgs)
         CommonAPIGlobals.UseConfigEncryption = encryptFIles.IsChecked
         AppConfiguration.GetInstance().SmartCardClass = If(cardClass.SelectedIndex = 0, "Custom", "")
         If AppConfiguration.GetInstance().SmartCardClass <> "" Then
