@@ -124,7 +124,7 @@ Public Class DevPage
         Return model
     End Function
     Private Sub SaveButton_Click(sender As Object, e As RoutedEventArgs)
-        CommonAPIGlobals.UseConfigEncryption = encryptFIles.IsChecked
+        CommonAPIGlobals.UseConfigEncryption = encryptFiles.IsChecked
         AppConfiguration.GetInstance().SmartCardClass = If(cardClass.SelectedIndex = 0, "Custom", "")
         If AppConfiguration.GetInstance().SmartCardClass <> "" Then
             WelroVo.Core.NotificationsController.Notify("Now using virtual smart card", "Info")
@@ -330,7 +330,7 @@ Public Class DevPage
 
     End Sub
 
-    Private Sub btnEnableServices_Copy4_Click(sender As Object, e As RoutedEventArgs)
+    Private Sub btnFindCardReaders_Click(sender As Object, e As RoutedEventArgs)
         If CommonAPIGlobals.SmartCardManager IsNot Nothing Then
 
             Dim fixture = New ESDCFixture
