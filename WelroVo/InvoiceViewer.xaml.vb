@@ -20,7 +20,7 @@ Public Class InvoiceViewer
         prevDays.SelectedIndex = 0
     End Sub
 
-    Private Sub btnSdcEnable_Copy_Click(sender As Object, e As RoutedEventArgs) Handles btnSdcEnable_Copy.Click
+    Private Sub btnLoad_Click(sender As Object, e As RoutedEventArgs) Handles btnLoad.Click
         Select Case invoiceStatus.SelectedIndex
             Case 0
                 ' "All" days is sent as -1, and any other choice sends the selected number of
@@ -49,7 +49,7 @@ Public Class InvoiceViewer
 
     End Sub
 
-    Private Sub btnSdcEnable_Copy1_Click(sender As Object, e As RoutedEventArgs) Handles btnSdcEnable_Copy1.Click
+    Private Sub btnBack_Click(sender As Object, e As RoutedEventArgs) Handles btnBack.Click
         ' Host must be assigned before Back is clicked.
         Host.GoBack()
     End Sub
