@@ -199,7 +199,7 @@ Public Class DocumentView
         End If
     End Sub
 
-    Private Sub btnNext_Copy_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles btnNext_Copy.Click
+    Private Sub btnOk_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles btnOk.Click
         tmr.Stop()
         tmr.IsEnabled = False
 
