@@ -217,9 +217,9 @@ Public Class DocumentView
                 ht = New HttpClient()
             End If
 
-            Dim data = ht.GetAsync(AppConfiguration.GetInstance().CloudService + "/sdcDocuments/" + docName + ".xaml").Result
-            If data.StatusCode = Net.HttpStatusCode.OK Then
-                Return data.Content.ReadAsStringAsync().Result
+            Dim response = ht.GetAsync(AppConfiguration.GetInstance().CloudService + "/sdcDocuments/" + docName + ".xaml").Result
+            If response.StatusCode = Net.HttpStatusCode.OK Then
+                Return response.Content.ReadAsStringAsync().Result
             End If
 
         Catch ex As Exception
