@@ -107,7 +107,7 @@ Public Class DocumentView
                         For Each d As Block In (CType(cc, Section)).Blocks
                             Dim c As UIElement = TryCast(d, BlockUIContainer)?.Child
                             If c IsNot Nothing AndAlso c.GetType() = GetType(Button) Then
-                                Dim handler1 As RoutedEventHandler = New RoutedEventHandler(AddressOf OnClick2)
+                                Dim handler1 As RoutedEventHandler = New RoutedEventHandler(AddressOf OnButtonClick)
                                 AddHandler (CType(c, Button)).Click, handler1
                                 rs.Add(handler1)
 
@@ -123,7 +123,7 @@ Public Class DocumentView
 
     End Sub
 
-    Public Function OnClick2(sender As Object, ByVal e As RoutedEventArgs)
+    Public Function OnButtonClick(sender As Object, ByVal e As RoutedEventArgs)
         Dim s = CommonAPIGlobals.DynamicScriptManager.Execute("test", {sender.Name})
         If s IsNot Nothing Then
             If s <> "null" Then
