@@ -16,8 +16,8 @@ Public Class DocumentView
     Implements DynamicScriptManager.IPageConnector(Of DocumentView)
 
 
-    Public Property ls As List(Of MouseButtonEventHandler) = New List(Of MouseButtonEventHandler)
-    Public Property rs As List(Of RoutedEventHandler) = New List(Of RoutedEventHandler)
+    Public Property MouseDownHandlers As List(Of MouseButtonEventHandler) = New List(Of MouseButtonEventHandler)
+    Public Property ClickHandlers As List(Of RoutedEventHandler) = New List(Of RoutedEventHandler)
     Public Property Objects As Dictionary(Of String, Object) = New Dictionary(Of String, Object)()
     Public Property Host As Frame Implements DynamicScriptManager.IPageConnector(Of DocumentView).Host
 
@@ -38,7 +38,7 @@ Public Class DocumentView
         For Each b In messageContent.Document.Blocks
             If b.GetType() = GetType(Section) Then
                 For Each bb In CType(b, Section).Blocks
-                    For Each h In ls
+                    For Each h In MouseDownHandlers
                         RemoveHandler bb.MouseDown, h
                     Next
 
@@ -46,7 +46,7 @@ Public Class DocumentView
                         For Each cc As Block In (CType(bb, Section)).Blocks
                             Dim c As UIElement = TryCast(cc, BlockUIContainer)?.Child
                             If c IsNot Nothing AndAlso c.GetType() = GetType(Button) Then
-                                For Each h In rs
+                                For Each h In ClickHandlers
                                     RemoveHandler (CType(c, Button)).Click, h
                                 Next
                             End If
@@ -97,7 +97,7 @@ Public Class DocumentView
                 For Each cc As Block In (CType(bb, Section)).Blocks
                     Dim handler As MouseButtonEventHandler = New MouseButtonEventHandler(AddressOf OnClick)
                     AddHandler cc.MouseDown, handler
-                    ls.Add(handler)
+                    MouseDownHandlers.Add(handler)
 
                     If Not String.IsNullOrEmpty(cc.Name) Then
                         Objects.Add(cc.Name, cc)
@@ -109,7 +109,7 @@ Public Class DocumentView
                             If c IsNot Nothing AndAlso c.GetType() = GetType(Button) Then
                                 Dim handler1 As RoutedEventHandler = New RoutedEventHandler(AddressOf OnButtonClick)
                                 AddHandler (CType(c, Button)).Click, handler1
-                                rs.Add(handler1)
+                                ClickHandlers.Add(handler1)
 
                                 If Not String.IsNullOrEmpty((CType(c, Button)).Name) Then
                                     Objects.Add((CType(c, Button)).Name, CType(c, Button))
