@@ -52,13 +52,13 @@ Public Class SLAPage
 
     End Sub
 
-    Private Sub btnNext_Copy_Click(sender As Object, e As RoutedEventArgs) Handles btnNext_Copy.Click
+    Private Sub btnBack_Click(sender As Object, e As RoutedEventArgs) Handles btnBack.Click
 
         Host.GoBack()
 
     End Sub
 
-    Private Sub btnNext_Copy2_Click(sender As Object, e As RoutedEventArgs) Handles btnNext_Copy2.Click
+    Private Sub btnConfirm_Click(sender As Object, e As RoutedEventArgs) Handles btnConfirm.Click
 
         Dim sm = New WelroVo.Core.SmartCardManager(False)
 
@@ -96,7 +96,7 @@ Public Class SLAPage
 
     End Sub
 
-    Private Sub btnNext_Copy1_Click(sender As Object, e As RoutedEventArgs) Handles btnNext_Copy1.Click
+    Private Sub btnPrint_Click(sender As Object, e As RoutedEventArgs) Handles btnPrint.Click
 
         CommonAPIGlobals.SmartCardManager = New WelroVo.Core.SmartCardManager(False)
         Dim res = CommonAPIGlobals.SmartCardManager.GetInfo(True)
