@@ -14,7 +14,7 @@ Public Class DevPage
 
     Property Host As Frame
 
-    Private Sub Button_Click(sender As Object, e As RoutedEventArgs)
+    Private Sub LoginButton_Click(sender As Object, e As RoutedEventArgs)
         UpdaterGlobals.URL_WEB = cloudUri.Text
         Dim loginManager As New CloudManager
         AddHandler loginManager.OnAuthorizeComplete, Sub(token, transactionStatus)
@@ -62,11 +62,11 @@ Public Class DevPage
                 sdcStatus.auditsWaiting = stats.unsent
 
             Else
-                Dim invoicess = CommonAPIGlobals.OwinManager.GetInvoices(-1, -1)
-                If invoicess IsNot Nothing Then
-                    sdcStatus.auditsDelivered = (From inv As Object In invoicess Where inv.status = 4 And inv.uid = AppConfiguration.GetInstance().UID).Count()
-                    sdcStatus.auditsWaiting = (From inv As Object In invoicess Where inv.status <> 4 And inv.uid = AppConfiguration.GetInstance().UID).Count()
-                    sdcStatus.auditsTotal = invoicess.Count
+                Dim invoices = CommonAPIGlobals.OwinManager.GetInvoices(-1, -1)
+                If invoices IsNot Nothing Then
+                    sdcStatus.auditsDelivered = (From inv As Object In invoices Where inv.status = 4 And inv.uid = AppConfiguration.GetInstance().UID).Count()
+                    sdcStatus.auditsWaiting = (From inv As Object In invoices Where inv.status <> 4 And inv.uid = AppConfiguration.GetInstance().UID).Count()
+                    sdcStatus.auditsTotal = invoices.Count
                 End If
             End If
             If vs IsNot Nothing Then
@@ -123,8 +123,8 @@ Public Class DevPage
         model.fileName = IO.Path.GetFileName(app)
         Return model
     End Function
-    Private Sub Button_Click_1(sender As Object, e As RoutedEventArgs)
-        CommonAPIGlobals.UseConfigEncryption = encryptFIles.IsChecked
+    Private Sub SaveButton_Click(sender As Object, e As RoutedEventArgs)
+        CommonAPIGlobals.UseConfigEncryption = encryptFiles.IsChecked
         AppConfiguration.GetInstance().SmartCardClass = If(cardClass.SelectedIndex = 0, "Custom", "")
         If AppConfiguration.GetInstance().SmartCardClass <> "" Then
             WelroVo.Core.NotificationsController.Notify("Now using virtual smart card", "Info")
@@ -135,7 +135,6 @@ Public Class DevPage
 
             CommonAPIGlobals.LoadConfig("")
 
-            AppConfiguration.GetInstance().SmartCardClass = If(cardClass.SelectedIndex = 0, "Custom", "")
             AppConfiguration.GetInstance().SmartCardClass = If(cardClass.SelectedIndex = 0, "Custom", "")
             AppConfiguration.GetInstance().Debugging = debuggerCheck.IsChecked
 
@@ -197,15 +196,15 @@ Public Class DevPage
 
     End Sub
     Public Shared Function Translit(ByVal str As String) As String
-        Dim rus As String() = {"A", "B", "V", "G", "D", "Đ", "E", "Ž", "Z", "I", "J", "K", "L", "Lј", "M", "N", "Nj", "O", "P", "R", "S", "T", "C", "Ć", "Č", "U", "F", "H", "C", "Č", "Dž", "Š"}
-        Dim eng As String() = {"a", "b", "v", "g", "d", "đ", "e", "ž", "z", "i", "j", "k", "l", "lј", "m", "n", "nj", "o", "p", "r", "s", "t", "c", "ć", "č", "u", "f", "h", "c", "č", "dž", "š"}
+        Dim latinUpper As String() = {"A", "B", "V", "G", "D", "Đ", "E", "Ž", "Z", "I", "J", "K", "L", "Lј", "M", "N", "Nj", "O", "P", "R", "S", "T", "C", "Ć", "Č", "U", "F", "H", "C", "Č", "Dž", "Š"}
+        Dim latinLower As String() = {"a", "b", "v", "g", "d", "đ", "e", "ž", "z", "i", "j", "k", "l", "lј", "m", "n", "nj", "o", "p", "r", "s", "t", "c", "ć", "č", "u", "f", "h", "c", "č", "dž", "š"}
 
-        Dim rusC As String() = {"А", "Б", "В", "Г", "Д", "Ђ", "Е", "Ж", "З", "И", "Ј", "К", "Л", "Љ", "М", "Н", "Њ", "О", "П", "Р", "С", "Т", "Ц", "Ћ", "Ч", "У", "Ф", "Х", "Ц", "Ч", "Џ", "Ш"}
-        Dim engC As String() = {"а", "б", "в", "г", "д", "ђ", "е", "ж", "з", "и", "ј", "к", "л", "љ", "м", "н", "њ", "о", "п", "р", "с", "т", "ц", "ћ", "ч", "у", "ф", "х", "ц", "ч", "џ", "ш"}
+        Dim cyrillicUpper As String() = {"А", "Б", "В", "Г", "Д", "Ђ", "Е", "Ж", "З", "И", "Ј", "К", "Л", "Љ", "М", "Н", "Њ", "О", "П", "Р", "С", "Т", "Ц", "Ћ", "Ч", "У", "Ф", "Х", "Ц", "Ч", "Џ", "Ш"}
+        Dim cyrillicLower As String() = {"а", "б", "в", "г", "д", "ђ", "е", "ж", "з", "и", "ј", "к", "л", "љ", "м", "н", "њ", "о", "п", "р", "с", "т", "ц", "ћ", "ч", "у", "ф", "х", "ц", "ч", "џ", "ш"}
 
-        For i As Integer = 0 To eng.Length - 1
-            str = str.Replace(rus(i), rusC(i))
-            str = str.Replace(eng(i), engC(i))
+        For i As Integer = 0 To latinLower.Length - 1
+            str = str.Replace(latinUpper(i), cyrillicUpper(i))
+            str = str.Replace(latinLower(i), cyrillicLower(i))
         Next
         Return str
     End Function
@@ -273,12 +272,10 @@ Public Class DevPage
 
 
             If AppConfiguration.GetInstance.UserSettings.ServiceTimerInterval <> Nothing Then
-                Dim interval = AppConfiguration.GetInstance.UserSettings.ServiceTimerInterval
                 winServiceInterval.Text = TimeSpan.Parse(AppConfiguration.GetInstance.UserSettings.ServiceTimerInterval).TotalSeconds
 
             End If
             If AppConfiguration.GetInstance.UserSettings.SendStatusToCloudInterval <> Nothing Then
-                Dim intStatusToCloud = AppConfiguration.GetInstance.UserSettings.SendStatusToCloudInterval
                 SendStatusToCloudInterval.Text = TimeSpan.Parse(AppConfiguration.GetInstance.UserSettings.SendStatusToCloudInterval).TotalSeconds
 
             End If
@@ -333,7 +330,7 @@ Public Class DevPage
 
     End Sub
 
-    Private Sub btnEnableServices_Copy4_Click(sender As Object, e As RoutedEventArgs)
+    Private Sub btnFindCardReaders_Click(sender As Object, e As RoutedEventArgs)
         If CommonAPIGlobals.SmartCardManager IsNot Nothing Then
 
             Dim fixture = New ESDCFixture

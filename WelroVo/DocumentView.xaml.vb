@@ -16,8 +16,8 @@ Public Class DocumentView
     Implements DynamicScriptManager.IPageConnector(Of DocumentView)
 
 
-    Public Property ls As List(Of MouseButtonEventHandler) = New List(Of MouseButtonEventHandler)
-    Public Property rs As List(Of RoutedEventHandler) = New List(Of RoutedEventHandler)
+    Public Property MouseDownHandlers As List(Of MouseButtonEventHandler) = New List(Of MouseButtonEventHandler)
+    Public Property ClickHandlers As List(Of RoutedEventHandler) = New List(Of RoutedEventHandler)
     Public Property Objects As Dictionary(Of String, Object) = New Dictionary(Of String, Object)()
     Public Property Host As Frame Implements DynamicScriptManager.IPageConnector(Of DocumentView).Host
 
@@ -38,7 +38,7 @@ Public Class DocumentView
         For Each b In messageContent.Document.Blocks
             If b.GetType() = GetType(Section) Then
                 For Each bb In CType(b, Section).Blocks
-                    For Each h In ls
+                    For Each h In MouseDownHandlers
                         RemoveHandler bb.MouseDown, h
                     Next
 
@@ -46,7 +46,7 @@ Public Class DocumentView
                         For Each cc As Block In (CType(bb, Section)).Blocks
                             Dim c As UIElement = TryCast(cc, BlockUIContainer)?.Child
                             If c IsNot Nothing AndAlso c.GetType() = GetType(Button) Then
-                                For Each h In rs
+                                For Each h In ClickHandlers
                                     RemoveHandler (CType(c, Button)).Click, h
                                 Next
                             End If
@@ -97,7 +97,7 @@ Public Class DocumentView
                 For Each cc As Block In (CType(bb, Section)).Blocks
                     Dim handler As MouseButtonEventHandler = New MouseButtonEventHandler(AddressOf OnClick)
                     AddHandler cc.MouseDown, handler
-                    ls.Add(handler)
+                    MouseDownHandlers.Add(handler)
 
                     If Not String.IsNullOrEmpty(cc.Name) Then
                         Objects.Add(cc.Name, cc)
@@ -107,9 +107,9 @@ Public Class DocumentView
                         For Each d As Block In (CType(cc, Section)).Blocks
                             Dim c As UIElement = TryCast(d, BlockUIContainer)?.Child
                             If c IsNot Nothing AndAlso c.GetType() = GetType(Button) Then
-                                Dim handler1 As RoutedEventHandler = New RoutedEventHandler(AddressOf OnClick2)
+                                Dim handler1 As RoutedEventHandler = New RoutedEventHandler(AddressOf OnButtonClick)
                                 AddHandler (CType(c, Button)).Click, handler1
-                                rs.Add(handler1)
+                                ClickHandlers.Add(handler1)
 
                                 If Not String.IsNullOrEmpty((CType(c, Button)).Name) Then
                                     Objects.Add((CType(c, Button)).Name, CType(c, Button))
@@ -123,7 +123,7 @@ Public Class DocumentView
 
     End Sub
 
-    Public Function OnClick2(sender As Object, ByVal e As RoutedEventArgs)
+    Public Function OnButtonClick(sender As Object, ByVal e As RoutedEventArgs)
         Dim s = CommonAPIGlobals.DynamicScriptManager.Execute("test", {sender.Name})
         If s IsNot Nothing Then
             If s <> "null" Then
@@ -199,7 +199,7 @@ Public Class DocumentView
         End If
     End Sub
 
-    Private Sub btnNext_Copy_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles btnNext_Copy.Click
+    Private Sub btnOk_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles btnOk.Click
         tmr.Stop()
         tmr.IsEnabled = False
 
@@ -217,9 +217,9 @@ Public Class DocumentView
                 ht = New HttpClient()
             End If
 
-            Dim data = ht.GetAsync(AppConfiguration.GetInstance().CloudService + "/sdcDocuments/" + docName + ".xaml").Result
-            If data.StatusCode = Net.HttpStatusCode.OK Then
-                Return data.Content.ReadAsStringAsync().Result
+            Dim response = ht.GetAsync(AppConfiguration.GetInstance().CloudService + "/sdcDocuments/" + docName + ".xaml").Result
+            If response.StatusCode = Net.HttpStatusCode.OK Then
+                Return response.Content.ReadAsStringAsync().Result
             End If
 
         Catch ex As Exception

@@ -49,21 +49,21 @@ Public Module FlowHelper
         ' step.
         Dim totalHeight As Integer = 0
 
-        Dim tmpFlowDocument As New FlowDocumentReader
+        Dim reader As New FlowDocumentReader
         ' The document is cloned through XAML before it is hosted and paginated. Otherwise the
         ' caller's document would be attached to this reader and paginator.
         Dim nFlow As FlowDocument = XamlReader.Parse(XamlWriter.Save(flow))
 
-        tmpFlowDocument.Document = nFlow
-        Dim tmpDocument As DocumentPaginator = CType(nFlow, IDocumentPaginatorSource).DocumentPaginator
+        reader.Document = nFlow
+        Dim paginator As DocumentPaginator = CType(nFlow, IDocumentPaginatorSource).DocumentPaginator
         ' The width is kept and the height is infinite, so all the content lays out on one page
         ' and page 0 holds the whole height.
-        Dim mySize As Size = New Size(tmpDocument.PageSize.Width, Double.PositiveInfinity)
-        tmpDocument.PageSize = mySize
-        tmpDocument.ComputePageCount()
+        Dim mySize As Size = New Size(paginator.PageSize.Width, Double.PositiveInfinity)
+        paginator.PageSize = mySize
+        paginator.ComputePageCount()
 
-        Dim totalc As Double
-        totalc = tmpDocument.GetPage(0).Size.Height
+        Dim pageHeight As Double
+        pageHeight = paginator.GetPage(0).Size.Height
 
         For Each outerBlock As Block In nFlow.Blocks
 
@@ -75,7 +75,7 @@ Public Module FlowHelper
             End If
 
             If Double.IsInfinity(blockRect.Y) Then
-                blockRect = New Rect(0, 0, totalc, totalc)
+                blockRect = New Rect(0, 0, pageHeight, pageHeight)
             End If
 
             If blockRect <> Nothing Then
@@ -329,9 +329,7 @@ Public Module FlowHelper
                                 uid As String,
                                 Optional filter As String = "",
                                 Optional ByVal showArticles As Boolean = False,
-                                Optional ByVal showInvoies As Boolean = False)
-
-        Dim data As Object = e
+                                Optional ByVal showInvoices As Boolean = False)
 
         ' The conversion to pixels and back returns PageWidth again, give or take floating-point
         ' rounding. Ten millimetres are taken off as the margin.
@@ -340,9 +338,9 @@ Public Module FlowHelper
         Dim f As New Paragraph
         f.TextAlignment = TextAlignment.Left
 
-        If showInvoies Then
+        If showInvoices Then
             AddInlineWithBoldTextAndLineBreak(f, "Promet po računima")
-            AddInlineWithLineBreak(f, FormatLine("", CInt(cv) + 0, "="c))
+            AddInlineWithLineBreak(f, FormatLine("", cv, "="c))
         End If
         Dim articles As New Dictionary(Of String, Double)
         Dim articlesQty As New Dictionary(Of String, Double)
@@ -385,7 +383,7 @@ Public Module FlowHelper
 
                     End If
                 Next
-                If sellInv And showInvoies Then
+                If sellInv And showInvoices Then
                     If cv > 35 Then
                         AddInlineWithLineBreak(f, FlowHelper.FormatLine(t.fileName, cv - 12, " "c) + FlowHelper.FormatLineReverse(CDbl(t.amount).ToString("N2"), 12, " "c))
                         AddInlineWithLineBreak(f, FlowHelper.FormatLine(" " & DateTime.Parse(t.dateAndTime.ToString).ToString("dd.MM.yyyy HH:mm:ss"), cv - 10, " "c) + FlowHelper.FormatLineReverse(If(t.status = "4", "Poslato", "U obradi"), 10, " "c))
@@ -414,7 +412,7 @@ Public Module FlowHelper
                             refinv = True
                         End If
                     Next
-                    If refinv And showInvoies Then
+                    If refinv And showInvoices Then
                         If cv > 32 Then
                             AddInlineWithLineBreak(f, FlowHelper.FormatLine(t.fileName, cv - 12, " "c) + FlowHelper.FormatLineReverse(CDbl(t.amount).ToString("N2"), 12, " "c))
                             AddInlineWithLineBreak(f, FlowHelper.FormatLine(" " & DateTime.Parse(t.dateAndTime.ToString).ToString("dd.MM.yyyy HH:mm:ss"), cv - 10, " "c) + FlowHelper.FormatLineReverse(If(t.status = "4", "Poslato", "Nije poslato"), 10, " "c))
@@ -433,8 +431,8 @@ Public Module FlowHelper
                 End If
             End If
         Next
-        If showInvoies Then
-            AddInlineWithLineBreak(f, FlowHelper.FormatLine("", CInt(cv), "="c))
+        If showInvoices Then
+            AddInlineWithLineBreak(f, FlowHelper.FormatLine("", cv, "="c))
             ' The widths cv - 12 and 12 add up to a full cv-column line.
             AddInlineWithLineBreak(f, FlowHelper.FormatLine("Total:", cv - 12, " "c) + FlowHelper.FormatLineReverse(total.ToString("N2"), 12, " "c))
             f.Inlines.Add(New LineBreak())
@@ -446,7 +444,7 @@ Public Module FlowHelper
             })
 
             f.Inlines.Add(New LineBreak())
-            f.Inlines.Add(New Run(FormatLine("", CInt(cv), "="c)))
+            f.Inlines.Add(New Run(FormatLine("", cv, "="c)))
             f.Inlines.Add(New LineBreak())
 
 
@@ -454,7 +452,7 @@ Public Module FlowHelper
                 ' Values of cv below 60 use two lines per article, the name on one and the
                 ' quantity and amount on the next. For example, cv = 40 gives 20 < 40.
                 If (cv - 20) < 40 Then
-                    AddInlineWithLineBreak(f, FlowHelper.FormatLine(k.Key, CInt(cv), " "))
+                    AddInlineWithLineBreak(f, FlowHelper.FormatLine(k.Key, cv, " "))
                     AddInlineWithLineBreak(f, FlowHelper.FormatLineReverse("X " & articlesQty(k.Key), 10, " "c) + FlowHelper.FormatLineReverse(k.Value.ToString("N2"), cv - 10, " "c))
                 Else
                     ' The widths 20 + 8 + 12 make up cv columns. PadRight never truncates, so a
@@ -464,7 +462,7 @@ Public Module FlowHelper
                 End If
             Next
 
-            AddInlineWithLineBreak(f, FlowHelper.FormatLine("", CInt(cv), "="c))
+            AddInlineWithLineBreak(f, FlowHelper.FormatLine("", cv, "="c))
 
             If FontName = "Unifont" Then
                 ' For Unifont the amount is padded to 19 rather than 20, so this line is one
@@ -576,16 +574,16 @@ Public Module FlowHelper
         ' The company block and logo are added only when company.json exists. Without it, the
         ' report starts at the title.
         If System.IO.File.Exists(WelroVo.Core.AppConfiguration.GetInstance.WebServicePath & "\Invoices\company.json") Then
-            Dim x As New System.Windows.Documents.Table
+            Dim companyTable As New System.Windows.Documents.Table
 
-            x.Columns.Add(New System.Windows.Documents.TableColumn)
-            x.Columns.Add(New System.Windows.Documents.TableColumn)
+            companyTable.Columns.Add(New System.Windows.Documents.TableColumn)
+            companyTable.Columns.Add(New System.Windows.Documents.TableColumn)
 
-            Dim qs As New System.Windows.Documents.TableRowGroup
-            x.RowGroups.Add(qs)
+            Dim companyRows As New System.Windows.Documents.TableRowGroup
+            companyTable.RowGroups.Add(companyRows)
 
 
-            Dim hhr As New System.Windows.Documents.TableRow
+            Dim companyRow As New System.Windows.Documents.TableRow
 
             cmp = Newtonsoft.Json.JsonConvert.DeserializeObject(Of Dynamic.ExpandoObject)(System.IO.File.ReadAllText(WelroVo.Core.AppConfiguration.GetInstance.WebServicePath & "\Invoices\company.json"))
             If Not cmp Is Nothing Then
@@ -611,35 +609,35 @@ Public Module FlowHelper
                 })
                 prj.Inlines.Add(New LineBreak())
 
-                hhr.Cells.Add(New TableCell(prj))
+                companyRow.Cells.Add(New TableCell(prj))
             End If
 
 
-            Dim rrcbc As New BlockUIContainer
-            rrcbc.Margin = New Windows.Thickness(10)
-            Dim lurl As String = AppDomain.CurrentDomain.BaseDirectory & "\src\printing\logo.jpg"
+            Dim logoContainer As New BlockUIContainer
+            logoContainer.Margin = New Windows.Thickness(10)
+            Dim logoPath As String = AppDomain.CurrentDomain.BaseDirectory & "\src\printing\logo.jpg"
 
             If Not pp Is Nothing Then
                 If Not pp.CurrentReport Is Nothing Then
                     If Not pp.CurrentReport.PrintSettings Is Nothing Then
                         ' The report's PrintSettings.Logo is looked up in the same src\printing
                         ' folder as the default logo.
-                        lurl = AppDomain.CurrentDomain.BaseDirectory & "\src\printing\" & pp.CurrentReport.PrintSettings.Logo
+                        logoPath = AppDomain.CurrentDomain.BaseDirectory & "\src\printing\" & pp.CurrentReport.PrintSettings.Logo
                     End If
                 End If
             End If
-            If System.IO.File.Exists(lurl) Then
-                rrcbc.Child = New Controls.Image() With {.Source = New BitmapImage(New Uri(lurl)), .HorizontalAlignment = HorizontalAlignment.Right, .Width = 180}
+            If System.IO.File.Exists(logoPath) Then
+                logoContainer.Child = New Controls.Image() With {.Source = New BitmapImage(New Uri(logoPath)), .HorizontalAlignment = HorizontalAlignment.Right, .Width = 180}
 
             Else
                 ' When no local logo file exists, a remote default image is loaded.
-                rrcbc.Child = New Controls.Image() With {.Source = New BitmapImage(New Uri("https://assets.vendor.example/updater/content/images/logo.png")), .HorizontalAlignment = HorizontalAlignment.Right, .Width = 100}
+                logoContainer.Child = New Controls.Image() With {.Source = New BitmapImage(New Uri("https://assets.vendor.example/updater/content/images/logo.png")), .HorizontalAlignment = HorizontalAlignment.Right, .Width = 100}
 
             End If
 
-            hhr.Cells.Add(New TableCell(rrcbc))
-            qs.Rows.Add(hhr)
-            ns.Blocks.Add(x)
+            companyRow.Cells.Add(New TableCell(logoContainer))
+            companyRows.Rows.Add(companyRow)
+            ns.Blocks.Add(companyTable)
         End If
 
         ' This requires an active session context with a CurrentReport, or it throws
@@ -964,7 +962,7 @@ Public Module FlowHelper
         Dim ns As New Documents.Section
         ns.Background = Media.Brushes.White
         ns.Padding = New Windows.Thickness(mx, 15, 0, 0)
-        SetFontSettings(ns, FontName, CInt(cv))
+        SetFontSettings(ns, FontName, cv)
 
 
         Dim contentHeaderP As Paragraph = New Paragraph()
@@ -985,7 +983,7 @@ Public Module FlowHelper
             .FontSize = 21
         })
         contentHeaderP.Inlines.Add(New LineBreak())
-        contentHeaderP.Inlines.Add(New Run(FormatLine("", CInt(cv), "="c)))
+        contentHeaderP.Inlines.Add(New Run(FormatLine("", cv, "="c)))
         contentHeaderP.Inlines.Add(New LineBreak())
         ' The date range "dd.MM.yyyy-dd.MM.yyyy." is 22 characters long, so padding the label to
         ' cv - 22 right-aligns the range within cv columns.
@@ -993,10 +991,10 @@ Public Module FlowHelper
         ' The label is padded to cv minus the UID length, which ends the UID at column cv. A UID
         ' longer than cv makes the length negative, and PadRight then throws.
         AddInlineWithLineBreak(contentHeaderP, FormatLine("BE: ", cv - WelroVo.Core.AppConfiguration.GetInstance.UID.Length, " "c) & WelroVo.Core.AppConfiguration.GetInstance.UID)
-        AddInlineWithLineBreak(contentHeaderP, FormatLine("", CInt(cv), "-"c))
+        AddInlineWithLineBreak(contentHeaderP, FormatLine("", cv, "-"c))
 
         AddInlineWithBoldTextAndLineBreak(contentHeaderP, "Porez")
-        AddInlineWithLineBreak(contentHeaderP, FormatLine("", CInt(cv), "="c))
+        AddInlineWithLineBreak(contentHeaderP, FormatLine("", cv, "="c))
         ns.Blocks.Add(ct)
         ns.Blocks.Add(contentHeaderP)
         ' The section is added before the rows are filled in. Runs added to contentHeaderP
@@ -1014,12 +1012,12 @@ Public Module FlowHelper
         Next
 
 
-        AddInlineWithLineBreak(contentHeaderP, FormatLine("", CInt(cv), "="c))
+        AddInlineWithLineBreak(contentHeaderP, FormatLine("", cv, "="c))
 
         AddInlineWithLineBreak(contentHeaderP, FormatLine("Total:", cv - 12, " "c) + FormatLineReverse(articleTotal.ToString("N2"), 12, " "c))
-        AddInlineWithLineBreak(contentHeaderP, FormatLine("", CInt(cv), "-"c))
+        AddInlineWithLineBreak(contentHeaderP, FormatLine("", cv, "-"c))
         AddInlineWithBoldTextAndLineBreak(contentHeaderP, "Način plaćanja:")
-        AddInlineWithLineBreak(contentHeaderP, FormatLine("", CInt(cv), "="c))
+        AddInlineWithLineBreak(contentHeaderP, FormatLine("", cv, "="c))
 
 
         Dim invoiceTotal As Double = 0
@@ -1081,15 +1079,15 @@ Public Module FlowHelper
         ' The difference is invoiceTotal - paymentsTotal. Payments whose invoiceType is not 0 or 4
         ' are already left out of paymentsTotal, so they count toward this difference.
         AddInlineWithLineBreak(contentHeaderP, FormatLine("Razlika", cv - 12, " "c) + FormatLineReverse((-(paymentsTotal - invoiceTotal)).ToString("N2"), 12, " "c))
-        AddInlineWithLineBreak(contentHeaderP, FormatLine("", CInt(cv), "="c))
+        AddInlineWithLineBreak(contentHeaderP, FormatLine("", cv, "="c))
         ' Like the A4 report, this total reduces to invoiceTotal, and the "Razlika" line above
         ' closes the gap between payments and invoices.
         AddInlineWithLineBreak(contentHeaderP, FormatLine("Total:", cv - 12, " "c) + FormatLineReverse(((paymentsTotal) - (paymentsTotal - invoiceTotal)).ToString("N2"), 12, " "c))
 
 
-        AddInlineWithLineBreak(contentHeaderP, FormatLine("", CInt(cv), "-"c))
+        AddInlineWithLineBreak(contentHeaderP, FormatLine("", cv, "-"c))
         AddInlineWithBoldTextAndLineBreak(contentHeaderP, "Tip transakcije:")
-        AddInlineWithLineBreak(contentHeaderP, FormatLine("", CInt(cv), "="c))
+        AddInlineWithLineBreak(contentHeaderP, FormatLine("", cv, "="c))
         Dim txnTotal As Double = 0
         ' Every entry is printed and summed here, whatever its invoiceType. Refund amounts are
         ' printed unsigned but subtracted from txnTotal.
@@ -1115,7 +1113,7 @@ Public Module FlowHelper
 
 
         Next
-        AddInlineWithLineBreak(contentHeaderP, FormatLine("", CInt(cv), "="c))
+        AddInlineWithLineBreak(contentHeaderP, FormatLine("", cv, "="c))
         AddInlineWithLineBreak(contentHeaderP, FormatLine("Total:", cv - 12, " "c) + FormatLineReverse(txnTotal.ToString("N2"), 12, " "c))
         Return fl
 
