@@ -8,7 +8,7 @@ Imports CommonAPI.Management
 Public Class ServiceManager
     Inherits ManagerBase
 
-    ''' <summary>The service's name (005's AuditServiceMain.ServiceName).</summary>
+    ''' <summary>The service's name (ZaldeVio's AuditServiceMain.ServiceName).</summary>
     Public Property ServiceName As String = "WelroVo.AuditService"
 
     Public Sub New(path As String, exe As String, displayName As String)
@@ -95,7 +95,7 @@ Public Class ServiceManager
     End Sub
 
     ''' <summary>
-    ''' Sends a custom command (005's SDCInternalCommands, 128-255) through the service control
+    ''' Sends a custom command (ZaldeVio's SDCInternalCommands, 128-255) through the service control
     ''' manager; False when it cannot be delivered.
     ''' </summary>
     Public Function SendCommand(command As Integer) As Boolean
