@@ -222,7 +222,6 @@ Public Class InvoiceBackupWorker
     Public Function GetInvoice(invoiceId As String) As Dynamic.ExpandoObject
         Dim client = New HttpClient
         client.BaseAddress = New Uri(Common.GetSDCUri())
-        Dim results = Nothing
 
         Try
             client.DefaultRequestHeaders.UserAgent.Add(New Headers.ProductInfoHeaderValue("FoxHound", AppConfiguration.GetInstance().Version))
@@ -239,14 +238,13 @@ Public Class InvoiceBackupWorker
 
         client.Dispose()
 
-        Return results
+        Return Nothing
     End Function
 
     Public Function GetAuditFile(invoiceId As String) As Dynamic.ExpandoObject
         Dim client = New HttpClient
         ' Trim("/") removes slashes at both ends of the base address.
         client.BaseAddress = New Uri(Common.GetSDCUri.Trim("/"))
-        Dim results = Nothing
 
         Try
             client.DefaultRequestHeaders.UserAgent.Add(New Headers.ProductInfoHeaderValue("FoxHound", AppConfiguration.GetInstance().Version))
@@ -267,7 +265,7 @@ Public Class InvoiceBackupWorker
 
         client.Dispose()
 
-        Return results
+        Return Nothing
     End Function
     Public Sub PostInvoice(invoiceId As String, url As String)
         Dim client = New HttpClient
