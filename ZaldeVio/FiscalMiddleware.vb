@@ -112,16 +112,16 @@ Public Class FiscalMiddleware
     End Sub
 
     Private Function Fiscalize(request As Dynamic.ExpandoObject) As Dynamic.ExpandoObject
-        Dim telemetryClient = New HttpClient
+        Dim sdcClient = New HttpClient
         Try
-            telemetryClient.BaseAddress = New Uri(Common.GetSDCUri)
-            telemetryClient.DefaultRequestHeaders.UserAgent.Add(New Headers.ProductInfoHeaderValue("FoxHound", AppConfiguration.GetInstance.Version))
+            sdcClient.BaseAddress = New Uri(Common.GetSDCUri)
+            sdcClient.DefaultRequestHeaders.UserAgent.Add(New Headers.ProductInfoHeaderValue("FoxHound", AppConfiguration.GetInstance.Version))
 
             Dim json = JsonConvert.SerializeObject(request, Formatting.Indented)
 
             ' This blocks on Result. The body is parsed whatever the HTTP status, so an error
             ' reply without "mrc" is reported as an error rather than thrown.
-            Dim response = telemetryClient.PostAsync("/api/v3/invoices", New StringContent(json, Encoding.UTF8, "application/json")).Result.Content.ReadAsStringAsync().Result
+            Dim response = sdcClient.PostAsync("/api/v3/invoices", New StringContent(json, Encoding.UTF8, "application/json")).Result.Content.ReadAsStringAsync().Result
             If response IsNot Nothing Then
                 Dim result As Object = JsonConvert.DeserializeObject(Of Dynamic.ExpandoObject)(response)
                 If result IsNot Nothing Then
@@ -139,7 +139,7 @@ Public Class FiscalMiddleware
             End If
         Catch ex As Exception
         End Try
-        telemetryClient.Dispose()
+        sdcClient.Dispose()
         Return Nothing
     End Function
 
