@@ -284,9 +284,9 @@ Public Class InvoiceBackupWorker
             request.FiscalId = invoiceId
             ' An id with exactly three dash-separated parts supplies its first part as UID. Any
             ' other shape leaves UID unset.
-            Dim uid = invoiceId.Split("-")
-            If uid.Length = 3 Then
-                request.UID = uid(0)
+            Dim idParts = invoiceId.Split("-")
+            If idParts.Length = 3 Then
+                request.UID = idParts(0)
             End If
             request.VerificationUrl = url
             Dim response = client.PostAsync(uri + "/api/invoices/backup", New StringContent(JsonConvert.SerializeObject(request), Encoding.UTF8, "application/json")).Result
