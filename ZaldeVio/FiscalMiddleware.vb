@@ -107,8 +107,8 @@ Public Class FiscalMiddleware
 
     Public Property IsAvailable As Boolean Implements IServiceWorker(Of ExpandoObject).IsAvailable
 
-    Public Sub New(ByVal CleanupTimespan As TimeSpan)
-        DataSource = New FiscalMiddlewareDataSource(CleanupTimespan)
+    Public Sub New(ByVal fileCheckInterval As TimeSpan)
+        DataSource = New FiscalMiddlewareDataSource(fileCheckInterval)
     End Sub
 
     Private Function Fiscalize(request As Dynamic.ExpandoObject) As Dynamic.ExpandoObject
