@@ -13,13 +13,13 @@ Public Class NetworkWorker
     End Function
 
     ''' <summary>Writes the line to the log file at once.</summary>
-    Public Shared Sub LogToFile(e As String)
-        CommonAPI.Debugger.LogToFile(Now.ToString & " >> " & e & Environment.NewLine)
+    Public Shared Sub LogToFile(message As String)
+        CommonAPI.Debugger.LogToFile(Now.ToString & " >> " & message & Environment.NewLine)
     End Sub
 
     ''' <summary>Goes through CommonAPI's log, which writes it to the file within five seconds.</summary>
-    Public Sub Log(e As String)
-        CommonAPI.Debugger.Log(e)
+    Public Sub Log(message As String)
+        CommonAPI.Debugger.Log(message)
     End Sub
 
     ''' <summary>A message for the user: a service has no window, so it is logged.</summary>
