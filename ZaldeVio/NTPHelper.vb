@@ -17,8 +17,8 @@ Class NTPHelper
         Dim dt = CDate(e.currentTime).ToLocalTime
         ' For a Date, Nothing means Date.MinValue, so that value never sets the clock.
         If dt <> Nothing Then
-            Dim Profile As New TimeSync()
-            Profile.SetNewTime(dt.Year, dt.Month, dt.DayOfWeek, dt.Day, dt.Hour, dt.Minute, dt.Second, dt.Millisecond)
+            Dim sync As New TimeSync()
+            sync.SetNewTime(dt.Year, dt.Month, dt.DayOfWeek, dt.Day, dt.Hour, dt.Minute, dt.Second, dt.Millisecond)
             ' Listeners get the time as received from the server, not the local value that was
             ' set.
             RaiseEvent OnTimeReceived(CDate(e.currentTime), CDate(e.ReceivedAt))
