@@ -23,20 +23,20 @@ Class TimeSync
     End Structure
 
     Public Sub SetNewTime(ByVal year As Short, ByVal month As Short, ByVal dotw As Short, ByVal day As Short, ByVal hour As Short, ByVal minute As Short, ByVal second As Short, ByVal ms As Short)
-        Dim x As SYSTEMTIME
-        'set the members of the structure x
-        x.year = year
-        x.month = month
+        Dim time As SYSTEMTIME
+        'set the members of the structure time
+        time.year = year
+        time.month = month
         ' 0 means Sunday, which matches the .NET DayOfWeek values.
-        x.dayOfWeek = dotw
-        x.day = day
-        x.hour = hour
-        x.minute = minute
-        x.second = second
-        x.milliseconds = ms
+        time.dayOfWeek = dotw
+        time.day = day
+        time.hour = hour
+        time.minute = minute
+        time.second = second
+        time.milliseconds = ms
         Try
 
-            SetLocalTime(x) 'Call the function
+            SetLocalTime(time) 'Call the function
         Catch ex As Exception
 
         End Try
