@@ -413,9 +413,9 @@ Public Class AuditWorker
                         Dim response = sdcClient.PostAsync("/api/v3/db/update?fileName=" & auditPackage.filename & "&status=" & 4, Nothing).Result.Content.ReadAsStringAsync().Result
                         If response IsNot Nothing Then
                             Try
-                                Dim jsonString As Object = JsonConvert.DeserializeObject(Of Dynamic.ExpandoObject)(response)
+                                Dim parsedResponse As Object = JsonConvert.DeserializeObject(Of Dynamic.ExpandoObject)(response)
 
-                                If jsonString.status <> "ok" Then
+                                If parsedResponse.status <> "ok" Then
                                     'audit failed
                                     NetworkWorker.LogToFile("Status not ok")
                                 Else

@@ -31,11 +31,11 @@ Implements IServiceFinalizer(Of String)
             Dim response As String = sdcClient.GetStringAsync("/api/v3/invoices/" & invoiceId).Result
 
             If response IsNot Nothing Then
-                Dim jsonString As Object = JsonConvert.DeserializeObject(Of Dynamic.ExpandoObject)(response)
+                Dim parsedResponse As Object = JsonConvert.DeserializeObject(Of Dynamic.ExpandoObject)(response)
 
-                If jsonString IsNot Nothing Then
-                    If jsonString IsNot Nothing Then
-                        verificationUrl = jsonString.verificationUrl
+                If parsedResponse IsNot Nothing Then
+                    If parsedResponse IsNot Nothing Then
+                        verificationUrl = parsedResponse.verificationUrl
                     End If
                 End If
             End If
