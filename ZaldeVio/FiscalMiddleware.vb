@@ -165,15 +165,15 @@ Public Class FiscalMiddleware
                             If Not Directory.Exists(AppConfiguration.GetInstance().FiscalMiddleWarePath & "\Export\" & AppConfiguration.GetInstance().UID & "\") Then
                                 Directory.CreateDirectory(AppConfiguration.GetInstance().FiscalMiddleWarePath & "\Export\" & AppConfiguration.GetInstance().UID & "\")
                             End If
-                            Dim bkpImportFile As String
-                            bkpImportFile = JsonConvert.SerializeObject(response, Formatting.Indented)
+                            Dim replyJson As String
+                            replyJson = JsonConvert.SerializeObject(response, Formatting.Indented)
                             ' A fiscalized reply is saved as <invoiceNumber>.json. Any other reply
                             ' is saved as <requestId>_error.json. Path.GetFileName strips any folder
                             ' parts from either.
                             If CType(response, IDictionary(Of String, Object)).ContainsKey("mrc") Then
-                                File.WriteAllText(AppConfiguration.GetInstance().FiscalMiddleWarePath & "\Export\" & AppConfiguration.GetInstance().UID & "\" & Path.GetFileName(response.invoiceNumber) & ".json", bkpImportFile)
+                                File.WriteAllText(AppConfiguration.GetInstance().FiscalMiddleWarePath & "\Export\" & AppConfiguration.GetInstance().UID & "\" & Path.GetFileName(response.invoiceNumber) & ".json", replyJson)
                             Else
-                                File.WriteAllText(AppConfiguration.GetInstance().FiscalMiddleWarePath & "\Export\" & AppConfiguration.GetInstance().UID & "\" & Path.GetFileName(item.requestId) & "_error.json", bkpImportFile)
+                                File.WriteAllText(AppConfiguration.GetInstance().FiscalMiddleWarePath & "\Export\" & AppConfiguration.GetInstance().UID & "\" & Path.GetFileName(item.requestId) & "_error.json", replyJson)
                             End If
                             ' The file the item was read from goes only once its reply is saved.
                             File.Delete(importFile)
