@@ -66,7 +66,6 @@ Public Class FiscalMiddleware
             Dim files = allFiles.OrderByDescending(Function(z) New FileInfo(z).LastWriteTime).ToArray.Skip(iOffset).Take(iLimit).ToArray
             For Each jsonFile As String In files
                 If Fiscalized.Contains(jsonFile) Then Continue For
-                Dim obj As New FileInfo(jsonFile)
                 ' A malformed file is logged and left where it is; the others are still queued.
                 Try
                     Dim fileContent As Object = JsonConvert.DeserializeObject(Of Dynamic.ExpandoObject)(File.ReadAllText(jsonFile))
