@@ -163,7 +163,7 @@ Public Class AuditWorker
             Return DataSource
         End Function
 
-        Public Function GetNext(Of InvoiceDbItem)() As InvoiceDbItem _
+        Public Function GetNext(Of T)() As T _
             Implements IServiceDataSource.GetNext
             Return GetNextAuditPackage()
         End Function

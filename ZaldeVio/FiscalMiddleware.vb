@@ -85,9 +85,9 @@ Public Class FiscalMiddleware
         ''' Items are taken from the front, so the newest file goes first. Nothing is returned when
         ''' the queue is empty, which ends the loop in Work.
         ''' </summary>
-        Public Function GetNext(Of ExpandoObject)() As ExpandoObject Implements IServiceDataSource.GetNext
+        Public Function GetNext(Of T)() As T Implements IServiceDataSource.GetNext
             If DataSource.Count > 0 Then
-                Dim returnValue As ExpandoObject = DataSource.Item(0)
+                Dim returnValue As T = DataSource.Item(0)
                 DataSource.RemoveAt(0)
                 Return returnValue
             End If
