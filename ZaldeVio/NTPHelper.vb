@@ -4,7 +4,7 @@ Imports System.Threading 'Convert time from UTC to Local time
 Class NTPHelper
     Public Delegate Function NtpTimeReceivedHandler() As EventHandler(Of NtpTimeReceivedEventArgs)
     Public Shared Property NTP_Server As String = "0.pool.ntp.org"
-    Public Shared Event OnTimeReceived(ByVal e As DateTime, ByVal receivedAt As DateTime)
+    Public Shared Event OnTimeReceived(ByVal currentTime As DateTime, ByVal receivedAt As DateTime)
     Public Shared Sub GetAccurateTime()
         Dim client As New NtpClient(NTP_Server)
         client.BeginRequestTime()
