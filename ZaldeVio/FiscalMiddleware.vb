@@ -269,9 +269,9 @@ Public Class InvoiceBackupWorker
     Public Sub PostInvoice(invoiceId As String, url As String)
         Dim client = New HttpClient
         Dim cloudUri As String = Common.GetCloudUri()
-        Dim uri As String = ""
+        Dim apiRootPath As String = ""
         If cloudUri.Contains("/updater") Then
-            uri = "/updater"
+            apiRootPath = "/updater"
             client.BaseAddress = New Uri("https://" + (New Uri(cloudUri)).Host)
         Else
             client.BaseAddress = New Uri(cloudUri)
@@ -288,7 +288,7 @@ Public Class InvoiceBackupWorker
                 request.UID = idParts(0)
             End If
             request.VerificationUrl = url
-            Dim response = client.PostAsync(uri + "/api/invoices/backup", New StringContent(JsonConvert.SerializeObject(request), Encoding.UTF8, "application/json")).Result
+            Dim response = client.PostAsync(apiRootPath + "/api/invoices/backup", New StringContent(JsonConvert.SerializeObject(request), Encoding.UTF8, "application/json")).Result
         Catch ex As Exception
 
         End Try
@@ -297,10 +297,10 @@ Public Class InvoiceBackupWorker
     Public Sub PostAudit(audit As Object, url As String)
         Dim client = New HttpClient
         Dim cloudUri As String = Common.GetCloudUri()
-        Dim uri As String = ""
+        Dim apiRootPath As String = ""
         ' This uses the same rebasing as PostInvoice.
         If cloudUri.Contains("/updater") Then
-            uri = "/updater"
+            apiRootPath = "/updater"
             client.BaseAddress = New Uri("https://" + (New Uri(cloudUri)).Host)
         Else
             client.BaseAddress = New Uri(cloudUri)
@@ -308,7 +308,7 @@ Public Class InvoiceBackupWorker
 
         Try
             client.DefaultRequestHeaders.UserAgent.Add(New Headers.ProductInfoHeaderValue("FoxHound", AppConfiguration.GetInstance().Version))
-            Dim response = client.PostAsync(uri + "/api/invoices/backup", New StringContent(JsonConvert.SerializeObject(audit), Encoding.UTF8, "application/json")).Result
+            Dim response = client.PostAsync(apiRootPath + "/api/invoices/backup", New StringContent(JsonConvert.SerializeObject(audit), Encoding.UTF8, "application/json")).Result
         Catch ex As Exception
 
         End Try
