@@ -66,7 +66,6 @@ Public Class FiscalMiddleware
             Dim files = allFiles.OrderByDescending(Function(z) New FileInfo(z).LastWriteTime).ToArray.Skip(iOffset).Take(iLimit).ToArray
             For Each jsonFile As String In files
                 If Fiscalized.Contains(jsonFile) Then Continue For
-                Dim obj As New FileInfo(jsonFile)
                 ' A malformed file is logged and left where it is; the others are still queued.
                 Try
                     Dim fileContent As Object = JsonConvert.DeserializeObject(Of Dynamic.ExpandoObject)(File.ReadAllText(jsonFile))
@@ -86,9 +85,9 @@ Public Class FiscalMiddleware
         ''' Items are taken from the front, so the newest file goes first. Nothing is returned when
         ''' the queue is empty, which ends the loop in Work.
         ''' </summary>
-        Public Function GetNext(Of ExpandoObject)() As ExpandoObject Implements IServiceDataSource.GetNext
+        Public Function GetNext(Of T)() As T Implements IServiceDataSource.GetNext
             If DataSource.Count > 0 Then
-                Dim returnValue As ExpandoObject = DataSource.Item(0)
+                Dim returnValue As T = DataSource.Item(0)
                 DataSource.RemoveAt(0)
                 Return returnValue
             End If
@@ -107,21 +106,21 @@ Public Class FiscalMiddleware
 
     Public Property IsAvailable As Boolean Implements IServiceWorker(Of ExpandoObject).IsAvailable
 
-    Public Sub New(ByVal CleanupTimespan As TimeSpan)
-        DataSource = New FiscalMiddlewareDataSource(CleanupTimespan)
+    Public Sub New(ByVal fileCheckInterval As TimeSpan)
+        DataSource = New FiscalMiddlewareDataSource(fileCheckInterval)
     End Sub
 
     Private Function Fiscalize(request As Dynamic.ExpandoObject) As Dynamic.ExpandoObject
-        Dim telemetryClient = New HttpClient
+        Dim sdcClient = New HttpClient
         Try
-            telemetryClient.BaseAddress = New Uri(Common.GetSDCUri)
-            telemetryClient.DefaultRequestHeaders.UserAgent.Add(New Headers.ProductInfoHeaderValue("FoxHound", AppConfiguration.GetInstance.Version))
+            sdcClient.BaseAddress = New Uri(Common.GetSDCUri)
+            sdcClient.DefaultRequestHeaders.UserAgent.Add(New Headers.ProductInfoHeaderValue("FoxHound", AppConfiguration.GetInstance.Version))
 
             Dim json = JsonConvert.SerializeObject(request, Formatting.Indented)
 
             ' This blocks on Result. The body is parsed whatever the HTTP status, so an error
             ' reply without "mrc" is reported as an error rather than thrown.
-            Dim response = telemetryClient.PostAsync("/api/v3/invoices", New StringContent(json, Encoding.UTF8, "application/json")).Result.Content.ReadAsStringAsync().Result
+            Dim response = sdcClient.PostAsync("/api/v3/invoices", New StringContent(json, Encoding.UTF8, "application/json")).Result.Content.ReadAsStringAsync().Result
             If response IsNot Nothing Then
                 Dim result As Object = JsonConvert.DeserializeObject(Of Dynamic.ExpandoObject)(response)
                 If result IsNot Nothing Then
@@ -139,7 +138,7 @@ Public Class FiscalMiddleware
             End If
         Catch ex As Exception
         End Try
-        telemetryClient.Dispose()
+        sdcClient.Dispose()
         Return Nothing
     End Function
 
@@ -165,15 +164,15 @@ Public Class FiscalMiddleware
                             If Not Directory.Exists(AppConfiguration.GetInstance().FiscalMiddleWarePath & "\Export\" & AppConfiguration.GetInstance().UID & "\") Then
                                 Directory.CreateDirectory(AppConfiguration.GetInstance().FiscalMiddleWarePath & "\Export\" & AppConfiguration.GetInstance().UID & "\")
                             End If
-                            Dim bkpImportFile As String
-                            bkpImportFile = JsonConvert.SerializeObject(response, Formatting.Indented)
+                            Dim replyJson As String
+                            replyJson = JsonConvert.SerializeObject(response, Formatting.Indented)
                             ' A fiscalized reply is saved as <invoiceNumber>.json. Any other reply
                             ' is saved as <requestId>_error.json. Path.GetFileName strips any folder
                             ' parts from either.
                             If CType(response, IDictionary(Of String, Object)).ContainsKey("mrc") Then
-                                File.WriteAllText(AppConfiguration.GetInstance().FiscalMiddleWarePath & "\Export\" & AppConfiguration.GetInstance().UID & "\" & Path.GetFileName(response.invoiceNumber) & ".json", bkpImportFile)
+                                File.WriteAllText(AppConfiguration.GetInstance().FiscalMiddleWarePath & "\Export\" & AppConfiguration.GetInstance().UID & "\" & Path.GetFileName(response.invoiceNumber) & ".json", replyJson)
                             Else
-                                File.WriteAllText(AppConfiguration.GetInstance().FiscalMiddleWarePath & "\Export\" & AppConfiguration.GetInstance().UID & "\" & Path.GetFileName(item.requestId) & "_error.json", bkpImportFile)
+                                File.WriteAllText(AppConfiguration.GetInstance().FiscalMiddleWarePath & "\Export\" & AppConfiguration.GetInstance().UID & "\" & Path.GetFileName(item.requestId) & "_error.json", replyJson)
                             End If
                             ' The file the item was read from goes only once its reply is saved.
                             File.Delete(importFile)
@@ -222,7 +221,6 @@ Public Class InvoiceBackupWorker
     Public Function GetInvoice(invoiceId As String) As Dynamic.ExpandoObject
         Dim client = New HttpClient
         client.BaseAddress = New Uri(Common.GetSDCUri())
-        Dim results = Nothing
 
         Try
             client.DefaultRequestHeaders.UserAgent.Add(New Headers.ProductInfoHeaderValue("FoxHound", AppConfiguration.GetInstance().Version))
@@ -239,14 +237,13 @@ Public Class InvoiceBackupWorker
 
         client.Dispose()
 
-        Return results
+        Return Nothing
     End Function
 
     Public Function GetAuditFile(invoiceId As String) As Dynamic.ExpandoObject
         Dim client = New HttpClient
         ' Trim("/") removes slashes at both ends of the base address.
         client.BaseAddress = New Uri(Common.GetSDCUri.Trim("/"))
-        Dim results = Nothing
 
         Try
             client.DefaultRequestHeaders.UserAgent.Add(New Headers.ProductInfoHeaderValue("FoxHound", AppConfiguration.GetInstance().Version))
@@ -267,14 +264,14 @@ Public Class InvoiceBackupWorker
 
         client.Dispose()
 
-        Return results
+        Return Nothing
     End Function
     Public Sub PostInvoice(invoiceId As String, url As String)
         Dim client = New HttpClient
         Dim cloudUri As String = Common.GetCloudUri()
-        Dim uri As String = ""
+        Dim apiRootPath As String = ""
         If cloudUri.Contains("/updater") Then
-            uri = "/updater"
+            apiRootPath = "/updater"
             client.BaseAddress = New Uri("https://" + (New Uri(cloudUri)).Host)
         Else
             client.BaseAddress = New Uri(cloudUri)
@@ -286,12 +283,12 @@ Public Class InvoiceBackupWorker
             request.FiscalId = invoiceId
             ' An id with exactly three dash-separated parts supplies its first part as UID. Any
             ' other shape leaves UID unset.
-            Dim uid = invoiceId.Split("-")
-            If uid.Length = 3 Then
-                request.UID = uid(0)
+            Dim idParts = invoiceId.Split("-")
+            If idParts.Length = 3 Then
+                request.UID = idParts(0)
             End If
             request.VerificationUrl = url
-            Dim response = client.PostAsync(uri + "/api/invoices/backup", New StringContent(JsonConvert.SerializeObject(request), Encoding.UTF8, "application/json")).Result
+            Dim response = client.PostAsync(apiRootPath + "/api/invoices/backup", New StringContent(JsonConvert.SerializeObject(request), Encoding.UTF8, "application/json")).Result
         Catch ex As Exception
 
         End Try
@@ -300,10 +297,10 @@ Public Class InvoiceBackupWorker
     Public Sub PostAudit(audit As Object, url As String)
         Dim client = New HttpClient
         Dim cloudUri As String = Common.GetCloudUri()
-        Dim uri As String = ""
+        Dim apiRootPath As String = ""
         ' This uses the same rebasing as PostInvoice.
         If cloudUri.Contains("/updater") Then
-            uri = "/updater"
+            apiRootPath = "/updater"
             client.BaseAddress = New Uri("https://" + (New Uri(cloudUri)).Host)
         Else
             client.BaseAddress = New Uri(cloudUri)
@@ -311,7 +308,7 @@ Public Class InvoiceBackupWorker
 
         Try
             client.DefaultRequestHeaders.UserAgent.Add(New Headers.ProductInfoHeaderValue("FoxHound", AppConfiguration.GetInstance().Version))
-            Dim response = client.PostAsync(uri + "/api/invoices/backup", New StringContent(JsonConvert.SerializeObject(audit), Encoding.UTF8, "application/json")).Result
+            Dim response = client.PostAsync(apiRootPath + "/api/invoices/backup", New StringContent(JsonConvert.SerializeObject(audit), Encoding.UTF8, "application/json")).Result
         Catch ex As Exception
 
         End Try
