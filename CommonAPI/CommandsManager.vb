@@ -21,7 +21,7 @@ Public Class CommandsManager
   End Function
 
   Sub updateStatus(id As Integer, status As Integer)
-    CType(iManager, ICommandManager).updateStatus(id, status)
+    iManager.updateStatus(id, status)
   End Sub
 
 End Class
