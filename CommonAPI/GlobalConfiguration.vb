@@ -21,7 +21,7 @@ Public Class GlobalConfiguration
 
     Public Shared Property APP_STATE_FILE = "state.json"
     Public Shared Property ProjectPath As String = "data\LILLYSRB\RclService AM\"
-    Public Shared Property ClientCode As ClientCodes = -1
+    Public Shared Property ClientCode As ClientCodes = ClientCodes.ALL
     Public Shared Property StateFile As String = "stateDesk.json"
     Public Shared Property EncryptConfig As Boolean = True
 
