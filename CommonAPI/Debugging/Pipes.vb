@@ -11,7 +11,7 @@ Namespace Debugging
             Dim t As New Thread(Sub(state)
 
                                     ' Queued before Main runs, numbered as pushToPipe numbers.
-                                    PipeServer.dataToSend.Add(New PipeServer.PipeData(PipeServer.NextID(), "SYNC", 1))
+                                    PipeServer.dataToSend.Add(New PipeServer.PipeData(PipeServer.NextID(), "SYNC", PipeServer.Deployment.CommandsEnum.SYNC))
 
                                     PipeServer.Main()
 
