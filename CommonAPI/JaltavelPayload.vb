@@ -66,12 +66,12 @@ Public Class JaltavelPayload
     Public Shared Function Load(ByVal path As String) As JaltavelPayload
         If System.IO.File.Exists(path) Then
 
-            Dim roj As String = System.IO.File.ReadAllText(path)
-            Dim jobj As JaltavelPayload = JsonConvert.DeserializeObject(Of JaltavelPayload)(roj)
+            Dim json As String = System.IO.File.ReadAllText(path)
+            Dim payload As JaltavelPayload = JsonConvert.DeserializeObject(Of JaltavelPayload)(json)
 
-            jobj.ProjectPath = path
+            payload.ProjectPath = path
 
-            Return jobj
+            Return payload
         Else
             Return Nothing
         End If
