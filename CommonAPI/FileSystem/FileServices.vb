@@ -152,14 +152,14 @@ Public Class FileServices
             ' startFolder\actions.json.
             Me.dataFilter = DataFilter.LoadFilters(startFolder & "\" & IO.Path.GetFileName(filters))
         Else
-            Dim flkfr As String
+            Dim resolvedFolder As String
             ' A bare folder name with no backslash is taken to sit under ProjectPath.
             If startFolder.Contains("\") = False Then
-                flkfr = Me.resolvePath(GlobalConfiguration.ProjectPath & "\" & startFolder, GlobalConfiguration.ProjectPath)
+                resolvedFolder = Me.resolvePath(GlobalConfiguration.ProjectPath & "\" & startFolder, GlobalConfiguration.ProjectPath)
             Else
-                flkfr = Me.resolvePath(startFolder, GlobalConfiguration.ProjectPath)
+                resolvedFolder = Me.resolvePath(startFolder, GlobalConfiguration.ProjectPath)
             End If
-            Me.dataFilter = DataFilter.LoadFilters(flkfr)
+            Me.dataFilter = DataFilter.LoadFilters(resolvedFolder)
 
             If Me.dataFilter IsNot Nothing Then
 
@@ -169,7 +169,7 @@ Public Class FileServices
                     Me.dataFilter = DataFilter.LoadFilters(AppDomain.CurrentDomain.BaseDirectory & "\" & filters)
                 End If
             End If
-            Me.workingFolder = New DirectoryInfo(flkfr)
+            Me.workingFolder = New DirectoryInfo(resolvedFolder)
         End If
 
         If Me.dataFilter.Filters.Count = 0 Then
