@@ -351,7 +351,7 @@ Public Class FileServices
     ''' <summary>
     ''' Returns True for rooted paths such as "C:\x" or "\\srv\s".
     ''' </summary>
-    Public Function isRelativePath(path As String)
+    Public Function isRootedPath(path As String)
         Return System.IO.Path.IsPathRooted(path)
     End Function
 
@@ -361,7 +361,7 @@ Public Class FileServices
     ''' </summary>
     Public Function getRelativePath(path As String, relativeTo As String) As String
         Dim retPath As String = ""
-        If Me.isRelativePath(path) = False Then
+        If Me.isRootedPath(path) = False Then
             retPath = relativeTo & "\" & path
         Else
             retPath = relativeTo & "\" & path.Replace(relativeTo, "")
