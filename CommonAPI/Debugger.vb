@@ -13,8 +13,7 @@ Public Class Debugger
             Dim folderPath As String = System.IO.Path.GetDirectoryName(System.AppDomain.CurrentDomain.BaseDirectory)
             Dim assemblyPath As String = System.IO.Path.Combine(folderPath & "\dlls\", New System.Reflection.AssemblyName(args.Name).Name & ".dll")
             If System.IO.File.Exists(assemblyPath) = False Then Return Nothing
-            Dim assembly As System.Reflection.Assembly = System.Reflection.Assembly.LoadFrom(assemblyPath)
-            Return assembly
+            Return System.Reflection.Assembly.LoadFrom(assemblyPath)
         End Function
 
     End Class
