@@ -133,9 +133,9 @@ Public Class Debugger
             item.Status = 0
             Dim notRequiredData As PipeServer.PipeData = Nothing
             ' If several items share an ID, only the last match is removed.
-            For Each itemo As PipeServer.PipeData In PipeServer.dataToSend
-                If item.ID = itemo.ID Then
-                    notRequiredData = itemo
+            For Each queuedItem As PipeServer.PipeData In PipeServer.dataToSend
+                If item.ID = queuedItem.ID Then
+                    notRequiredData = queuedItem
                 End If
             Next
             If Not notRequiredData Is Nothing Then
