@@ -55,8 +55,7 @@ Partial Public Class GlobalConfiguration
             If Directory.Exists(path) Then
                 Dim foundData = Directory.GetFiles(path, "data.json", SearchOption.AllDirectories)
                 For Each fl In foundData
-                    Dim pt = fl
-                    Dim p = payloadUtils.Load(pt, False, True)
+                    Dim p = payloadUtils.Load(fl, False, True)
                     If p IsNot Nothing Then
                         If args.ContainsKey(JALTAVELClients.GetClientCode(p.Client)) Then
                             If Not args(JALTAVELClients.GetClientCode(p.Client)).ContainsKey(p.Name.ToLower) Then
