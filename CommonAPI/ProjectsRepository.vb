@@ -51,25 +51,25 @@ Partial Public Class GlobalConfiguration
         ''' </summary>
         Public Function GetProjects(ByVal path As String) As Dictionary(Of String, Dictionary(Of String, String))
             Dim payloadUtils = New PayloadParser
-            Dim args = New Dictionary(Of String, Dictionary(Of String, String))
+            Dim projects = New Dictionary(Of String, Dictionary(Of String, String))
             If Directory.Exists(path) Then
                 Dim foundData = Directory.GetFiles(path, "data.json", SearchOption.AllDirectories)
                 For Each fl In foundData
                     Dim p = payloadUtils.Load(fl, False, True)
                     If p IsNot Nothing Then
-                        If args.ContainsKey(JALTAVELClients.GetClientCode(p.Client)) Then
-                            If Not args(JALTAVELClients.GetClientCode(p.Client)).ContainsKey(p.Name.ToLower) Then
-                                args(JALTAVELClients.GetClientCode(p.Client)).Add(p.Name.ToLower, p.Version)
+                        If projects.ContainsKey(JALTAVELClients.GetClientCode(p.Client)) Then
+                            If Not projects(JALTAVELClients.GetClientCode(p.Client)).ContainsKey(p.Name.ToLower) Then
+                                projects(JALTAVELClients.GetClientCode(p.Client)).Add(p.Name.ToLower, p.Version)
                             End If
                         Else
-                            args.Add(JALTAVELClients.GetClientCode(p.Client), New Dictionary(Of String, String))
-                            args(JALTAVELClients.GetClientCode(p.Client)).Add((p.Name.ToLower), p.Version)
+                            projects.Add(JALTAVELClients.GetClientCode(p.Client), New Dictionary(Of String, String))
+                            projects(JALTAVELClients.GetClientCode(p.Client)).Add((p.Name.ToLower), p.Version)
                         End If
                     End If
                 Next
             End If
 
-            Return args
+            Return projects
         End Function
 
         ''' <summary>
