@@ -1,7 +1,5 @@
 Imports System.IO
 Imports System.ServiceProcess
-Imports CommonAPI.Web
-Imports CommonAPI.TAMALECommands
 
 Partial Public Class GlobalConfiguration
 

@@ -1,4 +1,3 @@
-Imports CommonAPI.Core
 Imports CommonAPI.FileSystem
 Imports CommonAPI.Management
 Imports System.Runtime.CompilerServices

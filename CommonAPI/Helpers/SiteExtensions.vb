@@ -1,4 +1,3 @@
-Imports CommonAPI.Core
 Imports CommonAPI.Management
 Imports CommonAPI.Helpers
 Imports System.Runtime.CompilerServices
