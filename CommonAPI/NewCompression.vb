@@ -30,12 +30,12 @@ Public Class NewCompression
         Return res
     End Function
 
-    Public Function DeCompressFolder(src As String, desc As String) As Boolean
+    Public Function DeCompressFolder(src As String, dest As String) As Boolean
         Dim res As Boolean = False
         ' Read runs outside the Try, so an unreadable archive throws instead of giving False.
         Using zip As ZipFile = ZipFile.Read(src)
             Try
-                Dim basePath As String = IO.Path.GetFullPath(If(String.IsNullOrEmpty(desc), ".", desc))
+                Dim basePath As String = IO.Path.GetFullPath(If(String.IsNullOrEmpty(dest), ".", dest))
                 ' The trailing separator stops "C:\out" from also matching entries that land in
                 ' "C:\outside".
                 If Not basePath.EndsWith(IO.Path.DirectorySeparatorChar.ToString()) Then
@@ -49,7 +49,7 @@ Public Class NewCompression
                         Throw New IO.IOException("Archive entry is outside of the destination folder: " & entry.FileName)
                     End If
                 Next
-                zip.ExtractAll(desc, ExtractExistingFileAction.OverwriteSilently)
+                zip.ExtractAll(dest, ExtractExistingFileAction.OverwriteSilently)
                 res = True
             Catch ex As Exception
                 res = False
