@@ -40,22 +40,22 @@ Namespace Configuration
         Public Function GetLatestLog(name As String) As Object
             ' The file name of the first target that names one; Nothing when the config file is
             ' missing or no target does.
-            Dim tmp As String = CType(getNLogConfig(name), System.Xml.XmlDocument)?.SelectSingleNode("//*[@fileName]")?.Attributes("fileName").Value
-            If tmp Is Nothing Then Return ""
+            Dim logFile As String = CType(getNLogConfig(name), System.Xml.XmlDocument)?.SelectSingleNode("//*[@fileName]")?.Attributes("fileName").Value
+            If logFile Is Nothing Then Return ""
             ' The untouched template file name means no log path was set, so no log file is read.
-            If tmp = "c:/Logs/ChangeThisLogName-${shortdate}.log" Then
+            If logFile = "c:/Logs/ChangeThisLogName-${shortdate}.log" Then
                 Debugger.Log("Your NLOG settings is wrong. @ " & name)
                 Debugger.Log("- Line: @ c:/Logs/ChangeThisLogName-${shortdate}.log")
 
                 Return ""
             End If
             ' ${shortdate} becomes today's date as NLog writes it, yyyy-MM-dd, so March 5 gives -03-05.
-            tmp = tmp.Replace("${shortdate}", Now.ToString("yyyy-MM-dd"))
-            If File.Exists(tmp) Then
+            logFile = logFile.Replace("${shortdate}", Now.ToString("yyyy-MM-dd"))
+            If File.Exists(logFile) Then
 
-                Debugger.Log("Found NLOG file @ " & tmp)
-                Dim tmpdata = File.ReadAllText(tmp)
-                If tmpdata IsNot Nothing Then Return tmpdata
+                Debugger.Log("Found NLOG file @ " & logFile)
+                Dim logText = File.ReadAllText(logFile)
+                If logText IsNot Nothing Then Return logText
 
             End If
 
