@@ -14,7 +14,7 @@ Namespace Data
         ''' MODIFIED, and the list is empty when nothing matches.
         ''' </summary>
         Public Function GetCommands(clientID As String, project As String, name As String) As List(Of CloudCommand)
-            Dim tmp As New List(Of CloudCommand)
+            Dim result As New List(Of CloudCommand)
             Dim sqlConnection1 As New SqlConnection(db.SQL_CNN)
             Dim cmd As SqlCommand
             ' Each optional clause uses the same IsNullOrEmpty test as the parameter added below.
@@ -44,12 +44,12 @@ Namespace Data
                         .Value = reader.GetNullableValue(Of String)("value"),
                         .Modified = reader("Modified")
                     }
-                    tmp.Add(command)
+                    result.Add(command)
                 Loop
             End If
             sqlConnection1.Close()
             sqlConnection1.Dispose()
-            Return tmp
+            Return result
         End Function
 
         ''' <summary>
