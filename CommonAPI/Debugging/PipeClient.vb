@@ -26,18 +26,18 @@ Namespace Debugging
 
                     Using pstream As StreamReader = New StreamReader(clientStream)
 
-                        Dim temp As String = Nothing
+                        Dim line As String = Nothing
                         Do
                             Debug.WriteLine("[CLIENT] Wait for sync...")
-                            temp = pstream.ReadLine()
+                            line = pstream.ReadLine()
                             ' Every line is raised before the loop test, including the final
                             ' Nothing at end of stream.
-                            RaiseEvent serverResponse(temp)
+                            RaiseEvent serverResponse(line)
 
-                        Loop While temp IsNot Nothing AndAlso Not temp.StartsWith("SYNC")
+                        Loop While line IsNot Nothing AndAlso Not line.StartsWith("SYNC")
                         ' The loop also ends on end of stream or a line that only starts with
                         ' SYNC. Only an exact SYNC line counts as success.
-                        If temp = "SYNC" Then
+                        If line = "SYNC" Then
                             Dim ok As Boolean = True
                             Debug.WriteLine("Sync ok")
                         End If
