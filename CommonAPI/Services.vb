@@ -8,12 +8,12 @@ Public Class JaltavelDesktopApp
     End Property
 
     Public Function GetFileVersion() As String
-        Dim Server As New FileSystem.FileVersionService
+        Dim versionService As New FileSystem.FileVersionService
         ' An empty Source falls back to PhysicalPath; either is taken as the folder that holds
         ' Executable.
         Dim F As String = If(Source = "", PhysicalPath, Source) & "\" & Executable
         If System.IO.File.Exists(F) Then
-            Return Server.getFileVersion(F).Version
+            Return versionService.getFileVersion(F).Version
         Else
             Return ""
         End If
