@@ -129,8 +129,7 @@ Public Module PayloadExtensions
             For Each s In dst.Sites
                 For Each a In s.Applications
                     ' The comparison ignores case, so "Api" and "api" both select the same app.
-                    Dim c = (String.IsNullOrEmpty(appName) OrElse appName.ToLower = a.Name.ToLower)
-                    If c Then
+                    If String.IsNullOrEmpty(appName) OrElse appName.ToLower = a.Name.ToLower Then
                         If srcDict.ContainsKey(a.Name.ToLower) Then
                             If CopyData Then
                                 ' Copy failures on a name match reach the caller, as on a path
@@ -173,8 +172,7 @@ Public Module PayloadExtensions
 
             For Each s In dst.Services
                 For Each a As JaltavelServiceApp In s.Applications
-                    Dim c = (String.IsNullOrEmpty(appName) OrElse appName.ToLower = a.Name.ToLower)
-                    If c Then
+                    If String.IsNullOrEmpty(appName) OrElse appName.ToLower = a.Name.ToLower Then
                         If srcDict.ContainsKey(a.Name.ToLower) Then
                             If CopyData Then
                                 Try
