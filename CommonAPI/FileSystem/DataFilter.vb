@@ -92,15 +92,13 @@ Public Class DataFilter
 
         If filename = "" Then
             If checkHash(path) And path <> "" Then
-                Dim e As Filter = _FilterKeys(getHash(path))
-                action = e
+                action = _FilterKeys(getHash(path))
             End If
 
         End If
 
         If checkHash(path & "\" & filename) Then
-            Dim e As Filter = _FilterKeys(getHash(path & "\" & filename))
-            action = e
+            action = _FilterKeys(getHash(path & "\" & filename))
         Else
             'ext filer
             For Each e As Filter In _FilterKeys.Values
