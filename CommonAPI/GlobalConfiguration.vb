@@ -4,18 +4,18 @@ Imports Newtonsoft.Json
 Imports CommonAPI.JALTAVELClients
 
 Public Class GlobalConfiguration
-    Private Shared Property _appStat As AppState
+    Private Shared Property _appState As AppState
 
     ''' <summary>
     ''' Created on first read. After Nothing is assigned, the next read returns a fresh AppState.
     ''' </summary>
     Public Shared Property AppState As AppState
         Get
-            If _appStat Is Nothing Then _appStat = New AppState()
-            Return _appStat
+            If _appState Is Nothing Then _appState = New AppState()
+            Return _appState
         End Get
         Set(value As AppState)
-            _appStat = value
+            _appState = value
         End Set
     End Property
 
