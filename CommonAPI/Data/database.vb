@@ -71,29 +71,29 @@ Public Class Database
             cmdComand.Parameters.Add(New SqlClient.SqlParameter("@computerID", computerID))
         End If
         cnnConnection.Open()
-        Dim sdrServices As SqlClient.SqlDataReader = cmdComand.ExecuteReader()
-        Dim lstServices As New List(Of CloudConfig)
-        If (sdrServices.HasRows) Then
-            While (sdrServices.Read())
+        Dim sdrConfigs As SqlClient.SqlDataReader = cmdComand.ExecuteReader()
+        Dim lstConfigs As New List(Of CloudConfig)
+        If (sdrConfigs.HasRows) Then
+            While (sdrConfigs.Read())
                 Dim srv As New CloudConfig
                 ' Columns are read by name, so renaming a column in config breaks the mapping
                 ' here.
-                srv.ID = sdrServices.GetValue(Of Integer)("id")
-                srv.Name = sdrServices.GetNullableValue(Of String)("name")
-                srv.Value = sdrServices.GetNullableValue(Of String)("value")
-                srv.Key = sdrServices.GetNullableValue(Of String)("key")
-                srv.Section = sdrServices.GetNullableValue(Of String)("section")
-                srv.Parser = sdrServices.GetNullableValue(Of String)("parser")
-                srv.File = sdrServices.GetNullableValue(Of String)("file")
-                srv.Project = sdrServices.GetNullableValue(Of String)("project")
-                srv.Client = sdrServices.GetNullableValue(Of Integer)("client")
-                srv.computerID = sdrServices.GetNullableValue(Of String)("computerid")
-                lstServices.Add(srv)
+                srv.ID = sdrConfigs.GetValue(Of Integer)("id")
+                srv.Name = sdrConfigs.GetNullableValue(Of String)("name")
+                srv.Value = sdrConfigs.GetNullableValue(Of String)("value")
+                srv.Key = sdrConfigs.GetNullableValue(Of String)("key")
+                srv.Section = sdrConfigs.GetNullableValue(Of String)("section")
+                srv.Parser = sdrConfigs.GetNullableValue(Of String)("parser")
+                srv.File = sdrConfigs.GetNullableValue(Of String)("file")
+                srv.Project = sdrConfigs.GetNullableValue(Of String)("project")
+                srv.Client = sdrConfigs.GetNullableValue(Of Integer)("client")
+                srv.computerID = sdrConfigs.GetNullableValue(Of String)("computerid")
+                lstConfigs.Add(srv)
             End While
         End If
         cnnConnection.Close()
         cnnConnection.Dispose()
-        Return lstServices
+        Return lstConfigs
     End Function
     ''' <summary>
     ''' A row matches on project, client, computerID, name and key. An empty Section or File matches
@@ -101,7 +101,7 @@ Public Class Database
     ''' parser matches.
     ''' </summary>
     Function doesConfigExists(srv As CloudConfig) As Boolean
-        Dim serviceExists As Boolean = False
+        Dim configExists As Boolean = False
 
         Dim cnnConnection As New SqlClient.SqlConnection(db.SQL_CNN)
         Dim cmdComand As New SqlClient.SqlCommand("select * from config where 
@@ -135,14 +135,14 @@ Public Class Database
         cmdComand.Parameters.Add(New SqlClient.SqlParameter("@computerID", srv.computerID))
 
         cnnConnection.Open()
-        Dim sdrServices As SqlClient.SqlDataReader = cmdComand.ExecuteReader()
+        Dim sdrConfigs As SqlClient.SqlDataReader = cmdComand.ExecuteReader()
         Dim lstServices As New List(Of CloudService)
-        If (sdrServices.HasRows) Then
-            serviceExists = True
+        If (sdrConfigs.HasRows) Then
+            configExists = True
         End If
         cnnConnection.Close()
         cnnConnection.Dispose()
-        Return serviceExists
+        Return configExists
     End Function
     ''' <summary>
     ''' Return codes combine branch and outcome: the update branch starts at 0 and the insert branch
@@ -518,9 +518,9 @@ Public Class Database
             cmdComand.Parameters.Add(New SqlClient.SqlParameter("@GUID", srv.GUID))
 
             cnnConnection.Open()
-            Dim sdrServices As SqlClient.SqlDataReader = cmdComand.ExecuteReader()
+            Dim sdrProjects As SqlClient.SqlDataReader = cmdComand.ExecuteReader()
             Dim lstServices As New List(Of CloudService)
-            If (sdrServices.HasRows) Then
+            If (sdrProjects.HasRows) Then
                 projectExists = True
             End If
             cnnConnection.Close()
@@ -531,22 +531,22 @@ Public Class Database
             Dim cnnConnection As New SqlClient.SqlConnection(db.SQL_CNN)
             Dim cmdComand As New SqlClient.SqlCommand("select * from projects order by modified desc", cnnConnection)
             cnnConnection.Open()
-            Dim sdrServices As SqlClient.SqlDataReader = cmdComand.ExecuteReader()
-            Dim lstServices As New List(Of Project)
-            If (sdrServices.HasRows) Then
-                While (sdrServices.Read())
+            Dim sdrProjects As SqlClient.SqlDataReader = cmdComand.ExecuteReader()
+            Dim lstProjects As New List(Of Project)
+            If (sdrProjects.HasRows) Then
+                While (sdrProjects.Read())
                     Dim srv As New Project
-                    srv.ID = sdrServices.GetValue(Of Integer)("id")
-                    srv.Name = sdrServices.GetNullableValue(Of String)("name")
-                    srv.Client = sdrServices.GetNullableValue(Of Integer)("ClientID")
-                    srv.GUID = sdrServices.GetNullableValue(Of String)("GUID")
+                    srv.ID = sdrProjects.GetValue(Of Integer)("id")
+                    srv.Name = sdrProjects.GetNullableValue(Of String)("name")
+                    srv.Client = sdrProjects.GetNullableValue(Of Integer)("ClientID")
+                    srv.GUID = sdrProjects.GetNullableValue(Of String)("GUID")
 
-                    lstServices.Add(srv)
+                    lstProjects.Add(srv)
                 End While
             End If
             cnnConnection.Close()
             cnnConnection.Dispose()
-            Return lstServices
+            Return lstProjects
         End Function
         ''' <summary>
         ''' Inserts when doesProjectExists finds no row with the same name, client and GUID, and
