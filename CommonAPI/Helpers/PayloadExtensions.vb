@@ -15,7 +15,7 @@ Public Module PayloadExtensions
             wm.InstallPackage(c, Nothing, copyfiles, onlyNewFiles, configOnly, CleanDestinationFolder)
         ElseIf c.Services.Count > 0 Then
             Dim wm As New WindowsManager
-            wm.InstallPackage(c, copyfiles, configOnly, 2)
+            wm.InstallPackage(c, copyfiles, configOnly, ServiceProcess.ServiceStartMode.Automatic)
         ElseIf c.WindowsApps.Count > 0 Then
             Dim dm As New DesktopManager
             dm.InstallPackage(c, copyfiles, configOnly, CleanDestinationFolder)
