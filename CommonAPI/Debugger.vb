@@ -13,8 +13,7 @@ Public Class Debugger
             Dim folderPath As String = System.IO.Path.GetDirectoryName(System.AppDomain.CurrentDomain.BaseDirectory)
             Dim assemblyPath As String = System.IO.Path.Combine(folderPath & "\dlls\", New System.Reflection.AssemblyName(args.Name).Name & ".dll")
             If System.IO.File.Exists(assemblyPath) = False Then Return Nothing
-            Dim assembly As System.Reflection.Assembly = System.Reflection.Assembly.LoadFrom(assemblyPath)
-            Return assembly
+            Return System.Reflection.Assembly.LoadFrom(assemblyPath)
         End Function
 
     End Class
@@ -134,9 +133,9 @@ Public Class Debugger
             item.Status = 0
             Dim notRequiredData As PipeServer.PipeData = Nothing
             ' If several items share an ID, only the last match is removed.
-            For Each itemo As PipeServer.PipeData In PipeServer.dataToSend
-                If item.ID = itemo.ID Then
-                    notRequiredData = itemo
+            For Each queuedItem As PipeServer.PipeData In PipeServer.dataToSend
+                If item.ID = queuedItem.ID Then
+                    notRequiredData = queuedItem
                 End If
             Next
             If Not notRequiredData Is Nothing Then
