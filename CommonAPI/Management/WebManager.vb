@@ -1014,7 +1014,7 @@ Namespace Management
                     Dim updateService As New CloudService(pld.Name, JALTAVELClients.GetClientCode(pld.Client), app.Name, My.Computer.Name)
                     updateService.Status = Status
                     updateService.Source = app.Source
-                    updateService.Type = 2 'service type (com, windows, web)
+                    updateService.Type = AppTypes.Web 'service type (com, windows, web)
                     updateService.Destination = app.PhysicalPath
                     updateService.Executable = app.Executable
                     updateService.Site = item.Name 'contains the binding

@@ -9,7 +9,7 @@ Partial Public Class WindowsManager
     ''' ConfigManager, and, unless configOnly, is registered with the start mode the app names or
     ''' serviceStartMode. The cloud is told of each installed app.
     ''' </summary>
-    Sub InstallService(projectPath As String, pld As JaltavelPayload, Optional apps As String() = Nothing, Optional copyFiles As Boolean = True, Optional configOnly As Boolean = False, Optional serviceStartMode As Integer = 2)
+    Sub InstallService(projectPath As String, pld As JaltavelPayload, Optional apps As String() = Nothing, Optional copyFiles As Boolean = True, Optional configOnly As Boolean = False, Optional serviceStartMode As Integer = ServiceProcess.ServiceStartMode.Automatic)
         If pld Is Nothing Then Return
         Dim cm As New ConfigManager
         Total = 0

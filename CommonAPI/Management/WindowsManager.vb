@@ -114,7 +114,7 @@ Partial Public Class WindowsManager
         End If
         Return False
     End Function
-    Sub InstallPackage(pld As JaltavelPayload, Optional copyFiles As Boolean = True, Optional configOnly As Boolean = False, Optional serviceStartMode As Integer = 2)
+    Sub InstallPackage(pld As JaltavelPayload, Optional copyFiles As Boolean = True, Optional configOnly As Boolean = False, Optional serviceStartMode As Integer = ServiceProcess.ServiceStartMode.Automatic)
         InstallService(GlobalConfiguration.ProjectPath, pld, Nothing, copyFiles, configOnly, serviceStartMode)
 
     End Sub
@@ -180,7 +180,7 @@ Partial Public Class WindowsManager
                     Debugger.Log("Uninstall complete...")
 
                     Progress -= 30
-                    CloudServiceManager.updateApplicationStatusAsync(pld, app, srvApp, 5)
+                    CloudServiceManager.updateApplicationStatusAsync(pld, app, srvApp, JaltavelServiceInstallStatus.Removed)
                     RaiseEvent ProgressChanged(Me)
 
                 Next
