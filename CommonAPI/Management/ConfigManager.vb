@@ -608,8 +608,7 @@ Namespace Management
             Debugger.Log("Loading parsers @ " & dir & "\parsers\")
 
             For Each f In Directory.GetFiles(dir & "\parsers\", "*.dll")
-                Dim nm As String = f
-                Dim asm = Assembly.LoadFile(Path.GetFullPath(nm))
+                Dim asm = Assembly.LoadFile(Path.GetFullPath(f))
 
                 ' GetInterface matches on the simple interface name, whatever its namespace. A DLL
                 ' whose types cannot all be loaded makes GetTypes throw, which stops loading at
@@ -621,11 +620,11 @@ Namespace Management
                 For Each tx As Type In queryInstallerTypes.ToList
                     Debugger.Log(">> found ...." & tx.Name)
                     Try
-                        If Not parsers.ContainsKey(Path.GetFileName(nm)) Then
+                        If Not parsers.ContainsKey(Path.GetFileName(f)) Then
                             ' Keys are type names and values are DLL file names. A type name that
                             ' is already present makes Add throw, and the empty Catch absorbs
                             ' that, so the first DLL that Directory.GetFiles lists keeps the name.
-                            parsers.Add(tx.Name, Path.GetFileName(nm))
+                            parsers.Add(tx.Name, Path.GetFileName(f))
                         End If
                     Catch ex As Exception
 
@@ -649,8 +648,7 @@ Namespace Management
             Debugger.Log("Loading parsers @ " & dir & "\parsers\")
 
             For Each f In Directory.GetFiles(dir & "\parsers\", "*.dll")
-                Dim nm As String = f
-                Dim asm = Assembly.LoadFile(Path.GetFullPath(nm))
+                Dim asm = Assembly.LoadFile(Path.GetFullPath(f))
 
                 Dim queryInstallerTypes = From p In asm.GetModules.SelectMany(Function(s) s.GetTypes())
                                           Where (p.GetInterface("IInstallScript") IsNot Nothing) And (p.Name.ToLower = name.ToLower)
@@ -659,8 +657,8 @@ Namespace Management
                 For Each tx As Type In queryInstallerTypes.ToList
                     Debugger.Log(">> found ...." & tx.Name)
                     Try
-                        If Not parsers.ContainsKey(Path.GetFileName(nm)) Then
-                            parsers.Add(tx.Name, Path.GetFileName(nm))
+                        If Not parsers.ContainsKey(Path.GetFileName(f)) Then
+                            parsers.Add(tx.Name, Path.GetFileName(f))
                         End If
                     Catch ex As Exception
 
@@ -685,8 +683,7 @@ Namespace Management
 
 
             Public Function getJSON() As String
-                Dim tx = JsonConvert.SerializeObject(Me, Formatting.Indented)
-                Return tx
+                Return JsonConvert.SerializeObject(Me, Formatting.Indented)
 
             End Function
 

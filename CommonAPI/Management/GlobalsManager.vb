@@ -112,9 +112,7 @@ Public Class GlobalsManager
 
                 If item IsNot Nothing Then
 
-                    Dim Value As String = item.Value
-
-                    Return Value
+                    Return item.Value
 
                 End If
 
