@@ -103,7 +103,6 @@ Public Class Converter
             ' "Web.Config". Entries with a Parser go to that parser's group.
             If item.File Is Nothing And Not String.IsNullOrEmpty(item.Parser) Then
             ElseIf (Not y) And String.IsNullOrEmpty(item.Parser) = True Then
-                y = False
                 y = True
                 item.File = "Web.Config"
             End If
