@@ -77,7 +77,7 @@ Public Class Converter
             Return config_
         End If
 
-        Dim tmp As Dictionary(Of String, CustomMappings) = New Dictionary(Of String, CustomMappings)
+        Dim parserMappings As Dictionary(Of String, CustomMappings) = New Dictionary(Of String, CustomMappings)
 
         For Each item In Config
 
@@ -85,29 +85,29 @@ Public Class Converter
 
             ' A Parser of "" still creates an empty group under key "" in CustomMappings.
             If item.Parser IsNot Nothing Then
-                If tmp.ContainsKey(item.Parser) Then
-                    mapping = tmp(item.Parser)
+                If parserMappings.ContainsKey(item.Parser) Then
+                    mapping = parserMappings(item.Parser)
                 Else
-                    tmp.Add(item.Parser, New CustomMappings)
-                    mapping = tmp(item.Parser)
+                    parserMappings.Add(item.Parser, New CustomMappings)
+                    mapping = parserMappings(item.Parser)
                 End If
             End If
 
-            Dim y = item.File IsNot Nothing AndAlso item.File.ToLower() = "web.config"
+            Dim isMainMapping = item.File IsNot Nothing AndAlso item.File.ToLower() = "web.config"
 
-            If y And (Not String.IsNullOrEmpty(item.Parser)) = True Then
-                y = False
+            If isMainMapping And (Not String.IsNullOrEmpty(item.Parser)) = True Then
+                isMainMapping = False
             End If
 
             ' Net effect: entries with an empty Parser go to the main mappings, with File set to
             ' "Web.Config". Entries with a Parser go to that parser's group.
             If item.File Is Nothing And Not String.IsNullOrEmpty(item.Parser) Then
-            ElseIf (Not y) And String.IsNullOrEmpty(item.Parser) = True Then
-                y = True
+            ElseIf (Not isMainMapping) And String.IsNullOrEmpty(item.Parser) = True Then
+                isMainMapping = True
                 item.File = "Web.Config"
             End If
 
-            If (y) Then
+            If (isMainMapping) Then
 
                 Dim Exists As Boolean = False
 
@@ -139,7 +139,7 @@ Public Class Converter
         ' Client and Name come from the first entry only.
         config_.Client = Config(0).Client.Value
         config_.Name = Config(0).Name
-        config_.CustomMappings = tmp.Values.ToList()
+        config_.CustomMappings = parserMappings.Values.ToList()
 
         Return config_
 
@@ -185,21 +185,21 @@ Public Class Converter
 
             If srv.Site IsNot Nothing Then
 
-                Dim t As CommonAPI.JaltavelWebApp = Me.ConvertToWebApp(srv, OutputFolder, InputFolder)
+                Dim webApp As CommonAPI.JaltavelWebApp = Me.ConvertToWebApp(srv, OutputFolder, InputFolder)
 
-                t.setConfig(Me.ConvertConfig(srv.Configuration))
+                webApp.setConfig(Me.ConvertConfig(srv.Configuration))
 
 
 
-                Site.Applications.Add(t)
+                Site.Applications.Add(webApp)
 
             Else
 
-                Dim tmp_ As JaltavelServiceApp = Me.ConvertToServiceApp(srv, OutputFolder, InputFolder)
+                Dim serviceApp As JaltavelServiceApp = Me.ConvertToServiceApp(srv, OutputFolder, InputFolder)
 
-                tmp_.setConfig(Me.ConvertConfig(srv.Configuration))
+                serviceApp.setConfig(Me.ConvertConfig(srv.Configuration))
 
-                Services_.Applications.Add(tmp_)
+                Services_.Applications.Add(serviceApp)
 
             End If
 
