@@ -155,17 +155,17 @@ Partial Public Class WindowsManager
         Total += pld.Services.Count * 30
 
         Progress = Total
-        For Each app In pld.Services
+        For Each srv In pld.Services
             Progress -= 20
             RaiseEvent ProgressChanged(Me)
-            Total += app.Applications.Count * 10
+            Total += srv.Applications.Count * 10
 
-            If app.Applications.Count > 0 Then
+            If srv.Applications.Count > 0 Then
 
                 RaiseEvent ProgressChanged(Me)
-                Dim progpart As Single = 50 / app.Applications.Count
+                Dim progpart As Single = 50 / srv.Applications.Count
 
-                For Each srvApp In app.Applications
+                For Each srvApp In srv.Applications
 
 
                     Progress -= 30
@@ -180,7 +180,7 @@ Partial Public Class WindowsManager
                     Debugger.Log("Uninstall complete...")
 
                     Progress -= 30
-                    CloudServiceManager.updateApplicationStatusAsync(pld, app, srvApp, JaltavelServiceInstallStatus.Removed)
+                    CloudServiceManager.updateApplicationStatusAsync(pld, srv, srvApp, JaltavelServiceInstallStatus.Removed)
                     RaiseEvent ProgressChanged(Me)
 
                 Next
