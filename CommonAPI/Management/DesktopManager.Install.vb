@@ -29,7 +29,7 @@ Partial Public Class DesktopManager
 
         If copyFiles And Not configOnly Then
             Dim fs As New FileServices(app.Source, "filters.json", False, False)
-            AddHandler CType(fs, IProgressCounter).ProgressChanged, AddressOf WsManager_ProgressChanged
+            AddHandler CType(fs, IProgressCounter).ProgressChanged, AddressOf FileServices_ProgressChanged
             fs.copyFolder(app.Source, app.PhysicalPath, False, CleanDestinationFolder)
         End If
 

@@ -68,7 +68,7 @@ Partial Public Class DesktopManager
         Return False
     End Function
 
-    Private Sub WsManager_ProgressChanged(obj As IProgressCounter)
+    Private Sub FileServices_ProgressChanged(obj As IProgressCounter)
         Progress += 1
         ' A child's Total is added only while its own Progress is 0 or 1, so each run is counted
         ' once. A child reporting Total 10 at Progress 1 adds 10; its later reports only advance
