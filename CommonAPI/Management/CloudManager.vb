@@ -391,16 +391,16 @@ Public Class CloudManager
     End Sub
     Public Sub markFileForDelete(ByVal CloudId As Integer)
 
-        Dim cookieMSGs As HttpClientHandler = New HttpClientHandler
-        cookieMSGs.CookieContainer.Add(New Uri(UpdaterGlobals.URL_WEB), New Cookie("SessionCode", System.Web.HttpUtility.UrlEncode(Token)))
+        Dim handler As HttpClientHandler = New HttpClientHandler
+        handler.CookieContainer.Add(New Uri(UpdaterGlobals.URL_WEB), New Cookie("SessionCode", System.Web.HttpUtility.UrlEncode(Token)))
         Dim fileId = False
 
-        Dim client2 As HttpClient = New HttpClient(cookieMSGs)
+        Dim client2 As HttpClient = New HttpClient(handler)
 
         Dim fileF = New CloudFile With {.id = CloudId}
         Dim serialized = JsonConvert.SerializeObject(fileF)
-        Dim conte = New StringContent(serialized, System.Text.Encoding.UTF8, "application/json")
-        client2.PostAsync(UpdaterGlobals.URL_WEB + "/api/File/update", conte)
+        Dim content = New StringContent(serialized, System.Text.Encoding.UTF8, "application/json")
+        client2.PostAsync(UpdaterGlobals.URL_WEB + "/api/File/update", content)
 
     End Sub
     Public Sub syncProject(ByVal clientCode As String, ByVal projectName As String, Optional appName As String = Nothing, Optional uid As String = "")
