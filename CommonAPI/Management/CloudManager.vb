@@ -409,7 +409,7 @@ Public Class CloudManager
         Debugger.Log("Trying to sync with server...")
 
         ClientHandler.CookieContainer.Add(New Uri(UpdaterGlobals.URL_WEB), New Cookie("SessionCode", System.Web.HttpUtility.UrlEncode(Token)))
-        Dim fileId = False
+        Dim fileFound = False
 
         Client.GetStringAsync(UpdaterGlobals.URL_WEB + "/api/File?clientID=" + clientCode + If(appName Is Nothing, "", "&name=" & appName) & If(uid Is Nothing, "", "&uid=" & uid)).ContinueWith(Sub(g)
                 If g.Status = TaskStatus.RanToCompletion Then
@@ -418,7 +418,7 @@ Public Class CloudManager
                     fileList = JsonConvert.DeserializeObject(Of List(Of DownloadedFile))(g.Result)
                     fileList.ForEach(Sub(a)
                             Dim path As String = ""
-                            If Not fileId Then
+                            If Not fileFound Then
                                 If a.FileName.ToLower.StartsWith("http") Then
                                     path = a.FileName
                                 ElseIf a.FileName.ToLower.StartsWith("/files/") Then
@@ -447,7 +447,7 @@ Public Class CloudManager
                                         a.FileName = a.FileName.Replace("\", "")
                                     End If
                                     Dim path2 = UpdaterGlobals.URL_WEB + "/files/" + projectName
-                                    fileId = True
+                                    fileFound = True
                                     Debug.WriteLine(a.id & ": " & a.FileName)
                                     a.DownloadTime = Now()
                                     Dim uriS2 = New Uri(path)
