@@ -420,14 +420,14 @@ Namespace Management
 
             Public Sub updateServiceStatus(Current As CloudService, computerID As String) Implements ICloudServiceManager.updateServiceStatus
 
-                Dim prtl = Current.Serialize()
+                Dim json = Current.Serialize()
                 Dim clientHandler As New System.Net.Http.HttpClientHandler()
                 clientHandler.CookieContainer.Add(New Uri(UpdaterGlobals.URL_WEB), New Cookie("SessionCode", System.Web.HttpUtility.UrlEncode(CloudManager.Token)))
                 Dim httpClient As New System.Net.Http.HttpClient(clientHandler)
                 ' The post is not awaited, so this method returns before the request is made. The
                 ' outcome is known only through the continuation.
                 httpClient.PostAsync(UpdaterGlobals.URL_WEB & "/api/services/update",
-                                            New StringContent(prtl, System.Text.Encoding.UTF8, "application/json")).ContinueWith(Sub(msg As Task(Of HttpResponseMessage))
+                                            New StringContent(json, System.Text.Encoding.UTF8, "application/json")).ContinueWith(Sub(msg As Task(Of HttpResponseMessage))
                                                                                                                                      ' A success status here means the request was sent and
                                                                                                                                      ' accepted. ServiceUpdateComplete then carries OK
                                                                                                                                      ' and the service that was uploaded.
@@ -439,9 +439,9 @@ Namespace Management
                                                                                                                                          Dim msgs = msg.Exception
                                                                                                                                          ' Uses the inner exception's message when there is
                                                                                                                                          ' one. Otherwise it falls back to "Server error".
-                                                                                                                                         Dim msgx As String = If(msg.Exception?.InnerException IsNot Nothing,
+                                                                                                                                         Dim errMsg As String = If(msg.Exception?.InnerException IsNot Nothing,
                                                                                                                                         msg.Exception.InnerException.Message, "Server error")
-                                                                                                                                         Debugger.Log("Syncing with server failed. Error: " + msgx)
+                                                                                                                                         Debugger.Log("Syncing with server failed. Error: " + errMsg)
                                                                                                                                          ' On failure the event carries Nothing instead of
                                                                                                                                          ' the service, so handlers must check the status
                                                                                                                                          ' before using the second argument.
@@ -452,12 +452,12 @@ Namespace Management
             End Sub
 
             Public Sub updateConfigMulti(Configs As List(Of CloudConfig), computerID As String) Implements ICloudServiceManager.updateConfigMulti
-                Dim prtl = JsonConvert.SerializeObject(Configs)
+                Dim json = JsonConvert.SerializeObject(Configs)
                 Dim clientHandler As New System.Net.Http.HttpClientHandler()
                 clientHandler.CookieContainer.Add(New Uri(UpdaterGlobals.URL_WEB), New Cookie("SessionCode", System.Web.HttpUtility.UrlEncode(CloudManager.Token)))
                 Dim httpClient As New System.Net.Http.HttpClient(clientHandler)
                 httpClient.PostAsync(UpdaterGlobals.URL_WEB & "/api/config/update/multi",
-                                            New StringContent(prtl, System.Text.Encoding.UTF8, "application/json")).ContinueWith(Sub(msg As Task(Of HttpResponseMessage))
+                                            New StringContent(json, System.Text.Encoding.UTF8, "application/json")).ContinueWith(Sub(msg As Task(Of HttpResponseMessage))
                                                                                                                                      If msg.Status = TaskStatus.RanToCompletion AndAlso msg.Result.IsSuccessStatusCode Then
                                                                                                                                          ' The multi upload raises no event on success. Only
                                                                                                                                          ' a failure raises ServiceUpdateComplete, and it
@@ -466,21 +466,21 @@ Namespace Management
 
                                                                                                                                      Else
                                                                                                                                          Dim msgs = msg.Exception
-                                                                                                                                         Dim msgx As String = If(msg.Exception?.InnerException IsNot Nothing,
+                                                                                                                                         Dim errMsg As String = If(msg.Exception?.InnerException IsNot Nothing,
                                                                                                                                         msg.Exception.InnerException.Message, "Server error")
-                                                                                                                                         Debugger.Log("Syncing with server failed. Error: " + msgx)
+                                                                                                                                         Debugger.Log("Syncing with server failed. Error: " + errMsg)
                                                                                                                                          RaiseEvent ServiceUpdateComplete(CloudManager.CloudTransactionStatus.Failed, Nothing)
                                                                                                                                      End If
                                                                                                                                  End Sub)
             End Sub
             Public Sub updateConfig(Current As CloudConfig, computerID As String) Implements ICloudServiceManager.updateConfig
 
-                Dim prtl = Current.Serialize()
+                Dim json = Current.Serialize()
                 Dim clientHandler As New System.Net.Http.HttpClientHandler()
                 clientHandler.CookieContainer.Add(New Uri(UpdaterGlobals.URL_WEB), New Cookie("SessionCode", System.Web.HttpUtility.UrlEncode(CloudManager.Token)))
                 Dim httpClient As New System.Net.Http.HttpClient(clientHandler)
                 httpClient.PostAsync(UpdaterGlobals.URL_WEB & "/api/config/update",
-                                            New StringContent(prtl, System.Text.Encoding.UTF8, "application/json")).ContinueWith(Sub(msg As Task(Of HttpResponseMessage))
+                                            New StringContent(json, System.Text.Encoding.UTF8, "application/json")).ContinueWith(Sub(msg As Task(Of HttpResponseMessage))
                                                                                                                                      If msg.Status = TaskStatus.RanToCompletion AndAlso msg.Result.IsSuccessStatusCode Then
                                                                                                                                          ' As with the multi upload, success raises no event
                                                                                                                                          ' here. Only a failure raises ServiceUpdateComplete.
@@ -488,9 +488,9 @@ Namespace Management
 
                                                                                                                                      Else
                                                                                                                                          Dim msgs = msg.Exception
-                                                                                                                                         Dim msgx As String = If(msg.Exception?.InnerException IsNot Nothing,
+                                                                                                                                         Dim errMsg As String = If(msg.Exception?.InnerException IsNot Nothing,
                                                                                                                                         msg.Exception.InnerException.Message, "Server error")
-                                                                                                                                         Debugger.Log("Syncing with server failed. Error: " + msgx)
+                                                                                                                                         Debugger.Log("Syncing with server failed. Error: " + errMsg)
                                                                                                                                          RaiseEvent ServiceUpdateComplete(CloudManager.CloudTransactionStatus.Failed, Nothing)
                                                                                                                                      End If
                                                                                                                                  End Sub)
@@ -505,7 +505,7 @@ Namespace Management
 
             Public Sub deleteService(Current As CloudService) Implements ICloudServiceManager.deleteService
 
-                Dim prtl = Current.Serialize()
+                Dim json = Current.Serialize()
                 Dim clientHandler As New System.Net.Http.HttpClientHandler()
                 clientHandler.CookieContainer.Add(New Uri(UpdaterGlobals.URL_WEB), New Cookie("SessionCode", System.Web.HttpUtility.UrlEncode(CloudManager.Token)))
                 Dim httpClient As New System.Net.Http.HttpClient(clientHandler)
@@ -517,9 +517,9 @@ Namespace Management
                                                                                                   RaiseEvent ServiceUpdateComplete(CloudManager.CloudTransactionStatus.OK, Current)
                                                                                               Else
                                                                                                   Dim msgs = msg.Exception
-                                                                                                  Dim msgx As String = If(msg.Exception?.InnerException IsNot Nothing,
+                                                                                                  Dim errMsg As String = If(msg.Exception?.InnerException IsNot Nothing,
                                                                                                     msg.Exception.InnerException.Message, "Server error")
-                                                                                                  Debugger.Log("Syncing with server failed. Error: " + msgx)
+                                                                                                  Debugger.Log("Syncing with server failed. Error: " + errMsg)
                                                                                                   RaiseEvent ServiceUpdateComplete(CloudManager.CloudTransactionStatus.Failed, Nothing)
                                                                                               End If
                                                                                           End Sub)
