@@ -278,8 +278,8 @@ Public Class ProjectManager
         If status <> CloudManager.CloudTransactionStatus.OK Then
             Exit Sub
         End If
-        Dim cd As CloudFile = Nothing
-        Dim cm As Date
+        Dim match As CloudFile = Nothing
+        Dim matchTime As Date
         If CurrentUpdate Is Nothing Then
             CurrentUpdate = New UpdatePayload
             ' This early date lets any listed file pass the time test when no payload was loaded.
@@ -289,29 +289,29 @@ Public Class ProjectManager
         ' Files are ordered oldest to newest and then reversed, so the loop visits the newest
         ' first. The first match sets PreviousUpdate to Now, so an older file can replace it only
         ' if its time is not before the current time.
-        Dim q = e.Where(Function(z) z.Project.ToLower = CurrentUpdate.Project.ToLower).OrderBy(Function(i) i.time)
-        For Each item In q.Reverse().ToList()
+        Dim projectFiles = e.Where(Function(z) z.Project.ToLower = CurrentUpdate.Project.ToLower).OrderBy(Function(i) i.time)
+        For Each item In projectFiles.Reverse().ToList()
             If item.Project.ToLower = CurrentUpdate.Project.ToLower Then
-                Dim m As String = "*"
+                Dim versionPattern As String = "*"
                 If Not String.IsNullOrEmpty(CurrentUpdate.Version) Then
-                    m = CurrentUpdate.Version
+                    versionPattern = CurrentUpdate.Version
                 End If
                 ' A file qualifies when its time is at or after the last update and its version
                 ' matches the stored pattern. An empty stored version falls back to "*".
-                If (item.time >= CurrentUpdate.PreviousUpdate) And item.Version.[Like](m) Then
+                If (item.time >= CurrentUpdate.PreviousUpdate) And item.Version.[Like](versionPattern) Then
                     CurrentUpdate.PreviousUpdate = Now
-                    cd = item
-                    cm = item.time
+                    match = item
+                    matchTime = item.time
                 End If
             End If
         Next
         ' Subscribers get the full, unfiltered list first. OnGotMatch then follows with the chosen
         ' file, or Nothing when no file qualified.
         RaiseEvent OnGotUpdate(e)
-        If Not cd Is Nothing Then
-            CurrentCloudFile = cd
+        If Not match Is Nothing Then
+            CurrentCloudFile = match
             Debugger.Log("Check update completed...")
-            RaiseEvent OnGotMatch(cd)
+            RaiseEvent OnGotMatch(match)
         Else
             Debugger.Log("Check update completed...")
             RaiseEvent OnGotMatch(Nothing)
