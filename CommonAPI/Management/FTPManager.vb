@@ -222,58 +222,58 @@ Namespace Management
             fileservices.deleteAllFilesAndSubfolders("files/temp/")
             For Each s As JaltavelService In payload.Services
 
-                For Each virc As JaltavelServiceApp In s.Applications
+                For Each app As JaltavelServiceApp In s.Applications
 
                     If Not String.IsNullOrEmpty(AppName) Then
-                        If Not virc.Name.ToLower = AppName.ToLower Then
+                        If Not app.Name.ToLower = AppName.ToLower Then
                             Continue For
                         End If
                     End If
 
-                    Dim new_file As String = "files/temp/data/" & virc.Name
+                    Dim new_file As String = "files/temp/data/" & app.Name
                     Dim temp_file As String = "files/temp/"
 
                     If Not (IO.Directory.Exists(new_file)) Then
                         IO.Directory.CreateDirectory(new_file)
                     End If
 
-                    Dim pathPhysical = fileservices.resolvePath(virc.PhysicalPath)
-                    Dim pathSource = virc.Source
+                    Dim pathPhysical = fileservices.resolvePath(app.PhysicalPath)
+                    Dim pathSource = app.Source
                     Dim pathSourcePhysical = fileservices.resolvePath(pathSource, GlobalConfiguration.ProjectPath)
 
                     If uploadtype = UploadType.Application Or uploadtype = UploadType.Project Then
                         fileservices.copyFolder(pathSourcePhysical, new_file, Nothing, True)
                     End If
 
-                    If Not virc.Config = "" Then
-                        Dim configJson = ploader.loadConfig(dataPath & "\" & virc.Config, False).Serialize
-                        System.IO.File.WriteAllText(temp_file & virc.Config, configJson)
+                    If Not app.Config = "" Then
+                        Dim configJson = ploader.loadConfig(dataPath & "\" & app.Config, False).Serialize
+                        System.IO.File.WriteAllText(temp_file & app.Config, configJson)
                     End If
 
-                    virc.PhysicalPath = "data\" & virc.Name
-                    virc.Source = "data\" & virc.Name
+                    app.PhysicalPath = "data\" & app.Name
+                    app.Source = "data\" & app.Name
                 Next
             Next
 
             For Each s As JaltavelSite In payload.Sites
 
-                For Each virc As JaltavelWebApp In s.Applications
+                For Each app As JaltavelWebApp In s.Applications
 
                     If Not String.IsNullOrEmpty(AppName) Then
-                        If Not virc.Name.ToLower = AppName.ToLower Then
+                        If Not app.Name.ToLower = AppName.ToLower Then
                             Continue For
                         End If
                     End If
 
-                    Dim new_file As String = New IO.DirectoryInfo("files\temp\data\" & virc.Name).FullName
+                    Dim new_file As String = New IO.DirectoryInfo("files\temp\data\" & app.Name).FullName
                     Dim temp_file As String = New IO.DirectoryInfo("files\temp\").FullName
                     If Not (IO.Directory.Exists(new_file)) Then
                         IO.Directory.CreateDirectory(new_file)
                     End If
 
-                    Dim pathSource = virc.Source
+                    Dim pathSource = app.Source
                     If String.IsNullOrEmpty(pathSource) Then
-                        pathSource = virc.PhysicalPath
+                        pathSource = app.PhysicalPath
                     End If
                     Dim pathSourcePhysical = fileservices.resolvePath(pathSource, GlobalConfiguration.ProjectPath)
 
@@ -281,35 +281,35 @@ Namespace Management
                         fileservices.copyFolder(pathSourcePhysical, new_file, Nothing, True)
                     End If
 
-                    If Not virc.Config = "" Then
-                        Dim configJson = ploader.loadConfig(dataPath & "\" & virc.Config, False).Serialize
-                        System.IO.File.WriteAllText(temp_file & virc.Config, configJson)
+                    If Not app.Config = "" Then
+                        Dim configJson = ploader.loadConfig(dataPath & "\" & app.Config, False).Serialize
+                        System.IO.File.WriteAllText(temp_file & app.Config, configJson)
                     End If
 
-                    virc.PhysicalPath = "data\" & virc.Name
-                    virc.Source = "data\" & virc.Name
+                    app.PhysicalPath = "data\" & app.Name
+                    app.Source = "data\" & app.Name
 
 
                 Next
             Next
 
-            For Each virc As JaltavelApp In payload.Applications
+            For Each app As JaltavelApp In payload.Applications
 
                 If Not String.IsNullOrEmpty(AppName) Then
-                    If Not virc.Name.ToLower = AppName.ToLower Then
+                    If Not app.Name.ToLower = AppName.ToLower Then
                         Continue For
                     End If
                 End If
 
-                Dim new_file As String = New IO.DirectoryInfo("files\temp\data\" & virc.Name).FullName
+                Dim new_file As String = New IO.DirectoryInfo("files\temp\data\" & app.Name).FullName
                 Dim temp_file As String = New IO.DirectoryInfo("files\temp\").FullName
                 If Not (IO.Directory.Exists(new_file)) Then
                     IO.Directory.CreateDirectory(new_file)
                 End If
 
-                Dim pathSource = virc.Source
+                Dim pathSource = app.Source
                 If String.IsNullOrEmpty(pathSource) Then
-                    pathSource = virc.PhysicalPath
+                    pathSource = app.PhysicalPath
                 End If
                 Dim pathSourcePhysical = fileservices.resolvePath(pathSource, GlobalConfiguration.ProjectPath)
 
@@ -317,13 +317,13 @@ Namespace Management
                     fileservices.copyFolder(pathSourcePhysical, new_file, Nothing, True)
                 End If
 
-                If Not virc.Config = "" Then
-                    Dim configJson = ploader.loadConfig(dataPath & "\" & virc.Config, False).Serialize
-                    System.IO.File.WriteAllText(temp_file & virc.Config, configJson)
+                If Not app.Config = "" Then
+                    Dim configJson = ploader.loadConfig(dataPath & "\" & app.Config, False).Serialize
+                    System.IO.File.WriteAllText(temp_file & app.Config, configJson)
                 End If
 
-                virc.PhysicalPath = "data\" & virc.Name
-                virc.Source = "data\" & virc.Name
+                app.PhysicalPath = "data\" & app.Name
+                app.Source = "data\" & app.Name
             Next
 
             Dim jsonStr = payload.Serialize()
