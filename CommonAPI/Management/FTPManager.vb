@@ -116,7 +116,7 @@ Namespace Management
             Debugger.Log("Trying to upload to {0}", finalPath)
 
             If Not DoesFolderExists(checkFolder) Then
-                Dim version As String = CombineFtpFolder("", "", fileVersion, clientCode, projectName, uid, platform)
+                Dim versionFolder As String = CombineFtpFolder("", "", fileVersion, clientCode, projectName, uid, platform)
                 Dim projectFolder As String = CombineFtpFolder("", "", fileVersion, clientCode, projectName, uid, "")
                 Dim platformFolder As String = CombineFtpFolder("", "", fileVersion, clientCode, projectName, "", "")
                 Dim projectFolderNoVersion As String = CombineFtpFolder("", "", "", clientCode, projectName, "", "")
@@ -127,7 +127,7 @@ Namespace Management
                 If Not DoesFolderExists(projectFolderNoVersion) Then CreateFolder(projectFolderNoVersion)
                 If Not DoesFolderExists(platformFolder) Then CreateFolder(platformFolder)
                 If Not DoesFolderExists(projectFolder) Then CreateFolder(projectFolder)
-                If Not DoesFolderExists(version) Then CreateFolder(version)
+                If Not DoesFolderExists(versionFolder) Then CreateFolder(versionFolder)
             End If
 
 
@@ -153,8 +153,8 @@ Namespace Management
                 RaiseEvent ProgressChanged(Me)
 
                 Using newStream As System.IO.Stream = request.GetRequestStream()
-                    Dim maxLenght = Contents.Length
-                    For offset = 0 To maxLenght Step 1024
+                    Dim maxLength = Contents.Length
+                    For offset = 0 To maxLength Step 1024
                         Dim chunkSize As Integer = Contents.Length - offset
                         If chunkSize > 1024 Then
                             chunkSize = 1024
