@@ -126,7 +126,7 @@ Namespace Management
         ''' Reports a Windows service application. Unlike the web version, it sets no site, port or
         ''' protocol.
         ''' </summary>
-        Public Sub updateApplicationStatus(client As String, project As String, version As String, site As JaltavelService, iq As JaltavelServiceApp, Status As Integer)
+        Public Sub updateApplicationStatus(client As String, project As String, version As String, service As JaltavelService, iq As JaltavelServiceApp, Status As Integer)
             Dim asm As New CloudService(project, JALTAVELClients.GetClientCode(client), iq.Name, My.Computer.Name)
             asm.Status = Status
             asm.Source = iq.Source
@@ -143,7 +143,7 @@ Namespace Management
         ''' Reports a desktop application. Like the service version, it carries only the common
         ''' fields and the VPN address.
         ''' </summary>
-        Public Sub updateDesktopApplicationStatus(client As String, project As String, version As String, site As JaltavelDesktopInstallation, iq As JaltavelApp, Status As Integer)
+        Public Sub updateDesktopApplicationStatus(client As String, project As String, version As String, installation As JaltavelDesktopInstallation, iq As JaltavelApp, Status As Integer)
             Dim asm As New CloudService(project, JALTAVELClients.GetClientCode(client), iq.Name, My.Computer.Name)
             asm.Status = Status
             asm.Source = iq.Source
@@ -197,8 +197,8 @@ Namespace Management
             ' a separate updateConfigMulti call, and so a separate request or batch of writes.
             Dim t As New Thread(Sub()
                                     Dim sM As New CloudServiceManager
-                                    For Each site As JaltavelService In pld.Services
-                                        For Each iq As JaltavelServiceApp In site.Applications
+                                    For Each service As JaltavelService In pld.Services
+                                        For Each iq As JaltavelServiceApp In service.Applications
                                             ' loadConfig runs only when no config is cached.
                                             ' getConfig is read again afterwards because
                                             ' loadConfig is what fills it, and the app is skipped
@@ -243,8 +243,8 @@ Namespace Management
                                             End If
                                         Next
                                     Next
-                                    For Each site As JaltavelDesktopInstallation In pld.WindowsApps
-                                        For Each iq As JaltavelApp In site.Applications
+                                    For Each installation As JaltavelDesktopInstallation In pld.WindowsApps
+                                        For Each iq As JaltavelApp In installation.Applications
                                             Dim cfg = iq.getConfig
                                             If cfg Is Nothing Then : iq.loadConfig(GlobalConfiguration.ProjectPath) : End If
                                             cfg = iq.getConfig
@@ -283,24 +283,24 @@ Namespace Management
 
         End Sub
 
-        Public Shared Sub updateApplicationStatusAsync(payload As JaltavelPayload, site As JaltavelService, iq As JaltavelServiceApp, Status As Integer)
+        Public Shared Sub updateApplicationStatusAsync(payload As JaltavelPayload, service As JaltavelService, iq As JaltavelServiceApp, Status As Integer)
 
             If GlobalConfiguration.AppState.saveLogTo = "" Then : Return : End If
             Dim t As New Thread(Sub()
                                     Dim sM As New CloudServiceManager
-                                    sM.updateApplicationStatus(payload.Client, payload.Name, payload.Version, site, iq, Status)
+                                    sM.updateApplicationStatus(payload.Client, payload.Name, payload.Version, service, iq, Status)
                                 End Sub)
             t.IsBackground = True
             t.Start()
 
         End Sub
 
-        Public Shared Sub updateDesktopApplicationStatusAsync(payload As JaltavelPayload, site As JaltavelDesktopInstallation, iq As JaltavelApp, Status As Integer)
+        Public Shared Sub updateDesktopApplicationStatusAsync(payload As JaltavelPayload, installation As JaltavelDesktopInstallation, iq As JaltavelApp, Status As Integer)
 
             If GlobalConfiguration.AppState.saveLogTo = "" Then : Return : End If
             Dim t As New Thread(Sub()
                                     Dim sM As New CloudServiceManager
-                                    sM.updateDesktopApplicationStatus(payload.Client, payload.Name, payload.Version, site, iq, Status)
+                                    sM.updateDesktopApplicationStatus(payload.Client, payload.Name, payload.Version, installation, iq, Status)
                                 End Sub)
             t.IsBackground = True
             t.Start()
