@@ -230,11 +230,11 @@ Namespace Management
                         End If
                     End If
 
-                    Dim new_file As String = "files/temp/data/" & app.Name
-                    Dim temp_file As String = "files/temp/"
+                    Dim appFolder As String = "files/temp/data/" & app.Name
+                    Dim tempFolder As String = "files/temp/"
 
-                    If Not (IO.Directory.Exists(new_file)) Then
-                        IO.Directory.CreateDirectory(new_file)
+                    If Not (IO.Directory.Exists(appFolder)) Then
+                        IO.Directory.CreateDirectory(appFolder)
                     End If
 
                     Dim pathPhysical = fileservices.resolvePath(app.PhysicalPath)
@@ -242,12 +242,12 @@ Namespace Management
                     Dim pathSourcePhysical = fileservices.resolvePath(pathSource, GlobalConfiguration.ProjectPath)
 
                     If uploadtype = UploadType.Application Or uploadtype = UploadType.Project Then
-                        fileservices.copyFolder(pathSourcePhysical, new_file, Nothing, True)
+                        fileservices.copyFolder(pathSourcePhysical, appFolder, Nothing, True)
                     End If
 
                     If Not app.Config = "" Then
                         Dim configJson = ploader.loadConfig(dataPath & "\" & app.Config, False).Serialize
-                        System.IO.File.WriteAllText(temp_file & app.Config, configJson)
+                        System.IO.File.WriteAllText(tempFolder & app.Config, configJson)
                     End If
 
                     app.PhysicalPath = "data\" & app.Name
@@ -265,10 +265,10 @@ Namespace Management
                         End If
                     End If
 
-                    Dim new_file As String = New IO.DirectoryInfo("files\temp\data\" & app.Name).FullName
-                    Dim temp_file As String = New IO.DirectoryInfo("files\temp\").FullName
-                    If Not (IO.Directory.Exists(new_file)) Then
-                        IO.Directory.CreateDirectory(new_file)
+                    Dim appFolder As String = New IO.DirectoryInfo("files\temp\data\" & app.Name).FullName
+                    Dim tempFolder As String = New IO.DirectoryInfo("files\temp\").FullName
+                    If Not (IO.Directory.Exists(appFolder)) Then
+                        IO.Directory.CreateDirectory(appFolder)
                     End If
 
                     Dim pathSource = app.Source
@@ -278,12 +278,12 @@ Namespace Management
                     Dim pathSourcePhysical = fileservices.resolvePath(pathSource, GlobalConfiguration.ProjectPath)
 
                     If uploadtype = UploadType.Application Or uploadtype = UploadType.Project Then
-                        fileservices.copyFolder(pathSourcePhysical, new_file, Nothing, True)
+                        fileservices.copyFolder(pathSourcePhysical, appFolder, Nothing, True)
                     End If
 
                     If Not app.Config = "" Then
                         Dim configJson = ploader.loadConfig(dataPath & "\" & app.Config, False).Serialize
-                        System.IO.File.WriteAllText(temp_file & app.Config, configJson)
+                        System.IO.File.WriteAllText(tempFolder & app.Config, configJson)
                     End If
 
                     app.PhysicalPath = "data\" & app.Name
@@ -301,10 +301,10 @@ Namespace Management
                     End If
                 End If
 
-                Dim new_file As String = New IO.DirectoryInfo("files\temp\data\" & app.Name).FullName
-                Dim temp_file As String = New IO.DirectoryInfo("files\temp\").FullName
-                If Not (IO.Directory.Exists(new_file)) Then
-                    IO.Directory.CreateDirectory(new_file)
+                Dim appFolder As String = New IO.DirectoryInfo("files\temp\data\" & app.Name).FullName
+                Dim tempFolder As String = New IO.DirectoryInfo("files\temp\").FullName
+                If Not (IO.Directory.Exists(appFolder)) Then
+                    IO.Directory.CreateDirectory(appFolder)
                 End If
 
                 Dim pathSource = app.Source
@@ -314,12 +314,12 @@ Namespace Management
                 Dim pathSourcePhysical = fileservices.resolvePath(pathSource, GlobalConfiguration.ProjectPath)
 
                 If uploadtype = UploadType.Application Or uploadtype = UploadType.Project Then
-                    fileservices.copyFolder(pathSourcePhysical, new_file, Nothing, True)
+                    fileservices.copyFolder(pathSourcePhysical, appFolder, Nothing, True)
                 End If
 
                 If Not app.Config = "" Then
                     Dim configJson = ploader.loadConfig(dataPath & "\" & app.Config, False).Serialize
-                    System.IO.File.WriteAllText(temp_file & app.Config, configJson)
+                    System.IO.File.WriteAllText(tempFolder & app.Config, configJson)
                 End If
 
                 app.PhysicalPath = "data\" & app.Name
