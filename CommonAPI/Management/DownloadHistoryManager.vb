@@ -24,30 +24,30 @@ Public Class DownloadHistoryManager
         DownloadedItems.Clear()
 
         IO.Directory.CreateDirectory(AppDomain.CurrentDomain.BaseDirectory & "\files\downloads")
-        Dim dbs = IO.Directory.GetDirectories(AppDomain.CurrentDomain.BaseDirectory & "\files\downloads")
+        Dim clientFolders = IO.Directory.GetDirectories(AppDomain.CurrentDomain.BaseDirectory & "\files\downloads")
 
 
-        For Each dir As String In dbs
+        For Each dir As String In clientFolders
 
             Dim pkgs = IO.Directory.GetFiles(dir, "*.zip", IO.SearchOption.AllDirectories)
 
             For Each f In pkgs
 
-                Dim dbInfo As New IO.DirectoryInfo(f)
+                Dim packageInfo As New IO.DirectoryInfo(f)
 
                 Dim file As New CloudFile
 
-                If dbInfo.Parent IsNot Nothing Then
+                If packageInfo.Parent IsNot Nothing Then
 
-                    file.Version = dbInfo.Parent.Name
+                    file.Version = packageInfo.Parent.Name
 
-                    If dbInfo.Parent.Parent IsNot Nothing Then
+                    If packageInfo.Parent.Parent IsNot Nothing Then
 
-                        file.Project = dbInfo.Parent.Parent.Name
+                        file.Project = packageInfo.Parent.Parent.Name
 
-                        If dbInfo.Parent.Parent.Parent IsNot Nothing Then
+                        If packageInfo.Parent.Parent.Parent IsNot Nothing Then
 
-                            file.ClientCode = dbInfo.Parent.Parent.Parent.Name
+                            file.ClientCode = packageInfo.Parent.Parent.Parent.Name
 
                         Else
 
