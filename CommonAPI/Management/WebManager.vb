@@ -1052,9 +1052,9 @@ Namespace Management
         ''' This only logs the section's attributes. It returns Nothing.
         ''' </summary>
         Function getWebConfig(name As String, path As String, section As String)
-            Dim x = WebConfigurationManager.GetSection(name, path, section)
-            If x IsNot Nothing Then
-                For Each item As ConfigurationAttribute In x.Attributes
+            Dim configSection = WebConfigurationManager.GetSection(name, path, section)
+            If configSection IsNot Nothing Then
+                For Each item As ConfigurationAttribute In configSection.Attributes
 
                     Debugger.Log(item.Name.ToString & ": " & item.Value.ToString)
                 Next
