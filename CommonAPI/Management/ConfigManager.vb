@@ -21,12 +21,12 @@ Namespace Management
             If IO.File.Exists("O:\_JALTAVEL\Web\Test\JaltavelApiGateway\ocelot.json") Then
 
                 Dim body = IO.File.ReadAllText("O:\_JALTAVEL\Web\Test\JaltavelApiGateway\ocelot.json")
-                Dim ns As ConfigManager.Ocelot = Newtonsoft.Json.JsonConvert.DeserializeObject(Of ConfigManager.Ocelot)(body)
+                Dim ocelotConfig As ConfigManager.Ocelot = Newtonsoft.Json.JsonConvert.DeserializeObject(Of ConfigManager.Ocelot)(body)
 
 
 
                 For Each app In site.Applications
-                    For Each route In ns.reRoutes
+                    For Each route In ocelotConfig.reRoutes
                         ' This is a case-insensitive substring test, so one application path can
                         ' match several routes. When several applications match the same route,
                         ' the last one in site.Applications sets its port.
@@ -38,10 +38,10 @@ Namespace Management
                     Next
                 Next
 
-                MsgBox(ns.getJSON())
+                MsgBox(ocelotConfig.getJSON())
                 ' When the file exists, the caller gets the JSON as text, otherwise True. This
                 ' method does not write the route file.
-                Return ns.getJSON
+                Return ocelotConfig.getJSON
 
             End If
 
