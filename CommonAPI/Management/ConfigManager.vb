@@ -122,9 +122,9 @@ Namespace Management
                                 End If
 
 
-                                Dim ix = invokeParser(sourceDir + "\" + m.FileName, outputDir + "\" + m.FileName, m.Installer, payCfg)
+                                Dim parsed = invokeParser(sourceDir + "\" + m.FileName, outputDir + "\" + m.FileName, m.Installer, payCfg)
 
-                                If ix Then
+                                If parsed Then
                                     Return True
                                 End If
 
@@ -227,9 +227,9 @@ Namespace Management
                             sourceDir = outputDir
                         End If
 
-                        Dim ix = invokeParser(sourcePath, outputPath, payCfg.Installer, payCfg)
+                        Dim parsed = invokeParser(sourcePath, outputPath, payCfg.Installer, payCfg)
 
-                        If ix Then
+                        If parsed Then
                             Return True
                         End If
 
@@ -271,9 +271,9 @@ Namespace Management
                             End If
 
 
-                            Dim ix = invokeParser(sourceDir + "\" + m.FileName, outputDir + "\" + m.FileName, m.Installer, cfgx)
+                            Dim parsed = invokeParser(sourceDir + "\" + m.FileName, outputDir + "\" + m.FileName, m.Installer, cfgx)
 
-                            If ix Then
+                            If parsed Then
                                 Return True
                             End If
 
@@ -387,9 +387,9 @@ Namespace Management
                             sourceDir = outputDir
                         End If
 
-                        Dim ix = invokeParser(sourcePath, outputPath, cfgx.Installer, cfgx)
+                        Dim parsed = invokeParser(sourcePath, outputPath, cfgx.Installer, cfgx)
 
-                        If ix Then
+                        If parsed Then
                             Return True
                         End If
 
