@@ -214,7 +214,7 @@ Public Class ProjectManager
         Dim n As String = Path.GetFileNameWithoutExtension(Current.Name)
         Dim destination As String = CurrentUpdate.Destination
         Dim cd As String = AppDomain.CurrentDomain.BaseDirectory
-        Dim m As New FileServices(cd, "updateFilters.json", True, False)
+        Dim fs As New FileServices(cd, "updateFilters.json", True, False)
         ' Only the first service's first application is copied. UseNetwork replaces the extracted
         ' path with CurrentUpdate.Source.
         If Current.Services.Count > 0 AndAlso Current.Services(0).Applications.Count > 0 Then
@@ -222,8 +222,8 @@ Public Class ProjectManager
             If UseNetwork Then
                 p = CurrentUpdate.Source
             End If
-            p = m.resolvePath(p, cd)
-            m.copyFolder(p, destination, True, False)
+            p = fs.resolvePath(p, cd)
+            fs.copyFolder(p, destination, True, False)
             SaveUpdate()
             Export()
         End If
@@ -232,12 +232,12 @@ Public Class ProjectManager
             If UseNetwork Then
                 p = CurrentUpdate.Source
             End If
-            p = m.resolvePath(p, cd)
+            p = fs.resolvePath(p, cd)
             ' When CopyBackup is set, a backup is taken before the site files are overwritten.
             If AppState.settings.CopyBackup Then
-                m.backup(p, Current)
+                fs.backup(p, Current)
             End If
-            m.copyFolder(p, destination, True, False)
+            fs.copyFolder(p, destination, True, False)
             SaveUpdate()
             Export()
         End If
@@ -247,15 +247,15 @@ Public Class ProjectManager
                 If UseNetwork Then
                     p = CurrentUpdate.Source
                     End If
-                p = m.resolvePath(p, cd)
+                p = fs.resolvePath(p, cd)
                 ' Backup failures are ignored here, so the copy still runs.
                 Try
                 If AppState.settings.CopyBackup Then
-                    m.backup(p, Current)
+                    fs.backup(p, Current)
                 End If
                 Catch ex As Exception
                 End Try
-                m.copyFolder(p, destination, True, False)
+                fs.copyFolder(p, destination, True, False)
                 SaveUpdate()
             End If
             Export()
