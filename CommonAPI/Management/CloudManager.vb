@@ -391,16 +391,16 @@ Public Class CloudManager
     End Sub
     Public Sub markFileForDelete(ByVal CloudId As Integer)
 
-        Dim cookieMSGs As HttpClientHandler = New HttpClientHandler
-        cookieMSGs.CookieContainer.Add(New Uri(UpdaterGlobals.URL_WEB), New Cookie("SessionCode", System.Web.HttpUtility.UrlEncode(Token)))
+        Dim handler As HttpClientHandler = New HttpClientHandler
+        handler.CookieContainer.Add(New Uri(UpdaterGlobals.URL_WEB), New Cookie("SessionCode", System.Web.HttpUtility.UrlEncode(Token)))
         Dim fileId = False
 
-        Dim client2 As HttpClient = New HttpClient(cookieMSGs)
+        Dim client2 As HttpClient = New HttpClient(handler)
 
         Dim fileF = New CloudFile With {.id = CloudId}
         Dim serialized = JsonConvert.SerializeObject(fileF)
-        Dim conte = New StringContent(serialized, System.Text.Encoding.UTF8, "application/json")
-        client2.PostAsync(UpdaterGlobals.URL_WEB + "/api/File/update", conte)
+        Dim content = New StringContent(serialized, System.Text.Encoding.UTF8, "application/json")
+        client2.PostAsync(UpdaterGlobals.URL_WEB + "/api/File/update", content)
 
     End Sub
     Public Sub syncProject(ByVal clientCode As String, ByVal projectName As String, Optional appName As String = Nothing, Optional uid As String = "")
@@ -409,7 +409,7 @@ Public Class CloudManager
         Debugger.Log("Trying to sync with server...")
 
         ClientHandler.CookieContainer.Add(New Uri(UpdaterGlobals.URL_WEB), New Cookie("SessionCode", System.Web.HttpUtility.UrlEncode(Token)))
-        Dim fileId = False
+        Dim fileFound = False
 
         Client.GetStringAsync(UpdaterGlobals.URL_WEB + "/api/File?clientID=" + clientCode + If(appName Is Nothing, "", "&name=" & appName) & If(uid Is Nothing, "", "&uid=" & uid)).ContinueWith(Sub(g)
                 If g.Status = TaskStatus.RanToCompletion Then
@@ -418,7 +418,7 @@ Public Class CloudManager
                     fileList = JsonConvert.DeserializeObject(Of List(Of DownloadedFile))(g.Result)
                     fileList.ForEach(Sub(a)
                             Dim path As String = ""
-                            If Not fileId Then
+                            If Not fileFound Then
                                 If a.FileName.ToLower.StartsWith("http") Then
                                     path = a.FileName
                                 ElseIf a.FileName.ToLower.StartsWith("/files/") Then
@@ -447,7 +447,7 @@ Public Class CloudManager
                                         a.FileName = a.FileName.Replace("\", "")
                                     End If
                                     Dim path2 = UpdaterGlobals.URL_WEB + "/files/" + projectName
-                                    fileId = True
+                                    fileFound = True
                                     Debug.WriteLine(a.id & ": " & a.FileName)
                                     a.DownloadTime = Now()
                                     Dim uriS2 = New Uri(path)

@@ -21,12 +21,12 @@ Namespace Management
             If IO.File.Exists("O:\_JALTAVEL\Web\Test\JaltavelApiGateway\ocelot.json") Then
 
                 Dim body = IO.File.ReadAllText("O:\_JALTAVEL\Web\Test\JaltavelApiGateway\ocelot.json")
-                Dim ns As ConfigManager.Ocelot = Newtonsoft.Json.JsonConvert.DeserializeObject(Of ConfigManager.Ocelot)(body)
+                Dim ocelotConfig As ConfigManager.Ocelot = Newtonsoft.Json.JsonConvert.DeserializeObject(Of ConfigManager.Ocelot)(body)
 
 
 
                 For Each app In site.Applications
-                    For Each route In ns.reRoutes
+                    For Each route In ocelotConfig.reRoutes
                         ' This is a case-insensitive substring test, so one application path can
                         ' match several routes. When several applications match the same route,
                         ' the last one in site.Applications sets its port.
@@ -38,10 +38,10 @@ Namespace Management
                     Next
                 Next
 
-                MsgBox(ns.getJSON())
+                MsgBox(ocelotConfig.getJSON())
                 ' When the file exists, the caller gets the JSON as text, otherwise True. This
                 ' method does not write the route file.
-                Return ns.getJSON
+                Return ocelotConfig.getJSON
 
             End If
 
@@ -122,9 +122,9 @@ Namespace Management
                                 End If
 
 
-                                Dim ix = invokeParser(sourceDir + "\" + m.FileName, outputDir + "\" + m.FileName, m.Installer, payCfg)
+                                Dim parsed = invokeParser(sourceDir + "\" + m.FileName, outputDir + "\" + m.FileName, m.Installer, payCfg)
 
-                                If ix Then
+                                If parsed Then
                                     Return True
                                 End If
 
@@ -227,9 +227,9 @@ Namespace Management
                             sourceDir = outputDir
                         End If
 
-                        Dim ix = invokeParser(sourcePath, outputPath, payCfg.Installer, payCfg)
+                        Dim parsed = invokeParser(sourcePath, outputPath, payCfg.Installer, payCfg)
 
-                        If ix Then
+                        If parsed Then
                             Return True
                         End If
 
@@ -271,9 +271,9 @@ Namespace Management
                             End If
 
 
-                            Dim ix = invokeParser(sourceDir + "\" + m.FileName, outputDir + "\" + m.FileName, m.Installer, cfgx)
+                            Dim parsed = invokeParser(sourceDir + "\" + m.FileName, outputDir + "\" + m.FileName, m.Installer, cfgx)
 
-                            If ix Then
+                            If parsed Then
                                 Return True
                             End If
 
@@ -387,9 +387,9 @@ Namespace Management
                             sourceDir = outputDir
                         End If
 
-                        Dim ix = invokeParser(sourcePath, outputPath, cfgx.Installer, cfgx)
+                        Dim parsed = invokeParser(sourcePath, outputPath, cfgx.Installer, cfgx)
 
-                        If ix Then
+                        If parsed Then
                             Return True
                         End If
 
@@ -608,8 +608,7 @@ Namespace Management
             Debugger.Log("Loading parsers @ " & dir & "\parsers\")
 
             For Each f In Directory.GetFiles(dir & "\parsers\", "*.dll")
-                Dim nm As String = f
-                Dim asm = Assembly.LoadFile(Path.GetFullPath(nm))
+                Dim asm = Assembly.LoadFile(Path.GetFullPath(f))
 
                 ' GetInterface matches on the simple interface name, whatever its namespace. A DLL
                 ' whose types cannot all be loaded makes GetTypes throw, which stops loading at
@@ -621,11 +620,11 @@ Namespace Management
                 For Each tx As Type In queryInstallerTypes.ToList
                     Debugger.Log(">> found ...." & tx.Name)
                     Try
-                        If Not parsers.ContainsKey(Path.GetFileName(nm)) Then
+                        If Not parsers.ContainsKey(Path.GetFileName(f)) Then
                             ' Keys are type names and values are DLL file names. A type name that
                             ' is already present makes Add throw, and the empty Catch absorbs
                             ' that, so the first DLL that Directory.GetFiles lists keeps the name.
-                            parsers.Add(tx.Name, Path.GetFileName(nm))
+                            parsers.Add(tx.Name, Path.GetFileName(f))
                         End If
                     Catch ex As Exception
 
@@ -649,8 +648,7 @@ Namespace Management
             Debugger.Log("Loading parsers @ " & dir & "\parsers\")
 
             For Each f In Directory.GetFiles(dir & "\parsers\", "*.dll")
-                Dim nm As String = f
-                Dim asm = Assembly.LoadFile(Path.GetFullPath(nm))
+                Dim asm = Assembly.LoadFile(Path.GetFullPath(f))
 
                 Dim queryInstallerTypes = From p In asm.GetModules.SelectMany(Function(s) s.GetTypes())
                                           Where (p.GetInterface("IInstallScript") IsNot Nothing) And (p.Name.ToLower = name.ToLower)
@@ -659,8 +657,8 @@ Namespace Management
                 For Each tx As Type In queryInstallerTypes.ToList
                     Debugger.Log(">> found ...." & tx.Name)
                     Try
-                        If Not parsers.ContainsKey(Path.GetFileName(nm)) Then
-                            parsers.Add(tx.Name, Path.GetFileName(nm))
+                        If Not parsers.ContainsKey(Path.GetFileName(f)) Then
+                            parsers.Add(tx.Name, Path.GetFileName(f))
                         End If
                     Catch ex As Exception
 
@@ -685,8 +683,7 @@ Namespace Management
 
 
             Public Function getJSON() As String
-                Dim tx = JsonConvert.SerializeObject(Me, Formatting.Indented)
-                Return tx
+                Return JsonConvert.SerializeObject(Me, Formatting.Indented)
 
             End Function
 

@@ -116,7 +116,7 @@ Namespace Management
             Debugger.Log("Trying to upload to {0}", finalPath)
 
             If Not DoesFolderExists(checkFolder) Then
-                Dim version As String = CombineFtpFolder("", "", fileVersion, clientCode, projectName, uid, platform)
+                Dim versionFolder As String = CombineFtpFolder("", "", fileVersion, clientCode, projectName, uid, platform)
                 Dim projectFolder As String = CombineFtpFolder("", "", fileVersion, clientCode, projectName, uid, "")
                 Dim platformFolder As String = CombineFtpFolder("", "", fileVersion, clientCode, projectName, "", "")
                 Dim projectFolderNoVersion As String = CombineFtpFolder("", "", "", clientCode, projectName, "", "")
@@ -127,7 +127,7 @@ Namespace Management
                 If Not DoesFolderExists(projectFolderNoVersion) Then CreateFolder(projectFolderNoVersion)
                 If Not DoesFolderExists(platformFolder) Then CreateFolder(platformFolder)
                 If Not DoesFolderExists(projectFolder) Then CreateFolder(projectFolder)
-                If Not DoesFolderExists(version) Then CreateFolder(version)
+                If Not DoesFolderExists(versionFolder) Then CreateFolder(versionFolder)
             End If
 
 
@@ -153,8 +153,8 @@ Namespace Management
                 RaiseEvent ProgressChanged(Me)
 
                 Using newStream As System.IO.Stream = request.GetRequestStream()
-                    Dim maxLenght = Contents.Length
-                    For offset = 0 To maxLenght Step 1024
+                    Dim maxLength = Contents.Length
+                    For offset = 0 To maxLength Step 1024
                         Dim chunkSize As Integer = Contents.Length - offset
                         If chunkSize > 1024 Then
                             chunkSize = 1024
@@ -222,108 +222,108 @@ Namespace Management
             fileservices.deleteAllFilesAndSubfolders("files/temp/")
             For Each s As JaltavelService In payload.Services
 
-                For Each virc As JaltavelServiceApp In s.Applications
+                For Each app As JaltavelServiceApp In s.Applications
 
                     If Not String.IsNullOrEmpty(AppName) Then
-                        If Not virc.Name.ToLower = AppName.ToLower Then
+                        If Not app.Name.ToLower = AppName.ToLower Then
                             Continue For
                         End If
                     End If
 
-                    Dim new_file As String = "files/temp/data/" & virc.Name
-                    Dim temp_file As String = "files/temp/"
+                    Dim appFolder As String = "files/temp/data/" & app.Name
+                    Dim tempFolder As String = "files/temp/"
 
-                    If Not (IO.Directory.Exists(new_file)) Then
-                        IO.Directory.CreateDirectory(new_file)
+                    If Not (IO.Directory.Exists(appFolder)) Then
+                        IO.Directory.CreateDirectory(appFolder)
                     End If
 
-                    Dim pathPhysical = fileservices.resolvePath(virc.PhysicalPath)
-                    Dim pathSource = virc.Source
+                    Dim pathPhysical = fileservices.resolvePath(app.PhysicalPath)
+                    Dim pathSource = app.Source
                     Dim pathSourcePhysical = fileservices.resolvePath(pathSource, GlobalConfiguration.ProjectPath)
 
                     If uploadtype = UploadType.Application Or uploadtype = UploadType.Project Then
-                        fileservices.copyFolder(pathSourcePhysical, new_file, Nothing, True)
+                        fileservices.copyFolder(pathSourcePhysical, appFolder, Nothing, True)
                     End If
 
-                    If Not virc.Config = "" Then
-                        Dim configJson = ploader.loadConfig(dataPath & "\" & virc.Config, False).Serialize
-                        System.IO.File.WriteAllText(temp_file & virc.Config, configJson)
+                    If Not app.Config = "" Then
+                        Dim configJson = ploader.loadConfig(dataPath & "\" & app.Config, False).Serialize
+                        System.IO.File.WriteAllText(tempFolder & app.Config, configJson)
                     End If
 
-                    virc.PhysicalPath = "data\" & virc.Name
-                    virc.Source = "data\" & virc.Name
+                    app.PhysicalPath = "data\" & app.Name
+                    app.Source = "data\" & app.Name
                 Next
             Next
 
             For Each s As JaltavelSite In payload.Sites
 
-                For Each virc As JaltavelWebApp In s.Applications
+                For Each app As JaltavelWebApp In s.Applications
 
                     If Not String.IsNullOrEmpty(AppName) Then
-                        If Not virc.Name.ToLower = AppName.ToLower Then
+                        If Not app.Name.ToLower = AppName.ToLower Then
                             Continue For
                         End If
                     End If
 
-                    Dim new_file As String = New IO.DirectoryInfo("files\temp\data\" & virc.Name).FullName
-                    Dim temp_file As String = New IO.DirectoryInfo("files\temp\").FullName
-                    If Not (IO.Directory.Exists(new_file)) Then
-                        IO.Directory.CreateDirectory(new_file)
+                    Dim appFolder As String = New IO.DirectoryInfo("files\temp\data\" & app.Name).FullName
+                    Dim tempFolder As String = New IO.DirectoryInfo("files\temp\").FullName
+                    If Not (IO.Directory.Exists(appFolder)) Then
+                        IO.Directory.CreateDirectory(appFolder)
                     End If
 
-                    Dim pathSource = virc.Source
+                    Dim pathSource = app.Source
                     If String.IsNullOrEmpty(pathSource) Then
-                        pathSource = virc.PhysicalPath
+                        pathSource = app.PhysicalPath
                     End If
                     Dim pathSourcePhysical = fileservices.resolvePath(pathSource, GlobalConfiguration.ProjectPath)
 
                     If uploadtype = UploadType.Application Or uploadtype = UploadType.Project Then
-                        fileservices.copyFolder(pathSourcePhysical, new_file, Nothing, True)
+                        fileservices.copyFolder(pathSourcePhysical, appFolder, Nothing, True)
                     End If
 
-                    If Not virc.Config = "" Then
-                        Dim configJson = ploader.loadConfig(dataPath & "\" & virc.Config, False).Serialize
-                        System.IO.File.WriteAllText(temp_file & virc.Config, configJson)
+                    If Not app.Config = "" Then
+                        Dim configJson = ploader.loadConfig(dataPath & "\" & app.Config, False).Serialize
+                        System.IO.File.WriteAllText(tempFolder & app.Config, configJson)
                     End If
 
-                    virc.PhysicalPath = "data\" & virc.Name
-                    virc.Source = "data\" & virc.Name
+                    app.PhysicalPath = "data\" & app.Name
+                    app.Source = "data\" & app.Name
 
 
                 Next
             Next
 
-            For Each virc As JaltavelApp In payload.Applications
+            For Each app As JaltavelApp In payload.Applications
 
                 If Not String.IsNullOrEmpty(AppName) Then
-                    If Not virc.Name.ToLower = AppName.ToLower Then
+                    If Not app.Name.ToLower = AppName.ToLower Then
                         Continue For
                     End If
                 End If
 
-                Dim new_file As String = New IO.DirectoryInfo("files\temp\data\" & virc.Name).FullName
-                Dim temp_file As String = New IO.DirectoryInfo("files\temp\").FullName
-                If Not (IO.Directory.Exists(new_file)) Then
-                    IO.Directory.CreateDirectory(new_file)
+                Dim appFolder As String = New IO.DirectoryInfo("files\temp\data\" & app.Name).FullName
+                Dim tempFolder As String = New IO.DirectoryInfo("files\temp\").FullName
+                If Not (IO.Directory.Exists(appFolder)) Then
+                    IO.Directory.CreateDirectory(appFolder)
                 End If
 
-                Dim pathSource = virc.Source
+                Dim pathSource = app.Source
                 If String.IsNullOrEmpty(pathSource) Then
-                    pathSource = virc.PhysicalPath
+                    pathSource = app.PhysicalPath
                 End If
                 Dim pathSourcePhysical = fileservices.resolvePath(pathSource, GlobalConfiguration.ProjectPath)
 
                 If uploadtype = UploadType.Application Or uploadtype = UploadType.Project Then
-                    fileservices.copyFolder(pathSourcePhysical, new_file, Nothing, True)
+                    fileservices.copyFolder(pathSourcePhysical, appFolder, Nothing, True)
                 End If
 
-                If Not virc.Config = "" Then
-                    Dim configJson = ploader.loadConfig(dataPath & "\" & virc.Config, False).Serialize
-                    System.IO.File.WriteAllText(temp_file & virc.Config, configJson)
+                If Not app.Config = "" Then
+                    Dim configJson = ploader.loadConfig(dataPath & "\" & app.Config, False).Serialize
+                    System.IO.File.WriteAllText(tempFolder & app.Config, configJson)
                 End If
 
-                virc.PhysicalPath = "data\" & virc.Name
-                virc.Source = "data\" & virc.Name
+                app.PhysicalPath = "data\" & app.Name
+                app.Source = "data\" & app.Name
             Next
 
             Dim jsonStr = payload.Serialize()

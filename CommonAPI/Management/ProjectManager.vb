@@ -214,7 +214,7 @@ Public Class ProjectManager
         Dim n As String = Path.GetFileNameWithoutExtension(Current.Name)
         Dim destination As String = CurrentUpdate.Destination
         Dim cd As String = AppDomain.CurrentDomain.BaseDirectory
-        Dim m As New FileServices(cd, "updateFilters.json", True, False)
+        Dim fs As New FileServices(cd, "updateFilters.json", True, False)
         ' Only the first service's first application is copied. UseNetwork replaces the extracted
         ' path with CurrentUpdate.Source.
         If Current.Services.Count > 0 AndAlso Current.Services(0).Applications.Count > 0 Then
@@ -222,8 +222,8 @@ Public Class ProjectManager
             If UseNetwork Then
                 p = CurrentUpdate.Source
             End If
-            p = m.resolvePath(p, cd)
-            m.copyFolder(p, destination, True, False)
+            p = fs.resolvePath(p, cd)
+            fs.copyFolder(p, destination, True, False)
             SaveUpdate()
             Export()
         End If
@@ -232,12 +232,12 @@ Public Class ProjectManager
             If UseNetwork Then
                 p = CurrentUpdate.Source
             End If
-            p = m.resolvePath(p, cd)
+            p = fs.resolvePath(p, cd)
             ' When CopyBackup is set, a backup is taken before the site files are overwritten.
             If AppState.settings.CopyBackup Then
-                m.backup(p, Current)
+                fs.backup(p, Current)
             End If
-            m.copyFolder(p, destination, True, False)
+            fs.copyFolder(p, destination, True, False)
             SaveUpdate()
             Export()
         End If
@@ -247,15 +247,15 @@ Public Class ProjectManager
                 If UseNetwork Then
                     p = CurrentUpdate.Source
                     End If
-                p = m.resolvePath(p, cd)
+                p = fs.resolvePath(p, cd)
                 ' Backup failures are ignored here, so the copy still runs.
                 Try
                 If AppState.settings.CopyBackup Then
-                    m.backup(p, Current)
+                    fs.backup(p, Current)
                 End If
                 Catch ex As Exception
                 End Try
-                m.copyFolder(p, destination, True, False)
+                fs.copyFolder(p, destination, True, False)
                 SaveUpdate()
             End If
             Export()
@@ -278,8 +278,8 @@ Public Class ProjectManager
         If status <> CloudManager.CloudTransactionStatus.OK Then
             Exit Sub
         End If
-        Dim cd As CloudFile = Nothing
-        Dim cm As Date
+        Dim match As CloudFile = Nothing
+        Dim matchTime As Date
         If CurrentUpdate Is Nothing Then
             CurrentUpdate = New UpdatePayload
             ' This early date lets any listed file pass the time test when no payload was loaded.
@@ -289,29 +289,29 @@ Public Class ProjectManager
         ' Files are ordered oldest to newest and then reversed, so the loop visits the newest
         ' first. The first match sets PreviousUpdate to Now, so an older file can replace it only
         ' if its time is not before the current time.
-        Dim q = e.Where(Function(z) z.Project.ToLower = CurrentUpdate.Project.ToLower).OrderBy(Function(i) i.time)
-        For Each item In q.Reverse().ToList()
+        Dim projectFiles = e.Where(Function(z) z.Project.ToLower = CurrentUpdate.Project.ToLower).OrderBy(Function(i) i.time)
+        For Each item In projectFiles.Reverse().ToList()
             If item.Project.ToLower = CurrentUpdate.Project.ToLower Then
-                Dim m As String = "*"
+                Dim versionPattern As String = "*"
                 If Not String.IsNullOrEmpty(CurrentUpdate.Version) Then
-                    m = CurrentUpdate.Version
+                    versionPattern = CurrentUpdate.Version
                 End If
                 ' A file qualifies when its time is at or after the last update and its version
                 ' matches the stored pattern. An empty stored version falls back to "*".
-                If (item.time >= CurrentUpdate.PreviousUpdate) And item.Version.[Like](m) Then
+                If (item.time >= CurrentUpdate.PreviousUpdate) And item.Version.[Like](versionPattern) Then
                     CurrentUpdate.PreviousUpdate = Now
-                    cd = item
-                    cm = item.time
+                    match = item
+                    matchTime = item.time
                 End If
             End If
         Next
         ' Subscribers get the full, unfiltered list first. OnGotMatch then follows with the chosen
         ' file, or Nothing when no file qualified.
         RaiseEvent OnGotUpdate(e)
-        If Not cd Is Nothing Then
-            CurrentCloudFile = cd
+        If Not match Is Nothing Then
+            CurrentCloudFile = match
             Debugger.Log("Check update completed...")
-            RaiseEvent OnGotMatch(cd)
+            RaiseEvent OnGotMatch(match)
         Else
             Debugger.Log("Check update completed...")
             RaiseEvent OnGotMatch(Nothing)

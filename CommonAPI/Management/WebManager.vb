@@ -1014,7 +1014,7 @@ Namespace Management
                     Dim updateService As New CloudService(pld.Name, JALTAVELClients.GetClientCode(pld.Client), app.Name, My.Computer.Name)
                     updateService.Status = Status
                     updateService.Source = app.Source
-                    updateService.Type = 2 'service type (com, windows, web)
+                    updateService.Type = AppTypes.Web 'service type (com, windows, web)
                     updateService.Destination = app.PhysicalPath
                     updateService.Executable = app.Executable
                     updateService.Site = item.Name 'contains the binding
@@ -1052,9 +1052,9 @@ Namespace Management
         ''' This only logs the section's attributes. It returns Nothing.
         ''' </summary>
         Function getWebConfig(name As String, path As String, section As String)
-            Dim x = WebConfigurationManager.GetSection(name, path, section)
-            If x IsNot Nothing Then
-                For Each item As ConfigurationAttribute In x.Attributes
+            Dim configSection = WebConfigurationManager.GetSection(name, path, section)
+            If configSection IsNot Nothing Then
+                For Each item As ConfigurationAttribute In configSection.Attributes
 
                     Debugger.Log(item.Name.ToString & ": " & item.Value.ToString)
                 Next
