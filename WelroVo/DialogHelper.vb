@@ -10,8 +10,7 @@ Friend Class DialogHelper
         Dim helper As System.Windows.Interop.WindowInteropHelper = New System.Windows.Interop.WindowInteropHelper(Owner)
         Dim hWnd As IntPtr = helper.Handle
 
-        Dim receiptPath As String = FileSystemHelper.GetFolder(hWnd, selectedPath)
-        Return receiptPath
+        Return FileSystemHelper.GetFolder(hWnd, selectedPath)
     End Function
 
 End Class
