@@ -117,7 +117,7 @@ Partial Public Class Installation_PIN_Entry
                 NotificationsController.NotifyWithOwner(hWnd, "PIN verification successful...", "PIN")
                 If GlobalGUI.CPanel Is Nothing Then
 
-                    If AppConfiguration.GetInstance().UserInterfaceMode = 1 Then
+                    If AppConfiguration.GetInstance().UserInterfaceMode = AppConfiguration.ui_modes.simple Then
                         GlobalGUI.CPanel = New Dashboard
 
                         GlobalGUI.CPanel.Host = Host

@@ -16,7 +16,7 @@ Public Class UpdatePage_Completed
         If CommonAPIGlobals.IsAuthenticated Then
             If GlobalGUI.CPanel Is Nothing Then
                 ' Mode 1 selects the Dashboard, and any other value selects the ControlPanel.
-                If AppConfiguration.GetInstance.UserInterfaceMode = 1 Then
+                If AppConfiguration.GetInstance.UserInterfaceMode = AppConfiguration.ui_modes.simple Then
                     GlobalGUI.CPanel = New Dashboard() With {
                         .Host = Host
                     }
