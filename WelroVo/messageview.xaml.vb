@@ -4,7 +4,6 @@ Imports System.Windows.Controls
 Imports System.Windows.Threading
 Imports WelroVo.Core.AppConfiguration
 Imports WelroVo.Core.SmartCardManager
-Imports WelroVo.ApiManager
 
 Public Class MessageView
     Public Property Host As Frame
