@@ -46,7 +46,7 @@ Public Class UpdatePage_2
             btnNext.IsEnabled = False
             Debugger.Log("** Update cloud URL: " & UpdaterGlobals.URL_WEB)
             Dim f As CloudFile = DownloadLogic.file
-            Debugger.Log("** Cloud file is null: " & CBool(f Is Nothing))
+            Debugger.Log("** Cloud file is null: " & (f Is Nothing))
             If f IsNot Nothing Then
                 Debugger.Log("** Creating download logic")
                 Dim d As New DownloadLogic(GlobalGUI.InstallInfo.UpdateType, GlobalGUI.InstallInfo.AvailableFiles)
