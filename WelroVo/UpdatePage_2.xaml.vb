@@ -41,7 +41,6 @@ Public Class UpdatePage_2
             NextAnimationPos = 0
             DownloadLogic.file = CType(versionBox.SelectedItem, CloudFile)
             GlobalGUI.InstallInfo.CurrentCloudFile = CType(versionBox.SelectedItem, CloudFile)
-            Dim t As String = UpdaterGlobals.URL_WEB
             UpdaterGlobals.URL_WEB = Core.AppConfiguration.GetInstance.CloudService
             btnNext.IsEnabled = False
             Debugger.Log("** Update cloud URL: " & UpdaterGlobals.URL_WEB)
