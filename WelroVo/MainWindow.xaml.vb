@@ -391,12 +391,12 @@ Public Class MainWindow
 
 
         ElseIf (e.Key = Key.F8 And Keyboard.IsKeyDown(Key.LeftCtrl)) Then
-            Dim tmp As String = CommonAPIGlobals.OwinManager.GetTokenSafely()
-            If (Not String.IsNullOrEmpty(tmp)) Then
+            Dim token As String = CommonAPIGlobals.OwinManager.GetTokenSafely()
+            If (Not String.IsNullOrEmpty(token)) Then
 
-                Dim val = CommonAPIGlobals.OwinManager.SetTokenSafely(tmp)
+                CommonAPIGlobals.OwinManager.SetTokenSafely(token)
 
-                NotificationsController.Notify("Successfully got token for current UID: " & vbNewLine & tmp, "SUF")
+                NotificationsController.Notify("Successfully got token for current UID: " & vbNewLine & token, "SUF")
             End If
 
         ElseIf (e.Key = Key.F9) Then
