@@ -214,7 +214,6 @@ Public Class MainWindow
     End Sub
 
     Public Sub CheckCommandLine()
-        Dim lgActual = ""
         Dim lgOld = ""
         Dim uid = ""
         Dim autoStart As Boolean = False
