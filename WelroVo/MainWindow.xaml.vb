@@ -214,22 +214,22 @@ Public Class MainWindow
     End Sub
 
     Public Sub CheckCommandLine()
-        Dim lgOld = ""
+        Dim previousArg = ""
         Dim uid = ""
         Dim autoStart As Boolean = False
 
         Debug.WriteLine("Checking command line parameters")
         For Each cmdLine As String In Environment.GetCommandLineArgs
-            If (lgOld.ToLower = "pin") Then
+            If (previousArg.ToLower = "pin") Then
                 uid = cmdLine.Trim()
-                lgOld = ""
+                previousArg = ""
             End If
 
             If (cmdLine.ToLower = "pin") Then
-                lgOld = cmdLine
+                previousArg = cmdLine
             ElseIf (cmdLine.ToLower = "autostart") Then
                 autoStart = True
-                lgOld = "autostart"
+                previousArg = "autostart"
             End If
         Next
 
