@@ -19,19 +19,19 @@ Public Class MainWindow
 
     Private Class WelroVoWizard
 
-        Private th As DispatcherTimer
+        Private timer As DispatcherTimer
         Private pages As List(Of Page)
         Private currentLocation As Integer
         Public Sub New()
-            th = New DispatcherTimer()
+            timer = New DispatcherTimer()
             pages = New List(Of Page)
             currentLocation = 0
         End Sub
 
         Public Sub Install()
-            th.Start()
-            th.IsEnabled = True
-            AddHandler th.Tick, Sub()
+            timer.Start()
+            timer.IsEnabled = True
+            AddHandler timer.Tick, Sub()
                                     tick()
                                 End Sub
         End Sub
@@ -49,7 +49,7 @@ Public Class MainWindow
         Public Sub page1()
             Dim th As New Thread(Sub()
 
-                                     Me.th.Dispatcher.Invoke(Sub()
+                                     Me.timer.Dispatcher.Invoke(Sub()
                                                                  Dim page As New UpdatePage_1() With {
                                                                      .Host = GlobalGUI._MainWindow.Frame1
                                                                  }
