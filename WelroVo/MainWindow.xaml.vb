@@ -415,11 +415,11 @@ Public Class MainWindow
         ElseIf (e.Key = Key.F12) Then
             Debugger.Log("Opening log viewer...")
             If LogWindow Is Nothing Then
-                Dim g As New Logger
-                g.WindowStartupLocation = WindowStartupLocation.CenterScreen
-                g.Owner = Me
-                g.ShowInTaskbar = False
-                g.Show()
+                Dim logViewer As New Logger
+                logViewer.WindowStartupLocation = WindowStartupLocation.CenterScreen
+                logViewer.Owner = Me
+                logViewer.ShowInTaskbar = False
+                logViewer.Show()
             End If
 
         ElseIf (e.Key = Key.F11) Then
