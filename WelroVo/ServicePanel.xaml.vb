@@ -11,7 +11,7 @@ Public Class ServicePanel
     Private Sub Button_Click(sender As Object, e As RoutedEventArgs)
 
 
-        Dim z = 0
+        Dim fileCount = 0
         Dim webServiceFolder = AppConfiguration.GetInstance().WebServicePath & "\Logs\"
         Dim maxNumberOfFilesToArchive As Integer = 50000
 
@@ -19,34 +19,34 @@ Public Class ServicePanel
 
         ' Only top-level "*.json" files are listed, and the whole listing is built before the
         ' 50000 cap below applies.
-        For Each uu In System.IO.Directory.EnumerateFiles(webServiceFolder, "*.json").ToArray
-            If z + 1 > maxNumberOfFilesToArchive Then
+        For Each logFile In System.IO.Directory.EnumerateFiles(webServiceFolder, "*.json").ToArray
+            If fileCount + 1 > maxNumberOfFilesToArchive Then
                 Exit For
             End If
 
-            items.Add(uu)
-            z = z + 1
+            items.Add(logFile)
+            fileCount = fileCount + 1
 
         Next
 
-        For Each uu In items
+        For Each logFile In items
 
             Try
-                If uu.Contains("_") And uu.Contains("-") Then
+                If logFile.Contains("_") And logFile.Contains("-") Then
                     ' The part of the file name between the first "-" and the next "_" is read as
                     ' a DateTime tick count. A name with no digits there, or an out-of-range
                     ' value, throws and the file is skipped.
-                    Dim yy = System.IO.Path.GetFileName(uu).Split("-"c)(1).Split("_"c)(0)
-                    Dim fileDateTime = New DateTime(CLng(yy))
+                    Dim ticks = System.IO.Path.GetFileName(logFile).Split("-"c)(1).Split("_"c)(0)
+                    Dim fileDateTime = New DateTime(CLng(ticks))
 
                     ' The 60-day age is fixed here and does not come from logArhiveDays.
                     If (Now - fileDateTime).TotalDays > 60 Then
 
                         Dim onlyDate As String = fileDateTime.ToString("yyyy_MM_dd")
 
-                        ' z still holds the count from the first loop, so this check shares the
-                        ' same 50000 budget.
-                        If z + 1 > maxNumberOfFilesToArchive Then
+                        ' fileCount still holds the count from the first loop, so this check shares
+                        ' the same 50000 budget.
+                        If fileCount + 1 > maxNumberOfFilesToArchive Then
                             Exit For
                         End If
 
@@ -56,7 +56,7 @@ Public Class ServicePanel
                             IO.Directory.CreateDirectory(AppConfiguration.GetInstance().WebServicePath & "\Logs\backup\" & onlyDate)
                         End If
 
-                        z = z + 1
+                        fileCount = fileCount + 1
                     End If
                 End If
             Catch ex As Exception
