@@ -201,10 +201,10 @@ Friend Class ControlPanelController
                 Dim processList = Process.GetProcessesByName("ZaldeVio")
 
                 For Each runningProcess In processList
-                    Dim test = System.IO.Path.Combine(AppConfiguration.GetInstance().WinServicePath, "ZaldeVio.exe")
+                    Dim expectedPath = System.IO.Path.Combine(AppConfiguration.GetInstance().WinServicePath, "ZaldeVio.exe")
                     ' MainModule can throw for a process the user may not inspect. That exception
                     ' lands in the Catch below, which stops the service.
-                    If Not runningProcess.MainModule.FileName = test Then
+                    If Not runningProcess.MainModule.FileName = expectedPath Then
                         NotificationsController.Notify("Windows service is installed in different location. Check settings.", "Warning", NotificationsController.NotificationIcon.Warning)
                         CommonAPIGlobals.ServiceManager.Status = ServiceStatus.IncorrectPath
 
