@@ -61,12 +61,12 @@ Public Class UpdatePage_1
             Dim uid = If(includeRegularOnly, "", Core.AppConfiguration.GetInstance.UID)
             ' The "/updater" segment is removed from the base address because the path adds it
             ' again. The uid is left empty when only regular releases are wanted.
-            Dim mmm = w.Get(Of List(Of CloudFile))(AppConfiguration.GetInstance.CloudService.Replace("/updater", ""), "/updater/api/file?clientID=1&project=" + fileName + "&uid=" + uid, "")
+            Dim cloudFiles = w.Get(Of List(Of CloudFile))(AppConfiguration.GetInstance.CloudService.Replace("/updater", ""), "/updater/api/file?clientID=1&project=" + fileName + "&uid=" + uid, "")
             Dim l As New List(Of CloudFile)
-            If mmm Is Nothing Then
+            If cloudFiles Is Nothing Then
                 Return Nothing
             Else
-                For Each c As CloudFile In mmm
+                For Each c As CloudFile In cloudFiles
                     If c.Project = fileName Then
                         ' Unlike cached entries, cloud entries with no platform are dropped. x86
                         ' needs a 32-bit process, x64 needs a 64-bit process, and any other value
