@@ -69,10 +69,10 @@ Public Class Installation_1
     Private Sub Button_Click_1(sender As Object, e As Windows.RoutedEventArgs)
         ' Checked again at click time because the file may be gone since construction.
         If System.IO.File.Exists(System.AppDomain.CurrentDomain.BaseDirectory() + "\src\agreement.txt") Then
-            Dim MFFView = New AppInfoView(Host)
-            MFFView.AgreementText.Text = System.IO.File.ReadAllText(System.AppDomain.CurrentDomain.BaseDirectory() + "\src\agreement.txt")
-            MFFView.disclaimerTitle.Content = "Uslovi korišćenja LPFR-a"
-            Host.Content = MFFView
+            Dim agreementView = New AppInfoView(Host)
+            agreementView.AgreementText.Text = System.IO.File.ReadAllText(System.AppDomain.CurrentDomain.BaseDirectory() + "\src\agreement.txt")
+            agreementView.disclaimerTitle.Content = "Uslovi korišćenja LPFR-a"
+            Host.Content = agreementView
         End If
     End Sub
     ''' <summary>
