@@ -57,7 +57,7 @@ Partial Public Class Installation_PIN_Entry
         ' Add any initialization after the InitializeComponent() call.
     End Sub
 
-    Sub KeyDown(ByVal e As Input.Key)
+    Sub keyPressHandlerSub(ByVal e As Input.Key)
         If e = Key.Enter Then
             BtnNext.Focus()
             Button_Click(Nothing, Nothing)
@@ -147,7 +147,7 @@ Partial Public Class Installation_PIN_Entry
                 End Try
 
 
-                RemoveHandler GlobalGUI.OnKeyPressed, AddressOf Me.KeyDown
+                RemoveHandler GlobalGUI.OnKeyPressed, AddressOf Me.keyPressHandlerSub
                 GlobalGUI.OnKeyHandlers.Clear()
 
             Else
@@ -215,7 +215,7 @@ Partial Public Class Installation_PIN_Entry
 
     Private Sub BtnNext_Loaded(sender As Object, e As RoutedEventArgs) Handles BtnNext.Loaded
 
-        GlobalGUI.AddOnKeyHandler(Name, AddressOf KeyDown)
+        GlobalGUI.AddOnKeyHandler(Name, AddressOf keyPressHandlerSub)
 
     End Sub
 
