@@ -164,10 +164,10 @@ Partial Public Class Installation_PIN_Entry
                 End Try
 
                 Try
-                    Dim cfgg = AppConfiguration.GetInstance.SdcPinConfigs
+                    Dim pinConfigs = AppConfiguration.GetInstance.SdcPinConfigs
 
-                    If cfgg.ContainsKey(AppConfiguration.GetInstance.UID) Then
-                        Dim c = cfgg(AppConfiguration.GetInstance.UID)
+                    If pinConfigs.ContainsKey(AppConfiguration.GetInstance.UID) Then
+                        Dim c = pinConfigs(AppConfiguration.GetInstance.UID)
 
                         If c.FailCount > 0 Then
                             Me.pinEntryInfo.Text = "Status BE: " + c.StatusCode + " Broj neuspelih pokusaja: " & CStr(c.FailCount) + vbNewLine + "(Proverite UID i PIN u datoteci config.json)"
