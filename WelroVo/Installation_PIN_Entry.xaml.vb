@@ -221,13 +221,13 @@ Partial Public Class Installation_PIN_Entry
 
     Private Sub btnEnableServices_Copy4_Click(sender As Object, e As RoutedEventArgs) Handles btnEnableServices_Copy4.Click
 
-        Dim msgc = PINBox.Template.FindName("UserMessage", PINBox)
+        Dim userMessage = PINBox.Template.FindName("UserMessage", PINBox)
 
         If PINBox.PasswordChar = vbNullChar Then
             PINBox.PasswordChar = "*"
             PINBox.Foreground = Brushes.Black
 
-            With CType(msgc, TextBlock)
+            With CType(userMessage, TextBlock)
                 .Text = ""
                 .Visibility = Visibility.Hidden
             End With
@@ -235,9 +235,9 @@ Partial Public Class Installation_PIN_Entry
             Exit Sub
         End If
 
-        If msgc IsNot Nothing Then
+        If userMessage IsNot Nothing Then
             PINBox.Foreground = Brushes.Pink
-            With CType(msgc, TextBlock)
+            With CType(userMessage, TextBlock)
 
                 .Text = PINBox.Password
                 .Visibility = Visibility.Visible
