@@ -12,17 +12,17 @@ Public Class DateTimePickerControl
                                                  GetType(DateTimePickerControl),
                                                  New UIPropertyMetadata(Nothing, AddressOf OnTestPropChanged, AddressOf CoerceTestProp))
 
-    Public Shared ReadOnly DatePropProperty As DependencyProperty = DependencyProperty.Register("DateValue",
+    Public Shared ReadOnly DateValueProperty As DependencyProperty = DependencyProperty.Register("DateValue",
                                                  GetType(DateTime),
                                                  GetType(DateTimePickerControl),
                                                  New UIPropertyMetadata(Nothing))
 
-    Public Shared ReadOnly HourPropProperty As DependencyProperty = DependencyProperty.Register("HourValue",
+    Public Shared ReadOnly HourValueProperty As DependencyProperty = DependencyProperty.Register("HourValue",
                                                  GetType(Integer),
                                                  GetType(DateTimePickerControl),
                                                  New UIPropertyMetadata(Nothing))
 
-    Public Shared ReadOnly MinutePropProperty As DependencyProperty = DependencyProperty.Register("MinuteValue",
+    Public Shared ReadOnly MinuteValueProperty As DependencyProperty = DependencyProperty.Register("MinuteValue",
                                                  GetType(Integer),
                                                  GetType(DateTimePickerControl),
                                                  New UIPropertyMetadata(Nothing))
@@ -39,8 +39,8 @@ Public Class DateTimePickerControl
             Dim val = New DateTime()
             If DateTime.TryParse(value, val) Then
                 SetValue(TestPropProperty, value)
-                SetValue(DatePropProperty, val)
-                SetValue(HourPropProperty, val.Hour)
+                SetValue(DateValueProperty, val)
+                SetValue(HourValueProperty, val.Hour)
             End If
         End Set
     End Property
@@ -57,39 +57,39 @@ Public Class DateTimePickerControl
     Private Shared Sub OnTestPropChanged(d As DependencyObject, e As DependencyPropertyChangedEventArgs)
         Dim val = New DateTime()
         If DateTime.TryParse(CStr(e.NewValue), val) Then
-            d.SetValue(DatePropProperty, val)
-            d.SetValue(HourPropProperty, val.Hour)
+            d.SetValue(DateValueProperty, val)
+            d.SetValue(HourValueProperty, val.Hour)
         End If
     End Sub
 
     Public Property DateValue As String
         Get
-            Return GetValue(DatePropProperty)
+            Return GetValue(DateValueProperty)
         End Get
         Set(ByVal value As String)
             ' Text that fails to parse leaves the stored date unchanged.
             Dim val = New DateTime()
             If DateTime.TryParse(value, val) Then
-                SetValue(DatePropProperty, val)
+                SetValue(DateValueProperty, val)
             End If
         End Set
     End Property
 
     Public Property HourValue As Integer
         Get
-            Return CInt(CStr(GetValue(HourPropProperty)))
+            Return CInt(CStr(GetValue(HourValueProperty)))
         End Get
         Set(ByVal value As Integer)
-            SetValue(HourPropProperty, value)
+            SetValue(HourValueProperty, value)
         End Set
     End Property
 
     Public Property MinuteValue As Integer
         Get
-            Return CInt(CStr(GetValue(MinutePropProperty)))
+            Return CInt(CStr(GetValue(MinuteValueProperty)))
         End Get
         Set(ByVal value As Integer)
-            SetValue(MinutePropProperty, value)
+            SetValue(MinuteValueProperty, value)
         End Set
     End Property
 
