@@ -39,8 +39,6 @@ Public Class UpdatePage_3
                     cmd.Source = DownloadLogic.currentPayload.Services(0).Applications(0).Source
                     cmd.Config = DownloadLogic.currentPayload.Services(0).Applications(0).Config
                     cmd.Version = DownloadLogic.currentPayload.Services(0).Applications(0).Version
-                    Dim dte As New JaltavelDesktopInstallation
-                    dte.Applications.Add(cmd)
                     Dim wsa As New JaltavelDesktopInstallation
                     wsa.Applications.Add(cmd)
                     wsa.PhysicalPath = cmd.PhysicalPath
