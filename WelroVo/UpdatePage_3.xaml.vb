@@ -31,20 +31,20 @@ Public Class UpdatePage_3
             ' repackaged as a tray app plus a plain application entry.
             If Not AppConfiguration.GetInstance.LaunchAsAdmin Then
                 If DownloadLogic.currentPayload.Services.Count > 0 Then
-                    Dim cmd As New JaltavelDesktopApp
+                    Dim desktopApp As New JaltavelDesktopApp
                     ' Only the first application of the first service is carried over. This throws
                     ' if that service has no applications.
-                    cmd.PhysicalPath = DownloadLogic.currentPayload.Services(0).Applications(0).PhysicalPath
-                    cmd.Name = DownloadLogic.currentPayload.Services(0).Applications(0).Name
-                    cmd.Source = DownloadLogic.currentPayload.Services(0).Applications(0).Source
-                    cmd.Config = DownloadLogic.currentPayload.Services(0).Applications(0).Config
-                    cmd.Version = DownloadLogic.currentPayload.Services(0).Applications(0).Version
-                    Dim wsa As New JaltavelDesktopInstallation
-                    wsa.Applications.Add(cmd)
-                    wsa.PhysicalPath = cmd.PhysicalPath
-                    wsa.Name = "ZaldeVio"
-                    DownloadLogic.currentPayload.WindowsApps.Add(wsa)
-                    DownloadLogic.currentPayload.Applications.Add(cmd)
+                    desktopApp.PhysicalPath = DownloadLogic.currentPayload.Services(0).Applications(0).PhysicalPath
+                    desktopApp.Name = DownloadLogic.currentPayload.Services(0).Applications(0).Name
+                    desktopApp.Source = DownloadLogic.currentPayload.Services(0).Applications(0).Source
+                    desktopApp.Config = DownloadLogic.currentPayload.Services(0).Applications(0).Config
+                    desktopApp.Version = DownloadLogic.currentPayload.Services(0).Applications(0).Version
+                    Dim windowsApp As New JaltavelDesktopInstallation
+                    windowsApp.Applications.Add(desktopApp)
+                    windowsApp.PhysicalPath = desktopApp.PhysicalPath
+                    windowsApp.Name = "ZaldeVio"
+                    DownloadLogic.currentPayload.WindowsApps.Add(windowsApp)
+                    DownloadLogic.currentPayload.Applications.Add(desktopApp)
                     ' With Services now empty, the check below falls through to the Applications
                     ' branch instead of installing a service.
                     DownloadLogic.currentPayload.Services.Clear()
