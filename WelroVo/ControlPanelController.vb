@@ -106,7 +106,6 @@ Friend Class ControlPanelController
     Public Sub ToggleOwinManager(Optional state As Boolean? = Nothing)
         Debug.WriteLine(WebHelper.WelroVoOwinSourcePath)
         FileSystemChecker.CheckDatabase()
-        Dim transformConfig As Boolean = False
 
         If (state IsNot Nothing) Then
             If state = True AndAlso CommonAPIGlobals.OwinManager.Started Then
@@ -120,7 +119,6 @@ Friend Class ControlPanelController
         ' where it is about to start.
         If Not CommonAPIGlobals.OwinManager.Started Then
             BuildProjectLogic.TransformConfiguration()
-            transformConfig = True
         End If
         ' When no process is running, Status is reset to Stopped before the checks and Toggle
         ' below read it.
@@ -129,8 +127,6 @@ Friend Class ControlPanelController
         Else
             CommonAPIGlobals.OwinManager.Status = ServiceStatus.Stopped
         End If
-
-        Dim currentState As Boolean = AppConfiguration.GetInstance().Debugging
 
         ' Error and UnInstalled end the call with no toggle and no message to the user.
         If CommonAPIGlobals.OwinManager.Status = ServiceStatus.Error Or CommonAPIGlobals.OwinManager.Status = ServiceStatus.UnInstalled Then Return
