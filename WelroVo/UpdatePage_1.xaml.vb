@@ -97,29 +97,29 @@ Public Class UpdatePage_1
 
     Sub Validate()
         Dim w As WebHelper
-        Dim t As String = ""
+        Dim projectName As String = ""
 
         ' Each index gives the project name sent to the server and the installer type. It must
         ' follow the order of the combo box items.
         Select Case appSelector.SelectedIndex
             Case 0
                 w = New WebHelper(WebHelper.ProjectType.Owin, False)
-                t = GlobalConfig.WebCoreHost
+                projectName = GlobalConfig.WebCoreHost
                 GlobalGUI.InstallInfo = New UpdateInstructions(UpdateInstructions.ApplicationType.OwinApp)
             Case 1
                 w = New WebHelper(WebHelper.ProjectType.WinService, False)
-                t = "ZaldeVio"
+                projectName = "ZaldeVio"
                 GlobalGUI.InstallInfo = New UpdateInstructions(UpdateInstructions.ApplicationType.WinService)
             Case 2
                 w = New WebHelper(WebHelper.ProjectType.DesktopApp, False)
-                t = "WelroVo-CP"
+                projectName = "WelroVo-CP"
                 GlobalGUI.InstallInfo = New UpdateInstructions(UpdateInstructions.ApplicationType.DesktopApp)
         End Select
 
         Dim uid = If(includeRegularOnly.IsChecked, "", Core.AppConfiguration.GetInstance.UID)
         GlobalGUI.InstallInfo.UseCachedFiles = clearCacheChk.IsChecked.Value
 
-        Dim l As List(Of CloudFile) = GetFiles(t, w, GlobalGUI.InstallInfo.UseCachedFiles, includeRegularOnly.IsChecked.Value)
+        Dim l As List(Of CloudFile) = GetFiles(projectName, w, GlobalGUI.InstallInfo.UseCachedFiles, includeRegularOnly.IsChecked.Value)
         If l IsNot Nothing Then
             ' Entries with status 1 are removed before the list is stored, so the next page never
             ' offers them.
