@@ -35,7 +35,6 @@ Public Class UpdatePage_1
     Public Shared Function GetFiles(fileName As String, w As WebHelper, useCached As Boolean, includeRegularOnly As Boolean) As List(Of CloudFile)
         If useCached Then
             DownloadHistoryManager.Rebuild()
-            Dim uid = If(includeRegularOnly, "", Core.AppConfiguration.GetInstance.UID)
             Dim t As New List(Of CloudFile)
             For Each key In DownloadHistoryManager.DownloadedItems.Values
                 For Each c As CloudFile In key
@@ -116,7 +115,6 @@ Public Class UpdatePage_1
                 GlobalGUI.InstallInfo = New UpdateInstructions(UpdateInstructions.ApplicationType.DesktopApp)
         End Select
 
-        Dim uid = If(includeRegularOnly.IsChecked, "", Core.AppConfiguration.GetInstance.UID)
         GlobalGUI.InstallInfo.UseCachedFiles = clearCacheChk.IsChecked.Value
 
         Dim l As List(Of CloudFile) = GetFiles(projectName, w, GlobalGUI.InstallInfo.UseCachedFiles, includeRegularOnly.IsChecked.Value)
