@@ -17,8 +17,6 @@ Public Class FileManager
         InitializeComponent()
 
         treeView.Items.Clear()
-        Dim cloud As New TreeViewItem
-        cloud.Style = Resources("CloudDrive")
         Dim drive = addDrive("X", "CloudDrive")
         treeView.Items.Add(drive)
         ' Only the first level is listed. If x:\ is unavailable, the drive is shown without folders.
