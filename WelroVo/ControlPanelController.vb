@@ -106,7 +106,6 @@ Friend Class ControlPanelController
     Public Sub ToggleOwinManager(Optional state As Boolean? = Nothing)
         Debug.WriteLine(WebHelper.WelroVoOwinSourcePath)
         FileSystemChecker.CheckDatabase()
-        Dim transformConfig As Boolean = False
 
         If (state IsNot Nothing) Then
             If state = True AndAlso CommonAPIGlobals.OwinManager.Started Then
@@ -120,7 +119,6 @@ Friend Class ControlPanelController
         ' where it is about to start.
         If Not CommonAPIGlobals.OwinManager.Started Then
             BuildProjectLogic.TransformConfiguration()
-            transformConfig = True
         End If
         ' When no process is running, Status is reset to Stopped before the checks and Toggle
         ' below read it.
@@ -129,8 +127,6 @@ Friend Class ControlPanelController
         Else
             CommonAPIGlobals.OwinManager.Status = ServiceStatus.Stopped
         End If
-
-        Dim currentState As Boolean = AppConfiguration.GetInstance().Debugging
 
         ' Error and UnInstalled end the call with no toggle and no message to the user.
         If CommonAPIGlobals.OwinManager.Status = ServiceStatus.Error Or CommonAPIGlobals.OwinManager.Status = ServiceStatus.UnInstalled Then Return
@@ -201,10 +197,10 @@ Friend Class ControlPanelController
                 Dim processList = Process.GetProcessesByName("ZaldeVio")
 
                 For Each runningProcess In processList
-                    Dim test = System.IO.Path.Combine(AppConfiguration.GetInstance().WinServicePath, "ZaldeVio.exe")
+                    Dim expectedPath = System.IO.Path.Combine(AppConfiguration.GetInstance().WinServicePath, "ZaldeVio.exe")
                     ' MainModule can throw for a process the user may not inspect. That exception
                     ' lands in the Catch below, which stops the service.
-                    If Not runningProcess.MainModule.FileName = test Then
+                    If Not runningProcess.MainModule.FileName = expectedPath Then
                         NotificationsController.Notify("Windows service is installed in different location. Check settings.", "Warning", NotificationsController.NotificationIcon.Warning)
                         CommonAPIGlobals.ServiceManager.Status = ServiceStatus.IncorrectPath
 

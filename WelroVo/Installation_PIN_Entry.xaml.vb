@@ -57,7 +57,7 @@ Partial Public Class Installation_PIN_Entry
         ' Add any initialization after the InitializeComponent() call.
     End Sub
 
-    Sub KeyDown(ByVal e As Input.Key)
+    Sub keyPressHandlerSub(ByVal e As Input.Key)
         If e = Key.Enter Then
             BtnNext.Focus()
             Button_Click(Nothing, Nothing)
@@ -117,7 +117,7 @@ Partial Public Class Installation_PIN_Entry
                 NotificationsController.NotifyWithOwner(hWnd, "PIN verification successful...", "PIN")
                 If GlobalGUI.CPanel Is Nothing Then
 
-                    If AppConfiguration.GetInstance().UserInterfaceMode = 1 Then
+                    If AppConfiguration.GetInstance().UserInterfaceMode = AppConfiguration.ui_modes.simple Then
                         GlobalGUI.CPanel = New Dashboard
 
                         GlobalGUI.CPanel.Host = Host
@@ -147,7 +147,7 @@ Partial Public Class Installation_PIN_Entry
                 End Try
 
 
-                RemoveHandler GlobalGUI.OnKeyPressed, AddressOf Me.KeyDown
+                RemoveHandler GlobalGUI.OnKeyPressed, AddressOf Me.keyPressHandlerSub
                 GlobalGUI.OnKeyHandlers.Clear()
 
             Else
@@ -164,10 +164,10 @@ Partial Public Class Installation_PIN_Entry
                 End Try
 
                 Try
-                    Dim cfgg = AppConfiguration.GetInstance.SdcPinConfigs
+                    Dim pinConfigs = AppConfiguration.GetInstance.SdcPinConfigs
 
-                    If cfgg.ContainsKey(AppConfiguration.GetInstance.UID) Then
-                        Dim c = cfgg(AppConfiguration.GetInstance.UID)
+                    If pinConfigs.ContainsKey(AppConfiguration.GetInstance.UID) Then
+                        Dim c = pinConfigs(AppConfiguration.GetInstance.UID)
 
                         If c.FailCount > 0 Then
                             Me.pinEntryInfo.Text = "Status BE: " + c.StatusCode + " Broj neuspelih pokusaja: " & CStr(c.FailCount) + vbNewLine + "(Proverite UID i PIN u datoteci config.json)"
@@ -215,19 +215,19 @@ Partial Public Class Installation_PIN_Entry
 
     Private Sub BtnNext_Loaded(sender As Object, e As RoutedEventArgs) Handles BtnNext.Loaded
 
-        GlobalGUI.AddOnKeyHandler(Name, AddressOf KeyDown)
+        GlobalGUI.AddOnKeyHandler(Name, AddressOf keyPressHandlerSub)
 
     End Sub
 
     Private Sub btnEnableServices_Copy4_Click(sender As Object, e As RoutedEventArgs) Handles btnEnableServices_Copy4.Click
 
-        Dim msgc = PINBox.Template.FindName("UserMessage", PINBox)
+        Dim userMessage = PINBox.Template.FindName("UserMessage", PINBox)
 
         If PINBox.PasswordChar = vbNullChar Then
             PINBox.PasswordChar = "*"
             PINBox.Foreground = Brushes.Black
 
-            With CType(msgc, TextBlock)
+            With CType(userMessage, TextBlock)
                 .Text = ""
                 .Visibility = Visibility.Hidden
             End With
@@ -235,9 +235,9 @@ Partial Public Class Installation_PIN_Entry
             Exit Sub
         End If
 
-        If msgc IsNot Nothing Then
+        If userMessage IsNot Nothing Then
             PINBox.Foreground = Brushes.Pink
-            With CType(msgc, TextBlock)
+            With CType(userMessage, TextBlock)
 
                 .Text = PINBox.Password
                 .Visibility = Visibility.Visible

@@ -19,19 +19,19 @@ Public Class MainWindow
 
     Private Class WelroVoWizard
 
-        Private th As DispatcherTimer
+        Private timer As DispatcherTimer
         Private pages As List(Of Page)
         Private currentLocation As Integer
         Public Sub New()
-            th = New DispatcherTimer()
+            timer = New DispatcherTimer()
             pages = New List(Of Page)
             currentLocation = 0
         End Sub
 
         Public Sub Install()
-            th.Start()
-            th.IsEnabled = True
-            AddHandler th.Tick, Sub()
+            timer.Start()
+            timer.IsEnabled = True
+            AddHandler timer.Tick, Sub()
                                     tick()
                                 End Sub
         End Sub
@@ -49,7 +49,7 @@ Public Class MainWindow
         Public Sub page1()
             Dim th As New Thread(Sub()
 
-                                     Me.th.Dispatcher.Invoke(Sub()
+                                     Me.timer.Dispatcher.Invoke(Sub()
                                                                  Dim page As New UpdatePage_1() With {
                                                                      .Host = GlobalGUI._MainWindow.Frame1
                                                                  }
@@ -214,23 +214,22 @@ Public Class MainWindow
     End Sub
 
     Public Sub CheckCommandLine()
-        Dim lgActual = ""
-        Dim lgOld = ""
+        Dim previousArg = ""
         Dim uid = ""
         Dim autoStart As Boolean = False
 
         Debug.WriteLine("Checking command line parameters")
         For Each cmdLine As String In Environment.GetCommandLineArgs
-            If (lgOld.ToLower = "pin") Then
+            If (previousArg.ToLower = "pin") Then
                 uid = cmdLine.Trim()
-                lgOld = ""
+                previousArg = ""
             End If
 
             If (cmdLine.ToLower = "pin") Then
-                lgOld = cmdLine
+                previousArg = cmdLine
             ElseIf (cmdLine.ToLower = "autostart") Then
                 autoStart = True
-                lgOld = "autostart"
+                previousArg = "autostart"
             End If
         Next
 
@@ -391,12 +390,12 @@ Public Class MainWindow
 
 
         ElseIf (e.Key = Key.F8 And Keyboard.IsKeyDown(Key.LeftCtrl)) Then
-            Dim tmp As String = CommonAPIGlobals.OwinManager.GetTokenSafely()
-            If (Not String.IsNullOrEmpty(tmp)) Then
+            Dim token As String = CommonAPIGlobals.OwinManager.GetTokenSafely()
+            If (Not String.IsNullOrEmpty(token)) Then
 
-                Dim val = CommonAPIGlobals.OwinManager.SetTokenSafely(tmp)
+                CommonAPIGlobals.OwinManager.SetTokenSafely(token)
 
-                NotificationsController.Notify("Successfully got token for current UID: " & vbNewLine & tmp, "SUF")
+                NotificationsController.Notify("Successfully got token for current UID: " & vbNewLine & token, "SUF")
             End If
 
         ElseIf (e.Key = Key.F9) Then
@@ -416,11 +415,11 @@ Public Class MainWindow
         ElseIf (e.Key = Key.F12) Then
             Debugger.Log("Opening log viewer...")
             If LogWindow Is Nothing Then
-                Dim g As New Logger
-                g.WindowStartupLocation = WindowStartupLocation.CenterScreen
-                g.Owner = Me
-                g.ShowInTaskbar = False
-                g.Show()
+                Dim logViewer As New Logger
+                logViewer.WindowStartupLocation = WindowStartupLocation.CenterScreen
+                logViewer.Owner = Me
+                logViewer.ShowInTaskbar = False
+                logViewer.Show()
             End If
 
         ElseIf (e.Key = Key.F11) Then

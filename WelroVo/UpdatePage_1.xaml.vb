@@ -35,7 +35,6 @@ Public Class UpdatePage_1
     Public Shared Function GetFiles(fileName As String, w As WebHelper, useCached As Boolean, includeRegularOnly As Boolean) As List(Of CloudFile)
         If useCached Then
             DownloadHistoryManager.Rebuild()
-            Dim uid = If(includeRegularOnly, "", Core.AppConfiguration.GetInstance.UID)
             Dim t As New List(Of CloudFile)
             For Each key In DownloadHistoryManager.DownloadedItems.Values
                 For Each c As CloudFile In key
@@ -61,12 +60,12 @@ Public Class UpdatePage_1
             Dim uid = If(includeRegularOnly, "", Core.AppConfiguration.GetInstance.UID)
             ' The "/updater" segment is removed from the base address because the path adds it
             ' again. The uid is left empty when only regular releases are wanted.
-            Dim mmm = w.Get(Of List(Of CloudFile))(AppConfiguration.GetInstance.CloudService.Replace("/updater", ""), "/updater/api/file?clientID=1&project=" + fileName + "&uid=" + uid, "")
+            Dim cloudFiles = w.Get(Of List(Of CloudFile))(AppConfiguration.GetInstance.CloudService.Replace("/updater", ""), "/updater/api/file?clientID=1&project=" + fileName + "&uid=" + uid, "")
             Dim l As New List(Of CloudFile)
-            If mmm Is Nothing Then
+            If cloudFiles Is Nothing Then
                 Return Nothing
             Else
-                For Each c As CloudFile In mmm
+                For Each c As CloudFile In cloudFiles
                     If c.Project = fileName Then
                         ' Unlike cached entries, cloud entries with no platform are dropped. x86
                         ' needs a 32-bit process, x64 needs a 64-bit process, and any other value
@@ -97,29 +96,28 @@ Public Class UpdatePage_1
 
     Sub Validate()
         Dim w As WebHelper
-        Dim t As String = ""
+        Dim projectName As String = ""
 
         ' Each index gives the project name sent to the server and the installer type. It must
         ' follow the order of the combo box items.
         Select Case appSelector.SelectedIndex
             Case 0
                 w = New WebHelper(WebHelper.ProjectType.Owin, False)
-                t = GlobalConfig.WebCoreHost
+                projectName = GlobalConfig.WebCoreHost
                 GlobalGUI.InstallInfo = New UpdateInstructions(UpdateInstructions.ApplicationType.OwinApp)
             Case 1
                 w = New WebHelper(WebHelper.ProjectType.WinService, False)
-                t = "ZaldeVio"
+                projectName = "ZaldeVio"
                 GlobalGUI.InstallInfo = New UpdateInstructions(UpdateInstructions.ApplicationType.WinService)
             Case 2
                 w = New WebHelper(WebHelper.ProjectType.DesktopApp, False)
-                t = "WelroVo-CP"
+                projectName = "WelroVo-CP"
                 GlobalGUI.InstallInfo = New UpdateInstructions(UpdateInstructions.ApplicationType.DesktopApp)
         End Select
 
-        Dim uid = If(includeRegularOnly.IsChecked, "", Core.AppConfiguration.GetInstance.UID)
         GlobalGUI.InstallInfo.UseCachedFiles = clearCacheChk.IsChecked.Value
 
-        Dim l As List(Of CloudFile) = GetFiles(t, w, GlobalGUI.InstallInfo.UseCachedFiles, includeRegularOnly.IsChecked.Value)
+        Dim l As List(Of CloudFile) = GetFiles(projectName, w, GlobalGUI.InstallInfo.UseCachedFiles, includeRegularOnly.IsChecked.Value)
         If l IsNot Nothing Then
             ' Entries with status 1 are removed before the list is stored, so the next page never
             ' offers them.

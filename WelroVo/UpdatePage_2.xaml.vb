@@ -41,12 +41,11 @@ Public Class UpdatePage_2
             NextAnimationPos = 0
             DownloadLogic.file = CType(versionBox.SelectedItem, CloudFile)
             GlobalGUI.InstallInfo.CurrentCloudFile = CType(versionBox.SelectedItem, CloudFile)
-            Dim t As String = UpdaterGlobals.URL_WEB
             UpdaterGlobals.URL_WEB = Core.AppConfiguration.GetInstance.CloudService
             btnNext.IsEnabled = False
             Debugger.Log("** Update cloud URL: " & UpdaterGlobals.URL_WEB)
             Dim f As CloudFile = DownloadLogic.file
-            Debugger.Log("** Cloud file is null: " & CBool(f Is Nothing))
+            Debugger.Log("** Cloud file is null: " & (f Is Nothing))
             If f IsNot Nothing Then
                 Debugger.Log("** Creating download logic")
                 Dim d As New DownloadLogic(GlobalGUI.InstallInfo.UpdateType, GlobalGUI.InstallInfo.AvailableFiles)
