@@ -21,14 +21,14 @@ Public Class AppInfoView
     ''' <summary>
     ''' Decline returns to the previous page in the host frame.
     ''' </summary>
-    Private Sub btnNext_Copy_Click(sender As Object, e As RoutedEventArgs) Handles btnNext_Copy.Click
+    Private Sub btnDecline_Click(sender As Object, e As RoutedEventArgs) Handles btnDecline.Click
         Me.Host.GoBack()
     End Sub
 
     ''' <summary>
     ''' Sets forceQuit before closing the main window.
     ''' </summary>
-    Private Sub btnNext_Copy1_Click(sender As Object, e As RoutedEventArgs) Handles btnNext_Copy1.Click
+    Private Sub btnAccept_Click(sender As Object, e As RoutedEventArgs) Handles btnAccept.Click
         GlobalGUI._MainWindow.forceQuit = True
         GlobalGUI._MainWindow.Close()
 

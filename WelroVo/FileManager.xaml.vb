@@ -41,7 +41,7 @@ Public Class FileManager
         Return fld
     End Function
 
-    Private Sub btnEnableServices_Copy2_Click(sender As Object, e As RoutedEventArgs) Handles btnEnableServices_Copy2.Click
+    Private Sub btnOk_Click(sender As Object, e As RoutedEventArgs) Handles btnOk.Click
 
     End Sub
 End Class

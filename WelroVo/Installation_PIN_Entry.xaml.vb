@@ -219,7 +219,7 @@ Partial Public Class Installation_PIN_Entry
 
     End Sub
 
-    Private Sub btnEnableServices_Copy4_Click(sender As Object, e As RoutedEventArgs) Handles btnEnableServices_Copy4.Click
+    Private Sub btnShowPin_Click(sender As Object, e As RoutedEventArgs) Handles btnShowPin.Click
 
         Dim userMessage = PINBox.Template.FindName("UserMessage", PINBox)
 

@@ -72,7 +72,7 @@ Public Class ServicePanel
     End Sub
 
 
-    Private Sub btnSdcEnable_Copy1_Click(sender As Object, e As RoutedEventArgs)
+    Private Sub btnAuditRestore_Click(sender As Object, e As RoutedEventArgs)
 
         Dim dateStart = CDate(dPicker1.SelectedDate)
         Dim dateStop = CDate(dPicker2.SelectedDate)
@@ -103,7 +103,7 @@ Public Class ServicePanel
 
     End Sub
 
-    Private Sub btnSdcEnable_Copy_Click(sender As Object, e As RoutedEventArgs)
+    Private Sub btnBack_Click(sender As Object, e As RoutedEventArgs)
         Host.GoBack()
     End Sub
 
@@ -131,12 +131,12 @@ Public Class ServicePanel
 
     End Sub
 
-    Private Sub btnSdcEnable_Copy3_Click(sender As Object, e As RoutedEventArgs)
+    Private Sub btnUpdateEmail_Click(sender As Object, e As RoutedEventArgs)
         AppConfiguration.GetInstance().UserSettings.EmailAddress = emailBox.Text
         SaveConfig()
     End Sub
 
-    Private Sub btnSdcEnable_Copy4_Click(sender As Object, e As RoutedEventArgs)
+    Private Sub btnUpdateInfo_Click(sender As Object, e As RoutedEventArgs)
         Try
             Dim logCount = 0
             ' Directories matching "*.json" are counted too, and entries are counted without
@@ -155,7 +155,7 @@ Public Class ServicePanel
 
     End Sub
 
-    Private Sub btnSdcEnable_Copy5_Click(sender As Object, e As RoutedEventArgs)
+    Private Sub btnResendAudits_Click(sender As Object, e As RoutedEventArgs)
         Dim dateStart = CDate(dPicker1.SelectedDate)
         Dim dateStop = CDate(dPicker2.SelectedDate)
 

@@ -146,7 +146,7 @@ Public Class UpdatePage_2
 
 #End Region
 
-    Private Sub btnNext_Copy_Click(sender As Object, e As RoutedEventArgs) Handles btnNext_Copy.Click
+    Private Sub btnBack_Click(sender As Object, e As RoutedEventArgs) Handles btnBack.Click
         Host.GoBack()
     End Sub
 End Class

@@ -12,7 +12,7 @@ Public Class UpdatePage_Completed
     ''' Nothing happens unless the user is authenticated. One shared panel is created on first use
     ''' and reused afterwards, keeping the Host it was created with.
     ''' </summary>
-    Private Sub btnSdcEnable_Copy_Click(sender As Object, e As RoutedEventArgs)
+    Private Sub btnContinue_Click(sender As Object, e As RoutedEventArgs)
         If CommonAPIGlobals.IsAuthenticated Then
             If GlobalGUI.CPanel Is Nothing Then
                 ' Mode 1 selects the Dashboard, and any other value selects the ControlPanel.
@@ -33,7 +33,7 @@ Public Class UpdatePage_Completed
         End If
     End Sub
 
-    Private Sub btnSdcEnable_Copy3_Click(sender As Object, e As RoutedEventArgs)
+    Private Sub btnOpen_Click(sender As Object, e As RoutedEventArgs)
         ' OwinApp installs open the web service path. Every other update type opens the Windows
         ' service path.
         If GlobalGUI.InstallInfo.UpdateType = UpdateInstructions.ApplicationType.OwinApp Then

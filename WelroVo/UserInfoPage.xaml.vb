@@ -30,7 +30,7 @@ Public Class UserInfoPage
 
     End Sub
 
-    Private Sub btnEnableServices_Copy_Click(sender As Object, e As Windows.RoutedEventArgs) Handles btnEnableServices_Copy.Click
+    Private Sub btnSave_Click(sender As Object, e As Windows.RoutedEventArgs) Handles btnSave.Click
         Try
             AppConfiguration.GetInstance.UserSettings.EmailAddress = emailBox.Text
             AppConfiguration.GetInstance.UserSettings.Referral = referralBox.Text

@@ -28,7 +28,7 @@ Public Class MessageView
         tmr.IsEnabled = False
     End Sub
 
-    Private Sub btnNext_Copy_Click(sender As Object, e As RoutedEventArgs) Handles btnNext_Copy.Click
+    Private Sub btnOk_Click(sender As Object, e As RoutedEventArgs) Handles btnOk.Click
         ' Stop the timer first so a later Tick cannot also report 400 and navigate back a second
         ' time.
         tmr.Stop()

@@ -9,7 +9,7 @@ Public Class RegistrationPage
 
     End Sub
 
-    Private Sub btnNext_Copy_Click(sender As Object, e As RoutedEventArgs) Handles btnNext_Copy.Click
+    Private Sub btnBack_Click(sender As Object, e As RoutedEventArgs) Handles btnBack.Click
         Host.GoBack()
     End Sub
 
