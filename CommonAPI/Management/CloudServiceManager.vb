@@ -90,35 +90,35 @@ Namespace Management
             Exporter.updateConfigMulti(configs, My.Computer.Name)
         End Sub
 
-        Public Sub updateWebApplicationStatus(client As String, project As String, version As String, site As JaltavelSite, iq As JaltavelWebApp, Status As Integer)
-            Dim asm As New CloudService(project, JALTAVELClients.GetClientCode(client), iq.Name, My.Computer.Name)
-            asm.Status = Status
-            asm.Source = iq.Source
-            asm.Type = AppTypes.Web
-            asm.Destination = iq.PhysicalPath
-            asm.Executable = iq.Executable
+        Public Sub updateWebApplicationStatus(client As String, project As String, version As String, site As JaltavelSite, app As JaltavelWebApp, Status As Integer)
+            Dim updateService As New CloudService(project, JALTAVELClients.GetClientCode(client), app.Name, My.Computer.Name)
+            updateService.Status = Status
+            updateService.Source = app.Source
+            updateService.Type = AppTypes.Web
+            updateService.Destination = app.PhysicalPath
+            updateService.Executable = app.Executable
             ' Web applications report the Ethernet address. Services and desktop applications
             ' report the PPP (VPN) address instead.
-            asm.Address = Me.getIpAddress(IpType.Ethernet)
+            updateService.Address = Me.getIpAddress(IpType.Ethernet)
 
-            asm.Site = site.Name
-            asm.AppPool = iq.AppPool
-            asm.Version = version
-            asm.Endpoint = iq.Path
+            updateService.Site = site.Name
+            updateService.AppPool = app.AppPool
+            updateService.Version = version
+            updateService.Endpoint = app.Path
             ' HTTP is preferred when both ports are set. If both are zero, Port and Protocol are
             ' left unset.
             If site.HttpPort <> 0 Then
-                asm.Port = site.HttpPort
-                asm.Protocol = "http"
+                updateService.Port = site.HttpPort
+                updateService.Protocol = "http"
             ElseIf site.HttpsPort <> 0 Then
-                asm.Port = site.HttpsPort
-                asm.Protocol = "https"
+                updateService.Port = site.HttpsPort
+                updateService.Protocol = "https"
             End If
 
             ' The status is built before this check. It is only dropped here when the
             ' parameterless constructor found no matching storage setting.
             If Exporter Is Nothing Then : Return : End If
-            Exporter.updateServiceStatus(asm, My.Computer.Name)
+            Exporter.updateServiceStatus(updateService, My.Computer.Name)
 
         End Sub
 
@@ -126,38 +126,38 @@ Namespace Management
         ''' Reports a Windows service application. Unlike the web version, it sets no site, port or
         ''' protocol.
         ''' </summary>
-        Public Sub updateApplicationStatus(client As String, project As String, version As String, service As JaltavelService, iq As JaltavelServiceApp, Status As Integer)
-            Dim asm As New CloudService(project, JALTAVELClients.GetClientCode(client), iq.Name, My.Computer.Name)
-            asm.Status = Status
-            asm.Source = iq.Source
-            asm.Type = AppTypes.Windows
-            asm.Destination = iq.PhysicalPath
-            asm.Executable = iq.Executable
-            asm.Version = version
-            asm.Address = Me.getIpAddress(IpType.VPN)
+        Public Sub updateApplicationStatus(client As String, project As String, version As String, service As JaltavelService, app As JaltavelServiceApp, Status As Integer)
+            Dim updateService As New CloudService(project, JALTAVELClients.GetClientCode(client), app.Name, My.Computer.Name)
+            updateService.Status = Status
+            updateService.Source = app.Source
+            updateService.Type = AppTypes.Windows
+            updateService.Destination = app.PhysicalPath
+            updateService.Executable = app.Executable
+            updateService.Version = version
+            updateService.Address = Me.getIpAddress(IpType.VPN)
             If Exporter Is Nothing Then : Return : End If
-            Exporter.updateServiceStatus(asm, My.Computer.Name)
+            Exporter.updateServiceStatus(updateService, My.Computer.Name)
         End Sub
 
         ''' <summary>
         ''' Reports a desktop application. Like the service version, it carries only the common
         ''' fields and the VPN address.
         ''' </summary>
-        Public Sub updateDesktopApplicationStatus(client As String, project As String, version As String, installation As JaltavelDesktopInstallation, iq As JaltavelApp, Status As Integer)
-            Dim asm As New CloudService(project, JALTAVELClients.GetClientCode(client), iq.Name, My.Computer.Name)
-            asm.Status = Status
-            asm.Source = iq.Source
-            asm.Type = AppTypes.Windows
-            asm.Destination = iq.PhysicalPath
-            asm.Executable = iq.Executable
-            asm.Version = version
+        Public Sub updateDesktopApplicationStatus(client As String, project As String, version As String, installation As JaltavelDesktopInstallation, app As JaltavelApp, Status As Integer)
+            Dim updateService As New CloudService(project, JALTAVELClients.GetClientCode(client), app.Name, My.Computer.Name)
+            updateService.Status = Status
+            updateService.Source = app.Source
+            updateService.Type = AppTypes.Windows
+            updateService.Destination = app.PhysicalPath
+            updateService.Executable = app.Executable
+            updateService.Version = version
 
-            asm.Address = Me.getIpAddress(IpType.VPN)
+            updateService.Address = Me.getIpAddress(IpType.VPN)
             If Exporter Is Nothing Then : Return : End If
-            Exporter.updateServiceStatus(asm, My.Computer.Name)
+            Exporter.updateServiceStatus(updateService, My.Computer.Name)
         End Sub
 
-        Public Shared Sub updateWebApplicationStatusAsync(payload As JaltavelPayload, site As JaltavelSite, iq As JaltavelWebApp, Status As Integer)
+        Public Shared Sub updateWebApplicationStatusAsync(payload As JaltavelPayload, site As JaltavelSite, app As JaltavelWebApp, Status As Integer)
 
             ' An empty saveLogTo means reporting is off, and no thread is started.
             If GlobalConfiguration.AppState.saveLogTo = "" Then : Return : End If
@@ -165,7 +165,7 @@ Namespace Management
             ' it is when the thread runs.
             Dim t As New Thread(Sub()
                                     Dim sM As New CloudServiceManager
-                                    sM.updateWebApplicationStatus(payload.Client, payload.Name, payload.Version, site, iq, Status)
+                                    sM.updateWebApplicationStatus(payload.Client, payload.Name, payload.Version, site, app, Status)
                                 End Sub)
             ' A background thread does not keep the process alive, so a report still in progress
             ' is lost if the process exits first.
@@ -198,33 +198,33 @@ Namespace Management
             Dim t As New Thread(Sub()
                                     Dim sM As New CloudServiceManager
                                     For Each service As JaltavelService In pld.Services
-                                        For Each iq As JaltavelServiceApp In service.Applications
+                                        For Each app As JaltavelServiceApp In service.Applications
                                             ' loadConfig runs only when no config is cached.
                                             ' getConfig is read again afterwards because
                                             ' loadConfig is what fills it, and the app is skipped
                                             ' if it is still Nothing.
-                                            Dim cfg = iq.getConfig
-                                            If cfg Is Nothing Then : iq.loadConfig(GlobalConfiguration.ProjectPath) : End If
-                                            cfg = iq.getConfig
+                                            Dim cfg = app.getConfig
+                                            If cfg Is Nothing Then : app.loadConfig(GlobalConfiguration.ProjectPath) : End If
+                                            cfg = app.getConfig
                                             If cfg IsNot Nothing Then
                                                 ' Service custom mappings are sent as they stand,
                                                 ' with no Web.config default for an empty file name,
                                                 ' unlike sites, desktop installations and
                                                 ' applications below.
-                                                sM.updateConfigMulti(pld.Client, pld.Name, iq.Name, cfg.Mappings, cfg.FileName, cfg.Installer)
+                                                sM.updateConfigMulti(pld.Client, pld.Name, app.Name, cfg.Mappings, cfg.FileName, cfg.Installer)
                                                 For Each CustomMapping In cfg.CustomMappings
-                                                    sM.updateConfigMulti(pld.Client, pld.Name, iq.Name, CustomMapping.Mappings, CustomMapping.FileName, CustomMapping.Installer)
+                                                    sM.updateConfigMulti(pld.Client, pld.Name, app.Name, CustomMapping.Mappings, CustomMapping.FileName, CustomMapping.Installer)
                                                 Next
                                             End If
                                         Next
                                     Next
                                     For Each site As JaltavelSite In pld.Sites
-                                        For Each iq As JaltavelWebApp In site.Applications
-                                            Dim cfg = iq.getConfig
-                                            If cfg Is Nothing Then : iq.loadConfig(GlobalConfiguration.ProjectPath) : End If
-                                            cfg = iq.getConfig
+                                        For Each app As JaltavelWebApp In site.Applications
+                                            Dim cfg = app.getConfig
+                                            If cfg Is Nothing Then : app.loadConfig(GlobalConfiguration.ProjectPath) : End If
+                                            cfg = app.getConfig
                                             If cfg IsNot Nothing Then
-                                                sM.updateConfigMulti(pld.Client, pld.Name, iq.Name, cfg.Mappings, cfg.FileName, cfg.Installer)
+                                                sM.updateConfigMulti(pld.Client, pld.Name, app.Name, cfg.Mappings, cfg.FileName, cfg.Installer)
                                                 For Each CustomMapping In cfg.CustomMappings
                                                     For Each mp In CustomMapping.Mappings
                                                         ' The Web.config default is applied inside the loop
@@ -238,42 +238,42 @@ Namespace Management
                                                             CustomMapping.FileName = "Web.config"
                                                         End If
                                                     Next
-                                                    sM.updateConfigMulti(pld.Client, pld.Name, iq.Name, CustomMapping.Mappings, CustomMapping.FileName, CustomMapping.Installer)
+                                                    sM.updateConfigMulti(pld.Client, pld.Name, app.Name, CustomMapping.Mappings, CustomMapping.FileName, CustomMapping.Installer)
                                                 Next
                                             End If
                                         Next
                                     Next
                                     For Each installation As JaltavelDesktopInstallation In pld.WindowsApps
-                                        For Each iq As JaltavelApp In installation.Applications
-                                            Dim cfg = iq.getConfig
-                                            If cfg Is Nothing Then : iq.loadConfig(GlobalConfiguration.ProjectPath) : End If
-                                            cfg = iq.getConfig
+                                        For Each app As JaltavelApp In installation.Applications
+                                            Dim cfg = app.getConfig
+                                            If cfg Is Nothing Then : app.loadConfig(GlobalConfiguration.ProjectPath) : End If
+                                            cfg = app.getConfig
                                             If cfg IsNot Nothing Then
-                                                sM.updateConfigMulti(pld.Client, pld.Name, iq.Name, cfg.Mappings, cfg.FileName, cfg.Installer)
+                                                sM.updateConfigMulti(pld.Client, pld.Name, app.Name, cfg.Mappings, cfg.FileName, cfg.Installer)
                                                 For Each CustomMapping In cfg.CustomMappings
                                                     For Each mp In CustomMapping.Mappings
                                                         If String.IsNullOrEmpty(CustomMapping.FileName) And Not String.IsNullOrEmpty(CustomMapping.Installer) Then
                                                             CustomMapping.FileName = "Web.config"
                                                         End If
                                                     Next
-                                                    sM.updateConfigMulti(pld.Client, pld.Name, iq.Name, CustomMapping.Mappings, CustomMapping.FileName, CustomMapping.Installer)
+                                                    sM.updateConfigMulti(pld.Client, pld.Name, app.Name, CustomMapping.Mappings, CustomMapping.FileName, CustomMapping.Installer)
                                                 Next
                                             End If
                                         Next
                                     Next
-                                    For Each iq As JaltavelApp In pld.Applications
-                                        Dim cfg = iq.getConfig
-                                        If cfg Is Nothing Then : iq.loadConfig(GlobalConfiguration.ProjectPath) : End If
-                                        cfg = iq.getConfig
+                                    For Each app As JaltavelApp In pld.Applications
+                                        Dim cfg = app.getConfig
+                                        If cfg Is Nothing Then : app.loadConfig(GlobalConfiguration.ProjectPath) : End If
+                                        cfg = app.getConfig
                                         If cfg IsNot Nothing Then
-                                            sM.updateConfigMulti(pld.Client, pld.Name, iq.Name, cfg.Mappings, cfg.FileName, cfg.Installer)
+                                            sM.updateConfigMulti(pld.Client, pld.Name, app.Name, cfg.Mappings, cfg.FileName, cfg.Installer)
                                             For Each CustomMapping In cfg.CustomMappings
                                                 For Each mp In CustomMapping.Mappings
                                                     If String.IsNullOrEmpty(CustomMapping.FileName) And Not String.IsNullOrEmpty(CustomMapping.Installer) Then
                                                         CustomMapping.FileName = "Web.config"
                                                     End If
                                                 Next
-                                                sM.updateConfigMulti(pld.Client, pld.Name, iq.Name, CustomMapping.Mappings, CustomMapping.FileName, CustomMapping.Installer)
+                                                sM.updateConfigMulti(pld.Client, pld.Name, app.Name, CustomMapping.Mappings, CustomMapping.FileName, CustomMapping.Installer)
                                             Next
                                         End If
                                     Next
@@ -283,24 +283,24 @@ Namespace Management
 
         End Sub
 
-        Public Shared Sub updateApplicationStatusAsync(payload As JaltavelPayload, service As JaltavelService, iq As JaltavelServiceApp, Status As Integer)
+        Public Shared Sub updateApplicationStatusAsync(payload As JaltavelPayload, service As JaltavelService, app As JaltavelServiceApp, Status As Integer)
 
             If GlobalConfiguration.AppState.saveLogTo = "" Then : Return : End If
             Dim t As New Thread(Sub()
                                     Dim sM As New CloudServiceManager
-                                    sM.updateApplicationStatus(payload.Client, payload.Name, payload.Version, service, iq, Status)
+                                    sM.updateApplicationStatus(payload.Client, payload.Name, payload.Version, service, app, Status)
                                 End Sub)
             t.IsBackground = True
             t.Start()
 
         End Sub
 
-        Public Shared Sub updateDesktopApplicationStatusAsync(payload As JaltavelPayload, installation As JaltavelDesktopInstallation, iq As JaltavelApp, Status As Integer)
+        Public Shared Sub updateDesktopApplicationStatusAsync(payload As JaltavelPayload, installation As JaltavelDesktopInstallation, app As JaltavelApp, Status As Integer)
 
             If GlobalConfiguration.AppState.saveLogTo = "" Then : Return : End If
             Dim t As New Thread(Sub()
                                     Dim sM As New CloudServiceManager
-                                    sM.updateDesktopApplicationStatus(payload.Client, payload.Name, payload.Version, installation, iq, Status)
+                                    sM.updateDesktopApplicationStatus(payload.Client, payload.Name, payload.Version, installation, app, Status)
                                 End Sub)
             t.IsBackground = True
             t.Start()
