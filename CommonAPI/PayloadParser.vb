@@ -105,7 +105,7 @@ Public Class PayloadParser
         Next
     End Sub
 
-    Sub createTEmp()
+    Sub createTemp()
         If System.IO.File.Exists("data/glob_test.json") Then
             loadGlobals("data/glob_test.json")
             saveGlobals()

@@ -207,7 +207,7 @@ Public Class CloudManager
             End Sub)
 
         Dim parser As New PayloadParser
-        parser.createTEmp()
+        parser.createTemp()
 
 
     End Sub
@@ -251,7 +251,7 @@ Public Class CloudManager
 
             End Sub)
         Dim parser As New PayloadParser
-        parser.createTEmp()
+        parser.createTemp()
 
     End Sub
     Public Sub updateGlobals(ByVal CurrentGlobals As JaltavelGlobals)
@@ -275,7 +275,7 @@ Public Class CloudManager
             End Sub)
 
         Dim parser As New PayloadParser
-        parser.createTEmp()
+        parser.createTemp()
 
     End Sub
     Public Sub checkUpdates(ByVal clientCode As String, Optional project As String = Nothing, Optional uid As String = "")
@@ -359,7 +359,7 @@ Public Class CloudManager
 
             End Sub)
         Dim parser2 As New PayloadParser
-        parser2.createTEmp()
+        parser2.createTemp()
     End Sub
     Public Sub deleteGlobals(ByVal CurrentGlobals As JaltavelGlobals)
 
@@ -386,7 +386,7 @@ Public Class CloudManager
 
             End Sub)
         Dim parser As New PayloadParser
-        parser.createTEmp()
+        parser.createTemp()
 
     End Sub
     Public Sub markFileForDelete(ByVal CloudId As Integer)
